@@ -631,6 +631,57 @@ ProcessRequest_Error:
     ' ======================================================================
     ' Class: SaveAttachment
     Private Sub SaveAttachment(ByVal context As HttpContext)
+        ' Each posted file goes into the info nugget of the person (PID in the data, else the current person)
+        ' under its own file name; a person without a nugget gets a new one, linked to the personal role.
+        Dim Data As Object = Nothing
+        If modJSON.PreprocessWebPart(context, Data, True, False, False) = False Then
+            Exit Sub
+        End If
+        Dim PersonID As Integer
+        If modJSON.HasProperty(Data, "PID") Then
+            PersonID = modData.NZInt(Data.PID, 0)
+        Else
+            PersonID = iContact.iContact.GetCurrentPersonID()
+        End If
+
+        Dim PostedFiles As New List(Of HttpPostedFile)
+        For iCnt As Integer = 0 To context.Request.Files.Count - 1
+            Dim PostedFile As HttpPostedFile = context.Request.Files(iCnt)
+            If PostedFile IsNot Nothing AndAlso PostedFile.ContentLength > 0 AndAlso Len(PostedFile.FileName) > 0 Then
+                PostedFiles.Add(PostedFile)
+            End If
+        Next
+        If PostedFiles.Count = 0 Then
+            SendJSON(ResultCodes.BadInput, "No file was uploaded.")
+            Exit Sub
+        End If
+        If PersonID <= 0 Then
+            SendJSON(ResultCodes.BadInput, "No person given.")
+            Exit Sub
+        End If
+
+        Dim strErrMsg As String = ""
+        Dim InfoID As Integer = modData.NZInt(iContact.iContact.GetPersonInfoID(PersonID), 0)
+        If InfoID <= 0 Then
+            Dim RoleID As Integer = modData.NZInt(iContact.iContact.GetPersonalRoleID(PersonID, strErrMsg), 0)
+            If RoleID <= 0 Then
+                SendJSON(ResultCodes.BadInput, "The person has no personal record to attach files to. " & strErrMsg)
+                Exit Sub
+            End If
+            InfoID = iKnowledgeBase.KBAPI.CreateInfoNugget("Person " & PersonID)
+            If iContact.iContact.UpdatePersonRoleContact2(RoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, InfoID, strErrMsg) <= 0 Then
+                SendJSON(ResultCodes.SQLGeneralError, "Error linking the attachment to the person. " & strErrMsg)
+                Exit Sub
+            End If
+        End If
+
+        ' RetData: the new FileID (several files: their FileIDs, comma-separated, in the order posted).
+        Dim FileIDs As New List(Of String)
+        For Each PostedFile As HttpPostedFile In PostedFiles
+            FileIDs.Add(CStr(iKnowledgeBase.KBAPI.SavePostedFileToNugget(InfoID, PostedFile)))
+        Next
+        ModuleLog("SaveAttachment: PersonID " & PersonID & ", InfoID " & InfoID & ", FileID " & String.Join(",", FileIDs), SeverityLvl.InfoOnly)
+        SendJSON(ResultCodes.Success, "", String.Join(",", FileIDs))
     End Sub
     ' ======================================================================
     '   Class: GetJSONStr()

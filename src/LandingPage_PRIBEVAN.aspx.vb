@@ -107,9 +107,9 @@ Public Class LandingPage_PRIBEVAN
         Dim dtRoles As DataTable = Nothing
         If ExecSQLDR(strSQL, dtRoles, 240, False, "") > 0 Then
             For Each dr As DataRow In dtRoles.Rows
-                ' dr(1) is the second column, G.GroupID. Both branches show the \PRIBEVAN folder;
+                ' dr(3) is GroupType. Both branches show the \PRIBEVAN folder;
                 ' only the Else branch also loads leader groups.
-                If dr(1).ToString.Equals("Life Group") Then
+                If dr(3).ToString.Equals("Life Group") Then
 
                     pnlDLCell.Visible = True
                     DLCell.NavigateUrl = "../iFM/file_manager_embed.htm?RootID=1&Path=\PRIBEVAN&Embed=1&BuildPath=1"

@@ -259,7 +259,7 @@ Partial Public Class MyProfile_SOLNEZO
                        Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, _
                        Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, _
                        Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, _
-                       Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, qafImgPhoto.InfoID, lblError.Text)
+                       Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, qafImgPhoto.InfoID, lblError.Text)
         If qafImgPhoto.AttachmentReplacesFileID <> qafImgPhoto.SavedFileID Then
             qafImgPhoto.AttachmentReplacesFileID = qafImgPhoto.SavedFileID
             qafImgPhoto.Text = "Click to replace the photo"

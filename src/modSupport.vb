@@ -17,13 +17,13 @@ Module modSupport
     Private DebugLevel As Integer = 0
 
     Friend LogDir As String = System.Configuration.ConfigurationManager.AppSettings("LogPath")
-    Friend DTFI As Globalization.DateTimeFormatInfo = GetDTFI()
+    Friend DTFI As System.Globalization.DateTimeFormatInfo = GetDTFI()
 
     ''' <summary>
     ''' Formats dates as day, abbreviated month name and four-digit year, separated by spaces.
     ''' </summary>
-    Friend Function GetDTFI() As Globalization.DateTimeFormatInfo
-        Dim dtfi As New Globalization.DateTimeFormatInfo()
+    Friend Function GetDTFI() As System.Globalization.DateTimeFormatInfo
+        Dim dtfi As New System.Globalization.DateTimeFormatInfo()
         dtfi.DateSeparator = " "
         dtfi.ShortDatePattern = "d MMM yyyy"
         Return dtfi

@@ -1,0 +1,1 @@
+<%@ WebHandler Language="VB" CodeBehind="FileHandler.ashx.vb" Class="VelsaVel.FileHandler" %>

@@ -1,0 +1,202 @@
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="OnlineSignup_PRIBEVAN.aspx.vb" Inherits="VelsaVel.OnlineSignup_PRIBEVAN" %>
+
+<!DOCTYPE html>
+<html>
+<head id="Head1" runat="server">
+    <title>Online Sign-up</title>
+</head>
+<body>
+    <form id="form1" runat="server" enctype="multipart/form-data">
+        <asp:ScriptManager ID="ScriptManager1" runat="server" />
+        <h3>Online Sign-up <asp:Label ID="lblDisplayName" runat="server" /></h3>
+        <p><ikb:QuickAttachFile ID="qafImgPhoto" runat="server" /></p>
+        <p><asp:Label ID="lblError" runat="server" /></p>
+        <asp:ValidationSummary ID="vsThisPage" runat="server" />
+        <%-- Shown once the form is saved or cancelled. --%>
+        <span id="spEditInfo" runat="server" style="display:none;">
+            <asp:Image ID="imgEdit" runat="server" AlternateText="" />
+            Thank you.
+        </span>
+
+        <h4>Particulars</h4>
+        <table>
+            <tr>
+                <td>Title</td>
+                <td><asp:RadioButtonList ID="rblTitle" runat="server" RepeatDirection="Horizontal" RepeatLayout="Flow" /></td>
+            </tr>
+            <tr>
+                <td>Last Name
+                    <asp:RequiredFieldValidator ID="RequiredFieldValidator5" runat="server" ControlToValidate="txtLastName"
+                        ErrorMessage="Please enter the last name." Text="*" />
+                </td>
+                <td><asp:TextBox ID="txtLastName" runat="server" MaxLength="50" /></td>
+            </tr>
+            <tr>
+                <td>First Name
+                    <asp:RequiredFieldValidator ID="RequiredFieldValidator2" runat="server" ControlToValidate="txtFirstName"
+                        ErrorMessage="Please enter the first name." Text="*" />
+                </td>
+                <td><asp:TextBox ID="txtFirstName" runat="server" MaxLength="50" /></td>
+            </tr>
+            <tr>
+                <td>Middle Name</td>
+                <td><asp:TextBox ID="txtMiddleName" runat="server" MaxLength="50" /></td>
+            </tr>
+            <tr>
+                <td>Display Name</td>
+                <td><asp:TextBox ID="txtDisplayName" runat="server" MaxLength="100" /></td>
+            </tr>
+            <tr>
+                <%-- The NRIC is also the new login's user name. --%>
+                <td>NRIC / FIN
+                    <asp:RequiredFieldValidator ID="RequiredFieldValidator8" runat="server" ControlToValidate="txtNRIC"
+                        ErrorMessage="Please enter the NRIC / FIN." Text="*" />
+                </td>
+                <td>
+                    <asp:TextBox ID="txtNRIC" runat="server" MaxLength="20" />
+                    <asp:Label ID="lblNRICErr" runat="server" />
+                </td>
+            </tr>
+            <tr>
+                <td>Sex</td>
+                <td>
+                    <asp:RadioButtonList ID="rblSex" runat="server" RepeatDirection="Horizontal" RepeatLayout="Flow">
+                        <asp:ListItem Value="M">Male</asp:ListItem>
+                        <asp:ListItem Value="F">Female</asp:ListItem>
+                    </asp:RadioButtonList>
+                </td>
+            </tr>
+        </table>
+
+        <h4>Contact Details</h4>
+        <table>
+            <tr>
+                <td>Postal Code</td>
+                <%-- Changing the postal code posts back; its TextChanged handler fills the address. --%>
+                <td><asp:TextBox ID="txtPostalCode" runat="server" AutoPostBack="true" MaxLength="10" /></td>
+            </tr>
+            <tr>
+                <td>House / Block No.</td>
+                <td><asp:TextBox ID="txtAddrP1" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Unit No.</td>
+                <td><asp:TextBox ID="txtAddrP2" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Building</td>
+                <td><asp:TextBox ID="txtAddrP4" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Street</td>
+                <td><asp:TextBox ID="txtAddrP3" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Tel 1</td>
+                <td><asp:TextBox ID="txtTel1" runat="server" MaxLength="20" /></td>
+            </tr>
+            <tr>
+                <td>Mobile</td>
+                <td><asp:TextBox ID="txtMobile" runat="server" MaxLength="20" /></td>
+            </tr>
+            <tr>
+                <td>Tel 2</td>
+                <td><asp:TextBox ID="txtTel2" runat="server" MaxLength="20" /></td>
+            </tr>
+            <tr>
+                <td>Email
+                    <asp:RegularExpressionValidator ID="revEmail1" runat="server" ControlToValidate="txtEmail1"
+                        ValidationExpression="\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*"
+                        ErrorMessage="The e-mail address is not valid." Text="*" />
+                </td>
+                <td><asp:TextBox ID="txtEmail1" runat="server" MaxLength="100" /></td>
+            </tr>
+            <tr>
+                <td>Birthday</td>
+                <td>
+                    <asp:DropDownList ID="ddlBirthdayDD" runat="server">
+                        <asp:ListItem Value=""></asp:ListItem>
+                        <asp:ListItem Value="1">1</asp:ListItem>
+                        <asp:ListItem Value="2">2</asp:ListItem>
+                        <asp:ListItem Value="3">3</asp:ListItem>
+                        <asp:ListItem Value="4">4</asp:ListItem>
+                        <asp:ListItem Value="5">5</asp:ListItem>
+                        <asp:ListItem Value="6">6</asp:ListItem>
+                        <asp:ListItem Value="7">7</asp:ListItem>
+                        <asp:ListItem Value="8">8</asp:ListItem>
+                        <asp:ListItem Value="9">9</asp:ListItem>
+                        <asp:ListItem Value="10">10</asp:ListItem>
+                        <asp:ListItem Value="11">11</asp:ListItem>
+                        <asp:ListItem Value="12">12</asp:ListItem>
+                        <asp:ListItem Value="13">13</asp:ListItem>
+                        <asp:ListItem Value="14">14</asp:ListItem>
+                        <asp:ListItem Value="15">15</asp:ListItem>
+                        <asp:ListItem Value="16">16</asp:ListItem>
+                        <asp:ListItem Value="17">17</asp:ListItem>
+                        <asp:ListItem Value="18">18</asp:ListItem>
+                        <asp:ListItem Value="19">19</asp:ListItem>
+                        <asp:ListItem Value="20">20</asp:ListItem>
+                        <asp:ListItem Value="21">21</asp:ListItem>
+                        <asp:ListItem Value="22">22</asp:ListItem>
+                        <asp:ListItem Value="23">23</asp:ListItem>
+                        <asp:ListItem Value="24">24</asp:ListItem>
+                        <asp:ListItem Value="25">25</asp:ListItem>
+                        <asp:ListItem Value="26">26</asp:ListItem>
+                        <asp:ListItem Value="27">27</asp:ListItem>
+                        <asp:ListItem Value="28">28</asp:ListItem>
+                        <asp:ListItem Value="29">29</asp:ListItem>
+                        <asp:ListItem Value="30">30</asp:ListItem>
+                        <asp:ListItem Value="31">31</asp:ListItem>
+                    </asp:DropDownList>
+                    <asp:DropDownList ID="ddlBirthdayMM" runat="server">
+                        <asp:ListItem Value=""></asp:ListItem>
+                        <asp:ListItem Value="1">Jan</asp:ListItem>
+                        <asp:ListItem Value="2">Feb</asp:ListItem>
+                        <asp:ListItem Value="3">Mar</asp:ListItem>
+                        <asp:ListItem Value="4">Apr</asp:ListItem>
+                        <asp:ListItem Value="5">May</asp:ListItem>
+                        <asp:ListItem Value="6">Jun</asp:ListItem>
+                        <asp:ListItem Value="7">Jul</asp:ListItem>
+                        <asp:ListItem Value="8">Aug</asp:ListItem>
+                        <asp:ListItem Value="9">Sep</asp:ListItem>
+                        <asp:ListItem Value="10">Oct</asp:ListItem>
+                        <asp:ListItem Value="11">Nov</asp:ListItem>
+                        <asp:ListItem Value="12">Dec</asp:ListItem>
+                    </asp:DropDownList>
+                    <asp:TextBox ID="txtBirthdayYY" runat="server" MaxLength="4" Columns="5" />
+                    <asp:Label ID="lblAge" runat="server" />
+                </td>
+            </tr>
+        </table>
+
+        <h4>Questions</h4>
+        <table>
+            <tr>
+                <td>Question 1</td>
+                <td><asp:TextBox ID="txtQ1" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Question 2</td>
+                <td><asp:TextBox ID="txtQ2" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Question 3</td>
+                <td><asp:TextBox ID="txtQ3" runat="server" /></td>
+            </tr>
+            <tr>
+                <td>Question 4</td>
+                <td><asp:TextBox ID="txtQ4" runat="server" /></td>
+            </tr>
+        </table>
+
+        <h4>Login</h4>
+        <p>User name: your NRIC / FIN. Password: <asp:TextBox ID="txtPwd" runat="server" TextMode="Password" /></p>
+
+        <input type="hidden" id="hScript" runat="server" />
+        <p>
+            <asp:Button ID="btnSave" runat="server" Text="Save" />
+            <asp:Button ID="btnCancel" runat="server" Text="Cancel" CausesValidation="false" />
+        </p>
+    </form>
+</body>
+</html>

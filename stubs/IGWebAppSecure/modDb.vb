@@ -1,0 +1,61 @@
+' Stand-in for the host application's IGWebAppSecure library: database access used by this stand-in.
+' Connections come from the "VelsaVel" connection string through DbProviderFactories (its providerName, else
+' "SqlServer"); every value goes in as a command parameter.
+Imports System.Configuration
+Imports System.Data
+Imports System.Data.Common
+
+Friend Module modDb
+
+    Friend Function OpenConnection() As DbConnection
+        Dim css As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("VelsaVel")
+        If css Is Nothing Then Throw New ConfigurationErrorsException("Connection string 'VelsaVel' is missing.")
+        Dim providerName As String = css.ProviderName
+        If String.IsNullOrEmpty(providerName) Then providerName = "SqlServer"
+        Dim conn As DbConnection = DbProviderFactories.GetFactory(providerName).CreateConnection()
+        conn.ConnectionString = css.ConnectionString
+        conn.Open()
+        Return conn
+    End Function
+
+    ''' <summary>Makes a command; Params holds name/value pairs ("@Name", value, ...), Nothing going in as NULL.</summary>
+    Friend Function MakeCommand(conn As DbConnection, sql As String, Params() As Object) As DbCommand
+        Dim cmd As DbCommand = conn.CreateCommand()
+        cmd.CommandText = sql
+        If Params IsNot Nothing Then
+            For i As Integer = 0 To Params.Length - 2 Step 2
+                Dim p As DbParameter = cmd.CreateParameter()
+                p.ParameterName = CStr(Params(i))
+                p.Value = If(Params(i + 1) Is Nothing, DBNull.Value, Params(i + 1))
+                cmd.Parameters.Add(p)
+            Next
+        End If
+        Return cmd
+    End Function
+
+    Friend Function Scalar(sql As String, ParamArray Params() As Object) As Object
+        Using conn As DbConnection = OpenConnection()
+            Using cmd As DbCommand = MakeCommand(conn, sql, Params)
+                Dim v As Object = cmd.ExecuteScalar()
+                If v Is DBNull.Value Then Return Nothing
+                Return v
+            End Using
+        End Using
+    End Function
+
+    Friend Function NonQuery(sql As String, ParamArray Params() As Object) As Integer
+        Using conn As DbConnection = OpenConnection()
+            Using cmd As DbCommand = MakeCommand(conn, sql, Params)
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Function
+
+    Friend Function ToInt(v As Object) As Integer
+        If v Is Nothing OrElse v Is DBNull.Value Then Return 0
+        Dim d As Double
+        If Double.TryParse(Convert.ToString(v, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, d) Then Return CInt(Math.Truncate(d))
+        Return 0
+    End Function
+
+End Module
