@@ -145,7 +145,7 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
 
     ''' <summary>A login, a person on it (DisplayName "Last First") and the person's personal role, all names unique.</summary>
     Public Function NewPerson(Optional sex As String = "M", Optional last As String = Nothing) As Person
-        Dim p As New Person With {.First = Unique("Ann"), .Last = If(last, Unique("Tan")), .Key = Unique("S")}
+        Dim p As New Person With {.First = Unique("Ann"), .Last = If(last, Unique("Tan")), .Key = Unique("P")}
         p.Name = p.Last & " " & p.First
         p.Email = p.First.ToLower() & "@example.com"
         p.LoginID = Insert("INSERT INTO tblSecLogins (UserName, DispName) VALUES (@p0, @p1)", p.Key, p.Name)
@@ -274,7 +274,7 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
             Dim name = Attr(m.Groups(1).Value, "name")
             If name Is Nothing Then Continue For
             names.Add(name)
-            values.Add(New KeyValuePair(Of String, String)(name, WebUtility.HtmlDecode(m.Groups(2).Value).TrimStart(ChrW(10))))
+            values.Add(New KeyValuePair(Of String, String)(name, Regex.Replace(WebUtility.HtmlDecode(m.Groups(2).Value), "^\r?\n", "")))
         Next
         Dim find = Function(key As String) As String
                        Dim n = names.FirstOrDefault(Function(x) x = key OrElse x.EndsWith("$" & key))

@@ -188,7 +188,8 @@ Public Module iContact
     End Function
 
     ''' <summary>
-    ''' As GetRoleDetails2, with the address as one text (17th place) instead of AddrP1 to AddrP5.
+    ''' As GetRoleDetails2, with the address as one text (17th place) instead of AddrP1 to AddrP5 (made of the
+    ''' non-empty parts, one line each, when the role has no one-text address).
     ''' </summary>
     Public Function GetRoleDetails(RoleID As Integer,
                                    Optional ByRef PersonID As String = Nothing, Optional ByRef Title As String = Nothing,
@@ -214,6 +215,16 @@ Public Module iContact
             ReadPerson(P, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, LoginID)
             ReadRoleContact(R, Organisation, Designation, Department, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2)
             ReadInto(R, "Address", Address)
+            If Len(Trim(Address)) = 0 Then
+                ' No one-text address stored: the parts AddrP1 to AddrP5, one line each.
+                Dim Lines As New List(Of String)
+                For Each c As String In {"AddrP1", "AddrP2", "AddrP3", "AddrP4", "AddrP5"}
+                    Dim part As String = ""
+                    ReadInto(R, c, part)
+                    If Len(Trim(part)) > 0 Then Lines.Add(Trim(part))
+                Next
+                Address = String.Join(vbCrLf, Lines)
+            End If
             ReadInto(R, "InfoID", InfoID)
             Return 1
         Catch ex As Exception
