@@ -101,7 +101,7 @@ Public Class MyProfile2
         ' This overwrites the "LID" value set in LoadParticulars. Because of the call order in
         ' Page_Load, the role's login ID is the one kept.
         Me.ViewState.Item("LID") = NZInt(sLoginID, 0)
-        AssignDDL(sCountry, ddlCountry, True)
+        AssignDDL(txtCountry.Text, ddlCountry, True)
         Dim arrAddr() As String
         ' CRLF is replaced before lone CR and LF, so a Windows line break gives one separator, not
         ' an empty line. For example, "Blk 1" CRLF "Main St" LF "Unit 2" becomes three parts.
@@ -205,8 +205,7 @@ Public Class MyProfile2
     Private Function PartOk() As Boolean
         lblError.Text = ""
 
-        ' Index 0 is treated as the placeholder entry, so it counts as no selection, just like -1.
-        If rblTitle.SelectedIndex < 1 Then
+        If rblTitle.SelectedIndex < 0 Then
             lblError.Text &= "Please select a title <br>"
             Return False
         End If

@@ -14,7 +14,8 @@
         <p><asp:Label ID="lblError" runat="server" /></p>
         <asp:ValidationSummary ID="vsThisPage" runat="server" />
         <span id="spEditInfo" runat="server" style="display:block;">
-            <asp:Image ID="imgEdit" runat="server" AlternateText="" />
+            <%-- The skin's edit image is not shipped. --%>
+            <asp:Image ID="imgEdit" runat="server" AlternateText="" Visible="false" />
             <asp:Button ID="btnEdit" runat="server" Text="Edit" CausesValidation="false" />
         </span>
 

@@ -443,6 +443,7 @@ EH:
                 AndAlso ServiceDate.SelectedDate.ToString.Length <= 0 AndAlso HolySpiritDate.SelectedDate.ToString.Length <= 0 Then
             Else
                 strSQL = PG_GetUpsertPartSQL(Me.Controls, , "tblCtcMembership", "PersonID=" & PersonID, True, , "PersonID", PersonID)
+                ExecSQLNonQuery(strSQL)
             End If
 
             UpdateOtherDetails()

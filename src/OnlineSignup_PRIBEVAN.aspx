@@ -14,7 +14,8 @@
         <asp:ValidationSummary ID="vsThisPage" runat="server" />
         <%-- Shown once the form is saved or cancelled. --%>
         <span id="spEditInfo" runat="server" style="display:none;">
-            <asp:Image ID="imgEdit" runat="server" AlternateText="" />
+            <%-- The skin's edit image is not shipped. --%>
+            <asp:Image ID="imgEdit" runat="server" AlternateText="" Visible="false" />
             Thank you.
         </span>
 

@@ -16,9 +16,9 @@ Partial Public Class PersonSummary_Seltano
     Protected WithEvents lblError As Global.System.Web.UI.WebControls.Label
 
     '''<summary>
-    '''Title control.
+    '''lblTitle control.
     '''</summary>
-    Protected WithEvents Title As Global.System.Web.UI.WebControls.Label
+    Protected WithEvents lblTitle As Global.System.Web.UI.WebControls.Label
 
     '''<summary>
     '''Photo control.

@@ -24,7 +24,8 @@ Public Class NotifyLeadersTests
         Return Net.WebUtility.HtmlDecode(Regex.Match(input, "value=""([^""]*)""").Groups(1).Value)
     End Function
 
-    Private Function MailsTo(p As Site.Person) As String()
+    ''' <summary>The pickup folder's mails naming the leader (their subject does).</summary>
+    Private Function LeadersMails() As String()
         Return S.Mails().Where(Function(m) m.Contains(Leader.Name)).ToArray()
     End Function
 
@@ -38,7 +39,7 @@ Public Class NotifyLeadersTests
 
         Dim sent = S.PostBack(url, html, Leader.LoginID, target:="cfmSendEmail", fields:=New Dictionary(Of String, String) From {{"txtMsg", "Please pray for us, O'Brien's family."}})
         Assert.Contains("Email sent!", sent)
-        Dim mail = Assert.Single(MailsTo(Leader))
+        Dim mail = Assert.Single(LeadersMails())
         Assert.Matches("(?m)^To: .*" & Regex.Escape(Pastor.Email), mail)
         Assert.Matches("(?m)^Cc: .*" & Regex.Escape(Leader.Email), mail)
         Assert.Contains("Subject: Message to ZP from " & Leader.Name, mail)
@@ -50,7 +51,7 @@ Public Class NotifyLeadersTests
         Dim url = "NotifyLeaders.aspx?Type=ZP&GroupID=" & Cell
         Dim sent = S.PostBack(url, S.GetPage(url, Leader.LoginID), Leader.LoginID, target:="cfmSendEmail")
         Assert.Contains("Please specify a message before sending.", sent)
-        Assert.Empty(MailsTo(Leader))
+        Assert.Empty(LeadersMails())
     End Sub
 
     <Fact>

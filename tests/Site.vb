@@ -1,6 +1,5 @@
 ' Test harness: serves a copy of the built site (fastcgi-mono-server4 behind nginx, as start.sh does) on a fresh
 ' stand-in database made from schema.sql, and the helpers the tests use to make data and drive pages and handlers.
-Imports System.Data.Common
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
@@ -57,7 +56,10 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
                 If Http.GetAsync(BaseUrl & "web.config").Result.StatusCode <> HttpStatusCode.BadGateway Then Exit Do
             Catch ex As Exception
             End Try
-            If Now > until Then Dispose() : Throw New Exception("the site did not answer; see " & Temp)
+            If Now > until Then
+                StopAll()
+                Throw New Exception("the site did not answer; its logs are in " & Temp & ": " & File.ReadAllText(Path.Combine(Temp, "fastcgi.log")))
+            End If
             Threading.Thread.Sleep(300)
         Loop
     End Sub
@@ -81,6 +83,12 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        StopAll()
+        If Environment.GetEnvironmentVariable("KEEP_TEST_SITE") Is Nothing Then Directory.Delete(Temp, True)
+    End Sub
+
+    ''' <summary>Ends the two servers this fixture started, by their PIDs (TERM, then KILL after 15 s).</summary>
+    Private Sub StopAll()
         For Each p In Procs
             If Not p.HasExited Then Process.Start("kill", "-TERM " & p.Id).WaitForExit()
         Next
@@ -88,7 +96,6 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
             If Not p.WaitForExit(15000) Then p.Kill()
         Next
         Procs.Clear()
-        If Environment.GetEnvironmentVariable("KEEP_TEST_SITE") Is Nothing Then Directory.Delete(Temp, True)
     End Sub
 
     ' ---- data ----

@@ -1,6 +1,6 @@
-' Stand-in for the host application's IGWebAppSecure library: database access used by this stand-in.
-' Connections come from the "VelsaVel" connection string through DbProviderFactories (its providerName, else
-' "SqlServer"); every value goes in as a command parameter.
+' Stand-in for the host application's IGWebAppSecure and iContact libraries: database access used by both stand-ins
+' (compiled into each; iContact.vbproj links this file). Connections come from the "VelsaVel" connection string
+' through DbProviderFactories (its providerName, else "SqlServer"); every value goes in as a command parameter.
 Imports System.Configuration
 Imports System.Data
 Imports System.Data.Common
@@ -49,6 +49,58 @@ Friend Module modDb
                 Return cmd.ExecuteNonQuery()
             End Using
         End Using
+    End Function
+
+    ''' <summary>The first row of the query as column name -> value (names ignore case, NULL becomes Nothing); Nothing when no row.</summary>
+    Friend Function ReadRow(sql As String, ParamArray Params() As Object) As Dictionary(Of String, Object)
+        Using conn As DbConnection = OpenConnection()
+            Using cmd As DbCommand = MakeCommand(conn, sql, Params)
+                Using rdr As DbDataReader = cmd.ExecuteReader()
+                    If Not rdr.Read() Then Return Nothing
+                    Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+                    For i As Integer = 0 To rdr.FieldCount - 1
+                        Dim v As Object = rdr.GetValue(i)
+                        row(rdr.GetName(i)) = If(v Is DBNull.Value, Nothing, v)
+                    Next
+                    Return row
+                End Using
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>A column of a row read by ReadRow as text ("" for NULL); a column the row lacks leaves Target as it was.</summary>
+    Friend Sub ReadInto(row As Dictionary(Of String, Object), Column As String, ByRef Target As String)
+        If row Is Nothing OrElse Not row.ContainsKey(Column) Then Exit Sub
+        Dim v As Object = row(Column)
+        If v Is Nothing Then
+            Target = ""
+        ElseIf TypeOf v Is DateTime Then
+            Target = CDate(v).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        Else
+            Target = Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
+        End If
+    End Sub
+
+    Private ReadOnly ColumnCache As New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
+
+    ''' <summary>The column names of a table (ignoring case), read once from an empty SELECT.</summary>
+    Friend Function TableColumns(Table As String) As HashSet(Of String)
+        SyncLock ColumnCache
+            Dim cols As HashSet(Of String) = Nothing
+            If ColumnCache.TryGetValue(Table, cols) Then Return cols
+            cols = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Using conn As DbConnection = OpenConnection()
+                Using cmd As DbCommand = MakeCommand(conn, "SELECT * FROM " & Table & " WHERE 1 = 0", Nothing)
+                    Using rdr As DbDataReader = cmd.ExecuteReader()
+                        For i As Integer = 0 To rdr.FieldCount - 1
+                            cols.Add(rdr.GetName(i))
+                        Next
+                    End Using
+                End Using
+            End Using
+            ColumnCache(Table) = cols
+            Return cols
+        End SyncLock
     End Function
 
     Friend Function ToInt(v As Object) As Integer

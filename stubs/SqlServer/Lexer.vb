@@ -4,7 +4,7 @@ Imports System.Text
 
 Friend Enum TK
     Word    ' identifier or keyword
-    QName   ' [bracketed] or "quoted" identifier (Text = the name)
+    QName   ' [bracketed] identifier (Text = the name)
     Str     ' 'text' or N'text' (Text = the value)
     Num
     Var     ' @name or @@name
@@ -84,9 +84,6 @@ Friend Module Lexer
                 i += 1
             ElseIf c = "-"c AndAlso i + 1 < n AndAlso sql(i + 1) = "-"c Then
                 While i < n AndAlso sql(i) <> vbLf : i += 1 : End While
-            ElseIf c = "/"c AndAlso i + 1 < n AndAlso sql(i + 1) = "*"c Then
-                Dim e = sql.IndexOf("*/", i + 2)
-                i = If(e < 0, n, e + 2)
             ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < n AndAlso sql(i + 1) = "'"c) Then
                 If c <> "'"c Then i += 1
                 Dim sb As New StringBuilder
@@ -101,41 +98,19 @@ Friend Module Lexer
                 i += 1
                 r.Add(New Tok(TK.Str, sb.ToString(), st, i))
             ElseIf c = "["c Then
-                Dim sb As New StringBuilder
-                i += 1
-                While i < n
-                    If sql(i) = "]"c Then
-                        If i + 1 < n AndAlso sql(i + 1) = "]"c Then sb.Append("]"c) : i += 2 : Continue While
-                        Exit While
-                    End If
-                    sb.Append(sql(i)) : i += 1
-                End While
-                i += 1
-                r.Add(New Tok(TK.QName, sb.ToString(), st, i))
-            ElseIf c = """"c Then
-                Dim e = sql.IndexOf(""""c, i + 1)
+                Dim e = sql.IndexOf("]"c, i + 1)
                 If e < 0 Then e = n
                 r.Add(New Tok(TK.QName, sql.Substring(i + 1, e - i - 1), st, e + 1))
                 i = e + 1
-            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso i + 1 < n AndAlso Char.IsDigit(sql(i + 1))) Then
-                If c = "0"c AndAlso i + 1 < n AndAlso (sql(i + 1) = "x"c OrElse sql(i + 1) = "X"c) Then
-                    i += 2
-                    While i < n AndAlso Uri.IsHexDigit(sql(i)) : i += 1 : End While
-                    r.Add(New Tok(TK.Num, Convert.ToInt64(If(i - st > 2, sql.Substring(st + 2, i - st - 2), "0"), 16).ToString(), st, i))
-                Else
-                    While i < n AndAlso (Char.IsDigit(sql(i)) OrElse sql(i) = "."c) : i += 1 : End While
-                    If i < n AndAlso (sql(i) = "e"c OrElse sql(i) = "E"c) AndAlso i + 1 < n AndAlso (Char.IsDigit(sql(i + 1)) OrElse ((sql(i + 1) = "-"c OrElse sql(i + 1) = "+"c) AndAlso i + 2 < n AndAlso Char.IsDigit(sql(i + 2)))) Then
-                        i += 2
-                        While i < n AndAlso Char.IsDigit(sql(i)) : i += 1 : End While
-                    End If
-                    r.Add(New Tok(TK.Num, sql.Substring(st, i - st), st, i))
-                End If
+            ElseIf Char.IsDigit(c) Then
+                While i < n AndAlso Char.IsDigit(sql(i)) : i += 1 : End While
+                r.Add(New Tok(TK.Num, sql.Substring(st, i - st), st, i))
             ElseIf c = "@"c Then
                 i += 1
                 If i < n AndAlso sql(i) = "@"c Then i += 1
                 While i < n AndAlso IsNameChar(sql(i)) : i += 1 : End While
                 r.Add(New Tok(TK.Var, sql.Substring(st, i - st), st, i))
-            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
+            ElseIf Char.IsLetter(c) OrElse c = "_"c Then
                 While i < n AndAlso IsNameChar(sql(i)) : i += 1 : End While
                 r.Add(New Tok(TK.Word, sql.Substring(st, i - st), st, i))
             ElseIf c = ","c Then
@@ -146,8 +121,7 @@ Friend Module Lexer
                 r.Add(New Tok(TK.Dot, ".", st, i + 1)) : i += 1
             Else
                 Dim two = If(i + 1 < n, sql.Substring(i, 2), "")
-                Dim op As String = c
-                If Array.IndexOf({"<=", ">=", "<>", "!=", "!<", "!>", "+=", "-=", "*=", "/=", "%=", "&=", "|=", "^=", "||"}, two) >= 0 Then op = two
+                Dim op As String = If(two = "<=" OrElse two = ">=" OrElse two = "<>", two, c)
                 r.Add(New Tok(TK.Op, op, st, i + op.Length))
                 i += op.Length
             End If
@@ -156,8 +130,7 @@ Friend Module Lexer
         Dim o As New List(Of Tok)
         For k = 0 To r.Count - 1
             If (r(k).Kind = TK.Word OrElse r(k).Kind = TK.QName) AndAlso String.Equals(r(k).Text, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso
-               k + 2 < r.Count AndAlso r(k + 1).Kind = TK.Dot AndAlso (r(k + 2).Kind = TK.Word OrElse r(k + 2).Kind = TK.QName) AndAlso
-               Not (k > 0 AndAlso r(k - 1).Kind = TK.Dot) Then
+               k + 2 < r.Count AndAlso r(k + 1).Kind = TK.Dot Then
                 r(k + 2).Qualified = True
                 k += 1
                 Continue For
@@ -168,23 +141,20 @@ Friend Module Lexer
     End Function
 
     Private Function IsNameChar(c As Char) As Boolean
-        Return Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "#"c OrElse c = "$"c
+        Return Char.IsLetterOrDigit(c) OrElse c = "_"c
     End Function
 
-    ''' <summary>Builds the tree of tokens(from..to-1): parentheses and CASE..END become groups.</summary>
-    Public Function Tree(toks As IList(Of Tok), Optional from As Integer = 0, Optional [to] As Integer = -1) As List(Of Node)
-        If [to] < 0 Then [to] = toks.Count
+    ''' <summary>Builds the tree of the tokens: parentheses and CASE..END become groups.</summary>
+    Public Function Tree(toks As IList(Of Tok)) As List(Of Node)
         Dim root As New List(Of Node)
         Dim stack As New Stack(Of Node)
         Dim cur = root
-        For i = from To [to] - 1
-            Dim t = toks(i)
+        For Each t In toks
             If t.Kind = TK.Op AndAlso t.Text = "(" Then
                 Dim g = New Node With {.Kids = New List(Of Node)}
                 cur.Add(g) : stack.Push(g) : cur = g.Kids
             ElseIf t.Kind = TK.Op AndAlso t.Text = ")" Then
-                While stack.Count > 0 AndAlso stack.Peek().IsCase : stack.Pop() : End While
-                If stack.Count > 0 Then stack.Pop()
+                stack.Pop()
                 cur = If(stack.Count > 0, stack.Peek().Kids, root)
             ElseIf t.IsWord("CASE") Then
                 Dim g = New Node With {.Kids = New List(Of Node), .IsCase = True}
@@ -201,10 +171,6 @@ Friend Module Lexer
         Return root
     End Function
 
-    Public Function Frag(tsql As String) As List(Of Node)
-        Return Tree(Lex(tsql))
-    End Function
-
     ''' <summary>Renders translated nodes as SQLite text.</summary>
     Public Function ToSqlite(ns As IEnumerable(Of Node)) As String
         Dim sb As New StringBuilder
@@ -215,7 +181,7 @@ Friend Module Lexer
                 s = If(n.IsCase, ToSqlite(n.Kids), "(" & ToSqlite(n.Kids) & ")")
             Else
                 Select Case n.Tok.Kind
-                    Case TK.QName : s = """" & n.Tok.Text.Replace("""", """""") & """"
+                    Case TK.QName : s = """" & n.Tok.Text & """"
                     Case TK.Str : s = SqlStr(n.Tok.Text)
                     Case Else : s = n.Tok.Text
                 End Select
@@ -238,7 +204,6 @@ Friend Module Lexer
         For Each n In ns
             If n.IsKind(TK.Comma) Then r.Add(New List(Of Node)) Else r(r.Count - 1).Add(n)
         Next
-        If r.Count = 1 AndAlso r(0).Count = 0 Then r.Clear()
         Return r
     End Function
 

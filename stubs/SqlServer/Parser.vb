@@ -1,12 +1,12 @@
 ' Stand-in for SQL Server: splits a T-SQL batch into statements (with or without semicolons) and
-' nests them: BEGIN..END blocks, IF/ELSE, WHILE, BEGIN TRY/CATCH. Engine.vb runs them; stored
-' procedures and functions are kept as their CREATE text and read back with DbObject.Parse.
+' nests them: BEGIN..END blocks, IF/ELSE. Engine.vb runs them; stored procedures and functions are
+' kept as their CREATE text and read back with DbObject.Parse.
 
 Friend Class Stmt
-    Public Kind As String            ' BLOCK, IF, WHILE, TRY, SQL
-    Public Toks As List(Of Tok)      ' SQL: the statement; IF/WHILE: the condition
-    Public Body As New List(Of Stmt) ' BLOCK/TRY body; IF/WHILE: one statement
-    Public ElseBody As List(Of Stmt) ' IF: else; TRY: catch
+    Public Kind As String            ' BLOCK, IF, SQL
+    Public Toks As List(Of Tok)      ' SQL: the statement; IF: the condition
+    Public Body As New List(Of Stmt) ' BLOCK body; IF: one statement
+    Public ElseBody As List(Of Stmt) ' IF: else
     Public Text As String            ' source text of the statement
     Public ReadOnly Property First As String
         Get
@@ -21,8 +21,7 @@ Friend Class Parser
     Private P As Integer
 
     Private Shared ReadOnly Starts As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "IF", "WHILE", "BEGIN", "END", "ELSE", "RETURN", "EXEC", "EXECUTE",
-        "CREATE", "ALTER", "DROP", "TRUNCATE", "PRINT", "WITH", "RAISERROR", "THROW", "COMMIT", "ROLLBACK", "BREAK", "CONTINUE", "MERGE", "USE"}
+        "SELECT", "INSERT", "UPDATE", "DELETE", "DECLARE", "SET", "IF", "BEGIN", "END", "ELSE", "RETURN", "EXEC", "CREATE"}
 
     Public Sub New(toks As List(Of Tok), src As String)
         Ts = toks : Me.Src = src
@@ -46,8 +45,8 @@ Friend Class Parser
         While P < Ts.Count AndAlso Ts(P).Kind = TK.Semi : P += 1 : End While
     End Sub
 
-    Private Function Peek(Optional k As Integer = 0) As Tok
-        Return If(P + k < Ts.Count, Ts(P + k), New Tok(TK.Semi, ";"))
+    Private Function Peek() As Tok
+        Return If(P < Ts.Count, Ts(P), New Tok(TK.Semi, ";"))
     End Function
 
     Private Function ParseStmt() As Stmt
@@ -55,48 +54,32 @@ Friend Class Parser
         Dim t = Peek()
         Select Case t.Up
             Case "BEGIN"
-                If Peek(1).IsWord("TRAN", "TRANSACTION", "DISTRIBUTED") Then Return Generic()
-                If Peek(1).IsWord("TRY") Then
-                    P += 2
-                    Dim s As New Stmt With {.Kind = "TRY", .Body = ParseUntilEnd("TRY")}
-                    SkipSemis()
-                    If Peek().IsWord("BEGIN") AndAlso Peek(1).IsWord("CATCH") Then P += 2 : s.ElseBody = ParseUntilEnd("CATCH")
-                    Return s
-                End If
                 P += 1
-                Return New Stmt With {.Kind = "BLOCK", .Body = ParseUntilEnd(Nothing)}
-            Case "IF", "WHILE"
+                Return New Stmt With {.Kind = "BLOCK", .Body = ParseUntilEnd()}
+            Case "IF"
                 P += 1
-                Dim s As New Stmt With {.Kind = t.Up, .Toks = ReadUntilStart(P, "")}
+                Dim s As New Stmt With {.Kind = "IF", .Toks = ReadUntilStart(P, "")}
                 s.Body.Add(ParseStmt())
-                If t.Up = "IF" Then
-                    Dim save = P
-                    SkipSemis()
-                    If Peek().IsWord("ELSE") Then
-                        P += 1
-                        s.ElseBody = New List(Of Stmt) From {ParseStmt()}
-                    Else
-                        P = save
-                    End If
+                Dim save = P
+                SkipSemis()
+                If Peek().IsWord("ELSE") Then
+                    P += 1
+                    s.ElseBody = New List(Of Stmt) From {ParseStmt()}
+                Else
+                    P = save
                 End If
                 Return s
-            Case "ELSE", "END"
-                Throw New SqlServerException("Incorrect syntax near '" & t.Text & "'.")
             Case Else
                 Return Generic()
         End Select
     End Function
 
-    Private Function ParseUntilEnd(endWord As String) As List(Of Stmt)
+    Private Function ParseUntilEnd() As List(Of Stmt)
         Dim r As New List(Of Stmt)
         While True
             SkipSemis()
             If P >= Ts.Count Then Throw New SqlServerException("Missing END.")
-            If Peek().IsWord("END") Then
-                P += 1
-                If endWord IsNot Nothing AndAlso Peek().IsWord(endWord) Then P += 1
-                Return r
-            End If
+            If Peek().IsWord("END") Then P += 1 : Return r
             r.Add(ParseStmt())
         End While
         Return r
@@ -113,17 +96,12 @@ Friend Class Parser
     ''' <summary>Reads from index 'from' to the end of the statement begun by the word 'first'.</summary>
     Private Function ReadUntilStart(from As Integer, first As String) As List(Of Tok)
         P = from
-        Dim depth = 0, caseDepth = 0
-        Dim ownsSelect = (first = "INSERT"), ownsSet = (first = "UPDATE"), ownsDml = (first = "WITH")
-        If first = "CREATE" OrElse first = "ALTER" Then
-            Dim k = P
-            If Ts.Count > k + 1 AndAlso Ts(k).IsWord("OR") Then k += 2
-            If k < Ts.Count AndAlso Ts(k).IsWord("VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER") Then
-                Dim r0 = Ts.GetRange(P, Ts.Count - P)
-                P = Ts.Count
-                Return r0
-            End If
+        If first = "CREATE" AndAlso P < Ts.Count AndAlso Ts(P).IsWord("VIEW", "PROCEDURE", "FUNCTION") Then
+            P = Ts.Count
+            Return Ts.GetRange(from, P - from)
         End If
+        Dim depth = 0, caseDepth = 0
+        Dim ownsSet = (first = "UPDATE")
         While P < Ts.Count
             Dim t = Ts(P)
             If t.Kind = TK.Op AndAlso t.Text = "(" Then
@@ -136,24 +114,9 @@ Friend Class Parser
                     caseDepth += 1
                 ElseIf t.IsWord("END") AndAlso caseDepth > 0 Then
                     caseDepth -= 1
-                ElseIf t.IsWord("VALUES") Then
-                    ownsSelect = False
                 ElseIf caseDepth = 0 AndAlso t.Kind = TK.Word AndAlso Starts.Contains(t.Text) Then
-                    Dim prev = If(P > 0, Ts(P - 1), Nothing)
-                    Dim up = t.Up
-                    If up = "SELECT" AndAlso (ownsSelect OrElse (prev IsNot Nothing AndAlso prev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT"))) Then
-                        ownsSelect = False
-                    ElseIf up = "SET" AndAlso ownsSet Then
-                        ownsSet = False
-                    ElseIf ownsDml AndAlso (up = "SELECT" OrElse up = "INSERT" OrElse up = "UPDATE" OrElse up = "DELETE") Then
-                        ownsDml = False : ownsSelect = (up = "INSERT") : ownsSet = (up = "UPDATE")
-                    ElseIf up = "WITH" AndAlso P + 1 < Ts.Count AndAlso Ts(P + 1).Kind = TK.Op AndAlso Ts(P + 1).Text = "(" Then
-                        ' table hint
-                    ElseIf up = "IF" AndAlso prev IsNot Nothing AndAlso prev.IsWord("TABLE", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "INDEX") Then
-                        ' DROP TABLE IF EXISTS
-                    Else
-                        Exit While
-                    End If
+                    If Not (t.Up = "SET" AndAlso ownsSet) Then Exit While
+                    ownsSet = False
                 End If
             End If
             P += 1
@@ -175,24 +138,17 @@ Friend Class DbObject
     Public Class DbParam
         Public Name As String
         Public Type As String
-        Public DefaultToks As List(Of Tok)
-        Public IsOutput As Boolean
     End Class
 
-    ''' <summary>Reads CREATE [OR ALTER] PROCEDURE|FUNCTION text.</summary>
+    ''' <summary>Reads CREATE PROCEDURE|FUNCTION text.</summary>
     Public Shared Function Parse(text As String) As DbObject
         Dim t = Lex(text)
-        Dim i = 0
-        If t(i).IsWord("CREATE", "ALTER") Then i += 1
-        If t(i).IsWord("OR") Then i += 2
         Dim o As New DbObject
-        Dim isFn = t(i).IsWord("FUNCTION")
-        i += 1
-        o.Name = t(i).Text
-        i += 1
-        ' parameters: (list) for functions; optional parentheses for procedures
-        Dim paren = i < t.Count AndAlso t(i).Kind = TK.Op AndAlso t(i).Text = "("
-        If paren Then i += 1
+        Dim isFn = t(1).IsWord("FUNCTION")
+        o.Name = t(2).Text
+        Dim i = 3
+        ' parameters: (list) for functions; without parentheses for procedures
+        If isFn Then i += 1
         Dim depth = 0
         Dim cur As New List(Of Tok)
         Dim params As New List(Of List(Of Tok))
@@ -200,10 +156,10 @@ Friend Class DbObject
             Dim k = t(i)
             If k.Kind = TK.Op AndAlso k.Text = "(" Then depth += 1
             If k.Kind = TK.Op AndAlso k.Text = ")" Then
-                If depth = 0 AndAlso paren Then i += 1 : Exit While
+                If depth = 0 AndAlso isFn Then i += 1 : Exit While
                 depth -= 1
             End If
-            If depth = 0 AndAlso Not paren AndAlso k.IsWord("AS", "WITH") Then Exit While
+            If depth = 0 AndAlso Not isFn AndAlso k.IsWord("AS") Then Exit While
             If depth = 0 AndAlso k.Kind = TK.Comma Then
                 params.Add(cur) : cur = New List(Of Tok)
             Else
@@ -213,48 +169,28 @@ Friend Class DbObject
         End While
         If cur.Count > 0 Then params.Add(cur)
         For Each p In params
-            Dim dp As New DbParam With {.Name = p(0).Text}
-            Dim j = 1
-            If j < p.Count AndAlso p(j).IsWord("AS") Then j += 1
-            Dim typ As New List(Of Tok)
-            While j < p.Count AndAlso Not (p(j).Kind = TK.Op AndAlso p(j).Text = "=") AndAlso Not p(j).IsWord("OUTPUT", "OUT", "READONLY")
-                typ.Add(p(j)) : j += 1
-            End While
-            dp.Type = TypeText(typ)
-            If j < p.Count AndAlso p(j).Kind = TK.Op AndAlso p(j).Text = "=" Then
-                j += 1
-                dp.DefaultToks = New List(Of Tok)
-                While j < p.Count AndAlso Not p(j).IsWord("OUTPUT", "OUT", "READONLY") : dp.DefaultToks.Add(p(j)) : j += 1 : End While
-            End If
-            dp.IsOutput = j < p.Count AndAlso p(j).IsWord("OUTPUT", "OUT")
-            o.Params.Add(dp)
+            ' @name TYPE [= default]: a procedure's callers give every argument, so defaults are not read
+            Dim eq = p.FindIndex(Function(x) x.Kind = TK.Op AndAlso x.Text = "=")
+            o.Params.Add(New DbParam With {.Name = p(0).Text, .Type = TypeText(p.GetRange(1, If(eq < 0, p.Count, eq) - 1))})
         Next
         If isFn Then
-            If Not t(i).IsWord("RETURNS") Then Throw New SqlServerException("RETURNS expected in function " & o.Name)
-            i += 1
-            If t(i).Kind = TK.Var Then Throw New SqlServerException("Multi-statement table-valued functions are not supported (" & o.Name & "); use RETURNS TABLE AS RETURN (SELECT ...).")
+            i += 1   ' RETURNS
             If t(i).IsWord("TABLE") Then
                 o.Kind = "TF" : i += 1
             Else
                 o.Kind = "FN"
                 Dim typ As New List(Of Tok)
-                While i < t.Count AndAlso Not t(i).IsWord("AS", "BEGIN", "WITH") : typ.Add(t(i)) : i += 1 : End While
+                While Not t(i).IsWord("AS") : typ.Add(t(i)) : i += 1 : End While
                 o.ReturnType = TypeText(typ)
             End If
         Else
             o.Kind = "P"
         End If
-        If i < t.Count AndAlso t(i).IsWord("WITH") Then
-            i += 1
-            While i < t.Count AndAlso Not t(i).IsWord("AS", "BEGIN", "RETURN") : i += 1 : End While
-        End If
-        If i < t.Count AndAlso t(i).IsWord("AS") Then i += 1
+        i += 1   ' AS
         Dim rest = t.GetRange(i, t.Count - i)
         If o.Kind = "TF" Then
-            If rest.Count > 0 AndAlso rest(0).IsWord("RETURN") Then rest.RemoveAt(0)
-            While rest.Count > 0 AndAlso rest(rest.Count - 1).Kind = TK.Semi : rest.RemoveAt(rest.Count - 1) : End While
-            If rest.Count >= 2 AndAlso rest(0).Text = "(" AndAlso rest(rest.Count - 1).Text = ")" AndAlso rest(0).Kind = TK.Op Then rest = rest.GetRange(1, rest.Count - 2)
-            o.BodyToks = rest
+            ' RETURN ( SELECT ... )
+            o.BodyToks = rest.GetRange(2, rest.Count - 3)
         Else
             o.Body = New Parser(rest, Nothing).ParseAll()
         End If

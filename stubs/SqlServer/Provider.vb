@@ -1,5 +1,5 @@
 ' Stand-in for SQL Server's ADO.NET provider (System.Data.SqlClient): a DbProviderFactory with its
-' connection, command, parameter, data reader and data adapter. The database is a SQLite file
+' connection, command, parameter and data reader. The database is a SQLite file
 ' (Mono.Data.Sqlite); each command's T-SQL batch is run by Engine.vb. Registered in web.config
 ' as the invariant name "SqlServer".
 Imports System.Data
@@ -12,18 +12,6 @@ Public NotInheritable Class SqlServerFactory
 
     Public Overrides Function CreateConnection() As DbConnection
         Return New SqlServerConnection()
-    End Function
-    Public Overrides Function CreateCommand() As DbCommand
-        Return New SqlServerCommand()
-    End Function
-    Public Overrides Function CreateParameter() As DbParameter
-        Return New SqlServerParameter()
-    End Function
-    Public Overrides Function CreateDataAdapter() As DbDataAdapter
-        Return New SqlServerDataAdapter()
-    End Function
-    Public Overrides Function CreateConnectionStringBuilder() As DbConnectionStringBuilder
-        Return New DbConnectionStringBuilder()
     End Function
 End Class
 
@@ -58,17 +46,17 @@ Public Class SqlServerConnection
     End Property
     Public Overrides ReadOnly Property Database As String
         Get
-            Return IO.Path.GetFileNameWithoutExtension(If(FilePath, ResolvePath(_cs)))
+            Return ""
         End Get
     End Property
     Public Overrides ReadOnly Property DataSource As String
         Get
-            Return If(FilePath, ResolvePath(_cs))
+            Return FilePath
         End Get
     End Property
     Public Overrides ReadOnly Property ServerVersion As String
         Get
-            Return "11.00.0000"
+            Return ""
         End Get
     End Property
     Public Overrides ReadOnly Property State As ConnectionState
@@ -76,36 +64,23 @@ Public Class SqlServerConnection
             Return _state
         End Get
     End Property
-    Protected Overrides ReadOnly Property DbProviderFactory As DbProviderFactory
-        Get
-            Return SqlServerFactory.Instance
-        End Get
-    End Property
 
-    Public Shared Function ResolvePath(cs As String) As String
+    Private Shared Function ResolvePath(cs As String) As String
         Dim b As New DbConnectionStringBuilder()
         b.ConnectionString = cs
-        Dim file As String = Nothing
-        For Each k In {"Data Source", "DataSource", "Database", "Initial Catalog"}
-            If b.ContainsKey(k) Then file = Convert.ToString(b(k)) : Exit For
-        Next
-        If String.IsNullOrEmpty(file) Then Throw New ArgumentException("The connection string needs Data Source=<file>.")
+        Dim file = Convert.ToString(b("Data Source"))
         Dim marker = "|DataDirectory|"
-        Dim p = file.IndexOf(marker, StringComparison.OrdinalIgnoreCase)
-        If p >= 0 Then
+        If file.StartsWith(marker, StringComparison.OrdinalIgnoreCase) Then
             Dim dir = TryCast(AppDomain.CurrentDomain.GetData("DataDirectory"), String)
             If String.IsNullOrEmpty(dir) Then dir = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "App_Data")
-            file = IO.Path.Combine(dir, file.Substring(p + marker.Length).TrimStart("\"c, "/"c))
+            file = IO.Path.Combine(dir, file.Substring(marker.Length).TrimStart("\"c, "/"c))
         End If
         Return IO.Path.GetFullPath(file)
     End Function
 
     Public Overrides Sub Open()
-        If _state = ConnectionState.Open Then Throw New InvalidOperationException("The connection is already open.")
         Fns.RegisterAll()
         FilePath = ResolvePath(_cs)
-        Dim dir = IO.Path.GetDirectoryName(FilePath)
-        If Not IO.Directory.Exists(dir) Then IO.Directory.CreateDirectory(dir)
         Sqlite = New SqliteConnection("Data Source=" & FilePath & ";Version=3")
         Sqlite.Open()
         Using cmd = Sqlite.CreateCommand()
@@ -121,12 +96,12 @@ Public Class SqlServerConnection
     End Sub
 
     Public Overrides Sub ChangeDatabase(databaseName As String)
-        Throw New NotSupportedException("ChangeDatabase is not supported by the SQL Server stand-in.")
+        Throw New NotSupportedException()
     End Sub
 
+    ''' <summary>Nothing here uses transactions (Setup runs its scripts in one on the SQLite connection).</summary>
     Protected Overrides Function BeginDbTransaction(isolationLevel As IsolationLevel) As DbTransaction
-        If _state <> ConnectionState.Open Then Throw New InvalidOperationException("The connection is not open.")
-        Return New SqlServerTransaction(Me, Sqlite.BeginTransaction())
+        Throw New NotSupportedException()
     End Function
 
     Protected Overrides Function CreateDbCommand() As DbCommand
@@ -139,46 +114,11 @@ Public Class SqlServerConnection
     End Sub
 End Class
 
-Public Class SqlServerTransaction
-    Inherits DbTransaction
-    Private ReadOnly _conn As SqlServerConnection
-    Private ReadOnly _tx As SqliteTransaction
-    Friend Sub New(conn As SqlServerConnection, tx As SqliteTransaction)
-        _conn = conn : _tx = tx
-    End Sub
-    Protected Overrides ReadOnly Property DbConnection As DbConnection
-        Get
-            Return _conn
-        End Get
-    End Property
-    Public Overrides ReadOnly Property IsolationLevel As IsolationLevel
-        Get
-            Return IsolationLevel.Serializable
-        End Get
-    End Property
-    Public Overrides Sub Commit()
-        _tx.Commit()
-    End Sub
-    Public Overrides Sub Rollback()
-        _tx.Rollback()
-    End Sub
-    Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then _tx.Dispose()
-        MyBase.Dispose(disposing)
-    End Sub
-End Class
-
-''' <summary>CommandText is a T-SQL batch (or, with CommandType.StoredProcedure, a procedure name); parameters are its @variables.</summary>
+''' <summary>CommandText is a T-SQL batch; parameters are its @variables.</summary>
 Public Class SqlServerCommand
     Inherits DbCommand
     Private ReadOnly _params As New SqlServerParameterCollection()
     Private _text As String = ""
-
-    Public Sub New()
-    End Sub
-    Public Sub New(commandText As String, Optional connection As SqlServerConnection = Nothing)
-        _text = commandText : DbConnection = connection
-    End Sub
 
     Public Overrides Property CommandText As String
         Get
@@ -199,11 +139,6 @@ Public Class SqlServerCommand
             Return _params
         End Get
     End Property
-    Public Shadows ReadOnly Property Parameters As SqlServerParameterCollection
-        Get
-            Return _params
-        End Get
-    End Property
 
     Public Overrides Sub Cancel()
     End Sub
@@ -214,26 +149,15 @@ Public Class SqlServerCommand
     End Function
 
     Private Function Run() As Session
-        Dim conn = TryCast(DbConnection, SqlServerConnection)
-        If conn Is Nothing OrElse conn.State <> ConnectionState.Open Then Throw New InvalidOperationException("The command needs an open SqlServerConnection.")
-        Dim sql = _text
-        If CommandType = CommandType.StoredProcedure Then
-            sql = "EXEC " & _text & " " & String.Join(", ", _params.Items.Where(Function(p) p.Direction <> ParameterDirection.ReturnValue).Select(
-                Function(p) "@" & p.Key & " = @" & p.Key & If(p.Direction = ParameterDirection.Input, "", " OUTPUT")))
-        End If
+        Dim conn = DirectCast(DbConnection, SqlServerConnection)
         Dim s As New Session(conn.Sqlite, conn.FilePath)
-        s.Run(sql, _params.Items.Select(Function(p) New KeyValuePair(Of String, Object)(p.Key, p.Value)))
-        For Each p In _params.Items
-            If p.Direction <> ParameterDirection.Input AndAlso s.TopScope.Vars.ContainsKey(p.Key.ToLowerInvariant()) Then
-                p.Value = If(s.TopScope.Vars(p.Key.ToLowerInvariant()), DBNull.Value)
-            End If
-        Next
+        s.Run(_text, _params.Items.Select(Function(p) New KeyValuePair(Of String, Object)(p.ParameterName.TrimStart("@"c), p.Value)))
         Return s
     End Function
 
     Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
         Dim s = Run()
-        Return New SqlServerDataReader(s.Results, s.RecordsAffected, If((behavior And CommandBehavior.CloseConnection) <> 0, DbConnection, Nothing))
+        Return New SqlServerDataReader(s.Results, s.RecordsAffected)
     End Function
 
     Public Overrides Function ExecuteNonQuery() As Integer
@@ -250,23 +174,10 @@ End Class
 
 Public Class SqlServerParameter
     Inherits DbParameter
-    Private _name As String = ""
-    Public Sub New()
-    End Sub
-    Public Sub New(name As String, value As Object)
-        ParameterName = name : Me.Value = value
-    End Sub
     Public Overrides Property DbType As DbType = DbType.String
     Public Overrides Property Direction As ParameterDirection = ParameterDirection.Input
     Public Overrides Property IsNullable As Boolean = True
-    Public Overrides Property ParameterName As String
-        Get
-            Return _name
-        End Get
-        Set(value As String)
-            _name = If(value, "")
-        End Set
-    End Property
+    Public Overrides Property ParameterName As String = ""
     Public Overrides Property Size As Integer
     Public Overrides Property SourceColumn As String = ""
     Public Overrides Property SourceColumnNullMapping As Boolean
@@ -275,43 +186,18 @@ Public Class SqlServerParameter
     Public Overrides Sub ResetDbType()
         DbType = DbType.String
     End Sub
-    ''' <summary>The variable name: ParameterName without its @.</summary>
-    Friend ReadOnly Property Key As String
-        Get
-            Return If(_name.StartsWith("@"), _name.Substring(1), _name)
-        End Get
-    End Property
 End Class
 
+''' <summary>The command's parameters; callers only add them (Add), the command reads them.</summary>
 Public Class SqlServerParameterCollection
     Inherits DbParameterCollection
     Friend ReadOnly Items As New List(Of SqlServerParameter)
     Private ReadOnly _sync As New Object
 
-    Public Function AddWithValue(name As String, value As Object) As SqlServerParameter
-        Dim p As New SqlServerParameter(name, value)
-        Items.Add(p)
-        Return p
-    End Function
     Public Overrides Function Add(value As Object) As Integer
         Items.Add(DirectCast(value, SqlServerParameter))
         Return Items.Count - 1
     End Function
-    Public Overrides Sub AddRange(values As Array)
-        For Each v In values : Add(v) : Next
-    End Sub
-    Public Overrides Sub Clear()
-        Items.Clear()
-    End Sub
-    Public Overrides Function Contains(value As Object) As Boolean
-        Return Items.Contains(TryCast(value, SqlServerParameter))
-    End Function
-    Public Overrides Function Contains(value As String) As Boolean
-        Return IndexOf(value) >= 0
-    End Function
-    Public Overrides Sub CopyTo(array As Array, index As Integer)
-        CType(Items, ICollection).CopyTo(array, index)
-    End Sub
     Public Overrides ReadOnly Property Count As Integer
         Get
             Return Items.Count
@@ -320,67 +206,55 @@ Public Class SqlServerParameterCollection
     Public Overrides Function GetEnumerator() As IEnumerator
         Return Items.GetEnumerator()
     End Function
-    Protected Overrides Function GetParameter(index As Integer) As DbParameter
-        Return Items(index)
-    End Function
-    Protected Overrides Function GetParameter(parameterName As String) As DbParameter
-        Dim i = IndexOf(parameterName)
-        If i < 0 Then Throw New IndexOutOfRangeException("No parameter " & parameterName)
-        Return Items(i)
-    End Function
-    Public Overrides Function IndexOf(value As Object) As Integer
-        Return Items.IndexOf(TryCast(value, SqlServerParameter))
-    End Function
-    Public Overrides Function IndexOf(parameterName As String) As Integer
-        Dim key = If(parameterName, "").TrimStart("@"c)
-        Return Items.FindIndex(Function(p) String.Equals(p.Key, key, StringComparison.OrdinalIgnoreCase))
-    End Function
-    Public Overrides Sub Insert(index As Integer, value As Object)
-        Items.Insert(index, DirectCast(value, SqlServerParameter))
-    End Sub
-    Public Overrides ReadOnly Property IsFixedSize As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    Public Overrides ReadOnly Property IsReadOnly As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    Public Overrides ReadOnly Property IsSynchronized As Boolean
-        Get
-            Return False
-        End Get
-    End Property
-    Public Overrides Sub Remove(value As Object)
-        Items.Remove(TryCast(value, SqlServerParameter))
-    End Sub
-    Public Overrides Sub RemoveAt(index As Integer)
-        Items.RemoveAt(index)
-    End Sub
-    Public Overrides Sub RemoveAt(parameterName As String)
-        Items.RemoveAt(IndexOf(parameterName))
-    End Sub
-    Protected Overrides Sub SetParameter(index As Integer, value As DbParameter)
-        Items(index) = DirectCast(value, SqlServerParameter)
-    End Sub
-    Protected Overrides Sub SetParameter(parameterName As String, value As DbParameter)
-        Items(IndexOf(parameterName)) = DirectCast(value, SqlServerParameter)
-    End Sub
     Public Overrides ReadOnly Property SyncRoot As Object
         Get
             Return _sync
         End Get
     End Property
-End Class
-
-Public Class SqlServerDataAdapter
-    Inherits DbDataAdapter
-    Public Sub New()
+    Public Overrides Sub AddRange(values As Array)
+        Throw New NotSupportedException()
     End Sub
-    Public Sub New(selectCommand As DbCommand)
-        Me.SelectCommand = selectCommand
+    Public Overrides Sub Clear()
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Function Contains(value As Object) As Boolean
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Function Contains(value As String) As Boolean
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Sub CopyTo(array As Array, index As Integer)
+        Throw New NotSupportedException()
+    End Sub
+    Protected Overrides Function GetParameter(index As Integer) As DbParameter
+        Throw New NotSupportedException()
+    End Function
+    Protected Overrides Function GetParameter(parameterName As String) As DbParameter
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Function IndexOf(value As Object) As Integer
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Function IndexOf(parameterName As String) As Integer
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Sub Insert(index As Integer, value As Object)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Sub Remove(value As Object)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Sub RemoveAt(index As Integer)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Sub RemoveAt(parameterName As String)
+        Throw New NotSupportedException()
+    End Sub
+    Protected Overrides Sub SetParameter(index As Integer, value As DbParameter)
+        Throw New NotSupportedException()
+    End Sub
+    Protected Overrides Sub SetParameter(parameterName As String, value As DbParameter)
+        Throw New NotSupportedException()
     End Sub
 End Class
 
@@ -389,13 +263,12 @@ Public Class SqlServerDataReader
     Inherits DbDataReader
     Private ReadOnly _sets As List(Of ResultSet)
     Private ReadOnly _affected As Integer
-    Private ReadOnly _closeConn As DbConnection
     Private _set As Integer
     Private _row As Integer = -1
     Private _closed As Boolean
 
-    Friend Sub New(sets As List(Of ResultSet), affected As Integer, closeConn As DbConnection)
-        _sets = sets : _affected = affected : _closeConn = closeConn
+    Friend Sub New(sets As List(Of ResultSet), affected As Integer)
+        _sets = sets : _affected = affected
     End Sub
 
     Private ReadOnly Property Cur As ResultSet
@@ -405,7 +278,6 @@ Public Class SqlServerDataReader
     End Property
     Private ReadOnly Property Row As Object()
         Get
-            If Cur Is Nothing OrElse _row < 0 OrElse _row >= Cur.Rows.Count Then Throw New InvalidOperationException("Invalid attempt to read when no data is present.")
             Return Cur.Rows(_row)
         End Get
     End Property
@@ -457,30 +329,16 @@ Public Class SqlServerDataReader
     End Function
     Public Overrides Sub Close()
         _closed = True
-        If _closeConn IsNot Nothing Then _closeConn.Close()
     End Sub
 
     Public Overrides Function GetName(ordinal As Integer) As String
         Return Cur.Names(ordinal)
     End Function
     Public Overrides Function GetOrdinal(name As String) As Integer
-        Dim i = Cur.Names.FindIndex(Function(n) String.Equals(n, name, StringComparison.OrdinalIgnoreCase))
-        If i < 0 Then Throw New IndexOutOfRangeException(name)
-        Return i
+        Return Cur.Names.FindIndex(Function(n) String.Equals(n, name, StringComparison.OrdinalIgnoreCase))
     End Function
     Public Overrides Function GetFieldType(ordinal As Integer) As Type
         Return Cur.Types(ordinal)
-    End Function
-    Public Overrides Function GetDataTypeName(ordinal As Integer) As String
-        Dim t = Cur.Types(ordinal)
-        If t Is GetType(Integer) Then Return "int"
-        If t Is GetType(Long) Then Return "bigint"
-        If t Is GetType(Boolean) Then Return "bit"
-        If t Is GetType(DateTime) Then Return "datetime"
-        If t Is GetType(Decimal) Then Return "decimal"
-        If t Is GetType(Double) Then Return "float"
-        If t Is GetType(Byte()) Then Return "varbinary"
-        Return "nvarchar"
     End Function
     Public Overrides Function GetValue(ordinal As Integer) As Object
         Return Row(ordinal)
@@ -493,85 +351,66 @@ Public Class SqlServerDataReader
     Public Overrides Function IsDBNull(ordinal As Integer) As Boolean
         Return Row(ordinal) Is DBNull.Value
     End Function
+
+    ' Typed getters: nothing here calls them (callers read GetValue/GetValues).
+    Public Overrides Function GetDataTypeName(ordinal As Integer) As String
+        Throw New NotSupportedException()
+    End Function
     Public Overrides Function GetBoolean(ordinal As Integer) As Boolean
-        Return Convert.ToBoolean(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetByte(ordinal As Integer) As Byte
-        Return Convert.ToByte(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetBytes(ordinal As Integer, dataOffset As Long, buffer() As Byte, bufferOffset As Integer, length As Integer) As Long
-        Dim b = DirectCast(Row(ordinal), Byte())
-        If buffer Is Nothing Then Return b.Length
-        Dim n = CInt(Math.Max(0, Math.Min(length, b.Length - dataOffset)))
-        Array.Copy(b, dataOffset, buffer, bufferOffset, n)
-        Return n
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetChar(ordinal As Integer) As Char
-        Return Convert.ToString(Row(ordinal))(0)
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetChars(ordinal As Integer, dataOffset As Long, buffer() As Char, bufferOffset As Integer, length As Integer) As Long
-        Dim s = Convert.ToString(Row(ordinal))
-        If buffer Is Nothing Then Return s.Length
-        Dim n = CInt(Math.Max(0, Math.Min(length, s.Length - dataOffset)))
-        s.CopyTo(CInt(dataOffset), buffer, bufferOffset, n)
-        Return n
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetDateTime(ordinal As Integer) As DateTime
-        Return Convert.ToDateTime(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetDecimal(ordinal As Integer) As Decimal
-        Return Convert.ToDecimal(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetDouble(ordinal As Integer) As Double
-        Return Convert.ToDouble(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetFloat(ordinal As Integer) As Single
-        Return Convert.ToSingle(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetGuid(ordinal As Integer) As Guid
-        Return New Guid(Convert.ToString(Row(ordinal)))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetInt16(ordinal As Integer) As Short
-        Return Convert.ToInt16(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetInt32(ordinal As Integer) As Integer
-        Return Convert.ToInt32(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetInt64(ordinal As Integer) As Long
-        Return Convert.ToInt64(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetString(ordinal As Integer) As String
-        Return Convert.ToString(Row(ordinal))
+        Throw New NotSupportedException()
     End Function
     Public Overrides Function GetEnumerator() As IEnumerator
-        Return New DbEnumerator(Me, False)
+        Throw New NotSupportedException()
     End Function
 
+    ''' <summary>The columns' names and types, for DataTable.Load.</summary>
     Public Overrides Function GetSchemaTable() As DataTable
-        If Cur Is Nothing Then Return Nothing
         Dim t As New DataTable("SchemaTable")
         t.Columns.Add("ColumnName", GetType(String))
         t.Columns.Add("ColumnOrdinal", GetType(Integer))
-        t.Columns.Add("ColumnSize", GetType(Integer))
-        t.Columns.Add("NumericPrecision", GetType(Short))
-        t.Columns.Add("NumericScale", GetType(Short))
         t.Columns.Add("DataType", GetType(Type))
-        t.Columns.Add("ProviderType", GetType(Integer))
-        t.Columns.Add("IsLong", GetType(Boolean))
-        t.Columns.Add("AllowDBNull", GetType(Boolean))
-        t.Columns.Add("IsReadOnly", GetType(Boolean))
-        t.Columns.Add("IsRowVersion", GetType(Boolean))
-        t.Columns.Add("IsUnique", GetType(Boolean))
-        t.Columns.Add("IsKey", GetType(Boolean))
-        t.Columns.Add("IsAutoIncrement", GetType(Boolean))
-        t.Columns.Add("BaseSchemaName", GetType(String))
-        t.Columns.Add("BaseCatalogName", GetType(String))
-        t.Columns.Add("BaseTableName", GetType(String))
-        t.Columns.Add("BaseColumnName", GetType(String))
-        t.Columns.Add("DataTypeName", GetType(String))
+        t.Columns.Add("ColumnSize", GetType(Integer))
         For i = 0 To FieldCount - 1
-            t.Rows.Add(GetName(i), i, -1, CShort(255), CShort(255), GetFieldType(i), 0, False, True, False, False, False, False, False,
-                       DBNull.Value, DBNull.Value, DBNull.Value, GetName(i), GetDataTypeName(i))
+            t.Rows.Add(GetName(i), i, GetFieldType(i), -1)
         Next
         Return t
     End Function

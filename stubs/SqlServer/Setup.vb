@@ -14,23 +14,18 @@ Public Class Setup
             RunScripts(args(0), args.Skip(1).ToArray())
             Return 0
         Catch ex As Exception
-            Console.Error.WriteLine(If(Environment.GetEnvironmentVariable("SQLSERVER_DEBUG") Is Nothing, ex.Message, ex.ToString()))
+            Console.Error.WriteLine(ex.Message)
             Return 1
         End Try
     End Function
 
-    ''' <summary>
-    ''' Runs the scripts in order in one transaction (all or nothing). Each entry is a path of a
-    ''' .sql file or, if no such file exists, T-SQL text.
-    ''' </summary>
+    ''' <summary>Runs the .sql files in order in one transaction (all or nothing).</summary>
     Public Shared Sub RunScripts(dbFile As String, ParamArray scripts() As String)
         Using conn As New SqlServerConnection("Data Source=" & IO.Path.GetFullPath(dbFile))
             conn.Open()
-            Using tx = conn.BeginTransaction()
+            Using tx = conn.Sqlite.BeginTransaction()
                 For Each script In scripts
-                    Dim isFile = script.IndexOfAny({ControlChars.Lf, ControlChars.Cr}) < 0 AndAlso IO.File.Exists(script)
-                    Dim text = If(isFile, IO.File.ReadAllText(script), script)
-                    Dim batches = Regex.Split(text, "^[ \t]*GO[ \t]*;?[ \t]*\r?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+                    Dim batches = Regex.Split(IO.File.ReadAllText(script), "^[ \t]*GO[ \t]*\r?$", RegexOptions.Multiline)
                     For b = 0 To batches.Length - 1
                         If batches(b).Trim() = "" Then Continue For
                         Try
@@ -39,8 +34,7 @@ Public Class Setup
                                 cmd.ExecuteNonQuery()
                             End Using
                         Catch ex As Exception
-                            Dim where = If(isFile, IO.Path.GetFileName(script), "script") & ", batch " & (b + 1)
-                            Throw New SqlServerException(where & ": " & ex.Message & vbLf & batches(b).Trim(), ex)
+                            Throw New SqlServerException(IO.Path.GetFileName(script) & ", batch " & (b + 1) & ": " & ex.Message & vbLf & batches(b).Trim(), ex)
                         End Try
                     Next
                 Next

@@ -1,5 +1,5 @@
 ' Stand-in for SQL Server: rewrites one T-SQL statement or expression (as a token tree) into SQLite,
-' by general rules: TOP n -> LIMIT n, [names], dbo. prefixes, N'..', AS 'als', als = expr,
+' by general rules: TOP n -> LIMIT n, [names], dbo. prefixes, N'..', AS 'als',
 ' + -> tsql_add (strings join, numbers add, NULL stays NULL), T-SQL functions -> SQLite or the
 ' tsql_* functions of Functions.vb, @variables -> tsql_var('name'), PIVOT -> GROUP BY with CASE
 ' aggregates, table-valued functions -> inlined sub-queries, scalar user functions -> tsql_call,
@@ -14,11 +14,9 @@ Friend Class Translator
 
     ''' <summary>Words that are never column names or function names (they end an operand).</summary>
     Public Shared ReadOnly Keywords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
-        "SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "AS", "ON", "JOIN", "INNER", "LEFT", "RIGHT", "FULL", "OUTER", "CROSS",
-        "APPLY", "WHEN", "THEN", "ELSE", "END", "CASE", "IS", "LIKE", "IN", "BETWEEN", "ESCAPE", "ORDER", "GROUP", "BY", "HAVING",
-        "DISTINCT", "TOP", "ALL", "UNION", "EXCEPT", "INTERSECT", "INTO", "VALUES", "SET", "UPDATE", "INSERT", "DELETE", "EXISTS",
-        "ASC", "DESC", "LIMIT", "OFFSET", "COLLATE", "OVER", "PARTITION", "WITH", "PIVOT", "UNPIVOT", "FOR", "PERCENT", "TIES",
-        "RETURN", "IF", "BEGIN", "DEFAULT", "PRIMARY", "KEY", "OUTPUT", "WHILE", "DECLARE", "EXEC", "EXECUTE", "CREATE", "DROP"}
+        "SELECT", "FROM", "WHERE", "AND", "OR", "NOT", "AS", "ON", "JOIN", "INNER", "LEFT", "OUTER", "WHEN", "THEN", "ELSE",
+        "END", "CASE", "IS", "NULL", "LIKE", "IN", "BETWEEN", "ORDER", "GROUP", "BY", "DISTINCT", "TOP", "INTO", "VALUES",
+        "SET", "EXISTS", "DESC", "LIMIT", "PIVOT", "FOR"}
 
     Public Shared Function IsName(n As Node) As Boolean
         Return n IsNot Nothing AndAlso Not n.IsGroup AndAlso (n.Tok.Kind = TK.QName OrElse (n.Tok.Kind = TK.Word AndAlso Not Keywords.Contains(n.Tok.Text)))
@@ -31,7 +29,6 @@ Friend Class Translator
     ''' <summary>Translates one level of a tree (and, recursively, its groups).</summary>
     Public Function Xf(ns As List(Of Node)) As List(Of Node)
         ns = New List(Of Node)(ns)
-        RemoveHints(ns)
         InlineTableFunctions(ns)
         Pivot(ns)
         SelectLists(ns)
@@ -45,28 +42,15 @@ Friend Class Translator
 
     ' ---- level rewrites ----------------------------------------------------------------------
 
-    Private Sub RemoveHints(ns As List(Of Node))
-        For i = ns.Count - 1 To 0 Step -1
-            If ns(i).IsParen AndAlso ns(i).Kids.Count >= 1 AndAlso ns(i).Kids.All(Function(k) k.IsWord("NOLOCK", "READUNCOMMITTED", "ROWLOCK", "UPDLOCK", "HOLDLOCK", "NOEXPAND") OrElse k.IsKind(TK.Comma)) Then
-                ns.RemoveAt(i)
-                If i > 0 AndAlso ns(i - 1).IsWord("WITH") Then ns.RemoveAt(i - 1) : i -= 1
-            End If
-        Next
-    End Sub
-
-    ''' <summary>FROM fn(args) -> FROM (body with the parameters replaced by the arguments) fn</summary>
+    ''' <summary>FROM dbo.fn(args) -> FROM (body with the parameters replaced by the arguments) fn</summary>
     Private Sub InlineTableFunctions(ns As List(Of Node))
         For i = 0 To ns.Count - 2
-            If Not IsName(ns(i)) OrElse Not ns(i + 1).IsParen OrElse (i > 0 AndAlso ns(i - 1).IsKind(TK.Dot)) Then Continue For
+            If Not IsName(ns(i)) OrElse Not ns(i).Tok.Qualified OrElse Not ns(i + 1).IsParen Then Continue For
             Dim f = S.GetObject(ns(i).Tok.Text)
             If f Is Nothing OrElse f.Kind <> "TF" Then Continue For
-            Dim args = SplitCommas(ns(i + 1).Kids)
-            Dim body = Tree(f.BodyToks)
-            body = Substitute(body, f, args)
-            ns(i + 1) = Node.Paren(body)
-            Dim als = Node.Leaf(TK.QName, f.Name)
+            ns(i + 1) = Node.Paren(Substitute(Tree(f.BodyToks), f, SplitCommas(ns(i + 1).Kids)))
             ns(i) = Nothing
-            If i + 2 >= ns.Count OrElse Not (IsName(ns(i + 2)) OrElse ns(i + 2).IsWord("AS")) Then ns.Insert(i + 2, als)
+            If i + 2 >= ns.Count OrElse Not (IsName(ns(i + 2)) OrElse ns(i + 2).IsWord("AS")) Then ns.Insert(i + 2, Node.Leaf(TK.QName, f.Name))
         Next
         ns.RemoveAll(Function(n) n Is Nothing)
     End Sub
@@ -78,13 +62,7 @@ Friend Class Translator
                 r.Add(New Node With {.Kids = Substitute(n.Kids, f, args), .IsCase = n.IsCase})
             ElseIf n.IsKind(TK.Var) Then
                 Dim k = f.Params.FindIndex(Function(p) String.Equals(p.Name, n.Tok.Text, StringComparison.OrdinalIgnoreCase))
-                If k < 0 Then
-                    r.Add(n)
-                ElseIf k < args.Count AndAlso Not (args(k).Count = 1 AndAlso args(k)(0).IsWord("DEFAULT")) Then
-                    r.Add(Node.Paren(args(k).Select(Function(a) a.Clone())))
-                Else
-                    r.Add(Node.Paren(If(f.Params(k).DefaultToks IsNot Nothing, Tree(f.Params(k).DefaultToks), Frag("NULL"))))
-                End If
+                r.Add(If(k < 0, n, Node.Paren(args(k).Select(Function(a) a.Clone()))))
             Else
                 r.Add(n.Clone())
             End If
@@ -96,27 +74,22 @@ Friend Class Translator
     Private Sub Pivot(ns As List(Of Node))
         For p = 1 To ns.Count - 2
             If Not (ns(p).IsWord("PIVOT") AndAlso ns(p + 1).IsParen) Then Continue For
-            Dim srcEnd = p - 1, srcAlias As Node = Nothing
-            If IsName(ns(srcEnd)) AndAlso srcEnd > 0 AndAlso (ns(srcEnd - 1).IsGroup OrElse ns(srcEnd - 1).IsWord("AS") OrElse IsName(ns(srcEnd - 1))) Then
-                srcAlias = ns(srcEnd) : srcEnd -= 1
-                If ns(srcEnd).IsWord("AS") Then srcEnd -= 1
+            Dim srcAt = p - 1, srcAlias As Node = Nothing
+            If IsName(ns(srcAt)) AndAlso srcAt > 0 AndAlso (ns(srcAt - 1).IsGroup OrElse ns(srcAt - 1).IsWord("AS") OrElse IsName(ns(srcAt - 1))) Then
+                srcAlias = ns(srcAt) : srcAt -= 1
+                If ns(srcAt).IsWord("AS") Then srcAt -= 1
             End If
-            Dim srcStart = srcEnd
-            While srcStart >= 2 AndAlso ns(srcStart - 1).IsKind(TK.Dot) : srcStart -= 2 : End While
-            Dim src = ns.GetRange(srcStart, srcEnd - srcStart + 1)
+            Dim src = ns(srcAt)
             ' spec: agg ( v ) FOR col IN ( values )
             Dim spec = ns(p + 1).Kids
             Dim forAt = spec.FindIndex(Function(k) k.IsWord("FOR"))
             Dim inAt = spec.FindIndex(Function(k) k.IsWord("IN"))
-            Dim agg = spec.GetRange(0, forAt)
-            Dim aggName = agg(0).Tok.Text
-            Dim valueCol = agg(1).Kids
+            Dim aggName = spec(0).Tok.Text
+            Dim valueCol = spec(1).Kids
             Dim forCol = spec.GetRange(forAt + 1, inAt - forAt - 1)
             Dim values = SplitCommas(spec(inAt + 1).Kids)
             ' columns of the source
-            Dim probe As New List(Of Node) From {Node.Leaf(TK.Word, "SELECT"), Node.Leaf(TK.Op, "*"), Node.Leaf(TK.Word, "FROM")}
-            probe.AddRange(src.Select(Function(x) x.Clone()))
-            probe.Add(Node.Leaf(TK.Word, "__pv"))
+            Dim probe As New List(Of Node) From {Node.Leaf(TK.Word, "SELECT"), Node.Leaf(TK.Op, "*"), Node.Leaf(TK.Word, "FROM"), src.Clone(), Node.Leaf(TK.Word, "__pv")}
             Dim cols = S.QueryColumns(Sql(probe))
             Dim vName = LastName(valueCol), fName = LastName(forCol)
             Dim others = cols.Where(Function(c) Not String.Equals(c, vName, StringComparison.OrdinalIgnoreCase) AndAlso Not String.Equals(c, fName, StringComparison.OrdinalIgnoreCase)).ToList()
@@ -129,7 +102,7 @@ Friend Class Translator
                 Dim cw As New List(Of Node) From {Node.Leaf(TK.Word, "CASE"), Node.Leaf(TK.Word, "WHEN")}
                 cw.AddRange(forCol.Select(Function(x) x.Clone()))
                 cw.Add(Node.Leaf(TK.Op, "="))
-                cw.Add(If(v(0).IsKind(TK.Num), v(0), Node.Leaf(TK.Str, label)))
+                cw.Add(Node.Leaf(TK.Str, label))
                 cw.Add(Node.Leaf(TK.Word, "THEN"))
                 cw.AddRange(valueCol.Select(Function(x) x.Clone()))
                 cw.Add(Node.Leaf(TK.Word, "END"))
@@ -139,15 +112,14 @@ Friend Class Translator
             Next
             q.AddRange(JoinCommas(items))
             q.Add(Node.Leaf(TK.Word, "FROM"))
-            q.AddRange(src)
+            q.Add(src)
             q.Add(Node.Leaf(TK.Word, "AS")) : q.Add(If(srcAlias, Node.Leaf(TK.Word, "__pv")))
             If others.Count > 0 Then
                 q.Add(Node.Leaf(TK.Word, "GROUP")) : q.Add(Node.Leaf(TK.Word, "BY"))
                 q.AddRange(JoinCommas(others.Select(Function(c) One(Node.Leaf(TK.QName, c)))))
             End If
-            ns.RemoveRange(srcStart, p + 2 - srcStart)
-            ns.Insert(srcStart, Node.Paren(q))
-            If srcStart + 1 >= ns.Count OrElse Not (IsName(ns(srcStart + 1)) OrElse ns(srcStart + 1).IsWord("AS")) Then ns.Insert(srcStart + 1, Node.Leaf(TK.Word, "__pvt"))
+            ns.RemoveRange(srcAt, p + 2 - srcAt)
+            ns.Insert(srcAt, Node.Paren(q))
             Return
         Next
     End Sub
@@ -156,65 +128,18 @@ Friend Class Translator
         Return ns(ns.Count - 1).Tok.Text
     End Function
 
-    ''' <summary>Range of the select list after SELECT at index sel: [start, end).</summary>
-    Public Shared Function SelectList(ns As List(Of Node), sel As Integer, ByRef start As Integer) As Integer
-        start = sel + 1
-        If start < ns.Count AndAlso ns(start).IsWord("DISTINCT", "ALL") Then start += 1
-        If start < ns.Count AndAlso ns(start).IsWord("TOP") Then
-            start += 2
-            If start < ns.Count AndAlso ns(start).IsWord("PERCENT") Then start += 1
-            If start + 1 < ns.Count AndAlso ns(start).IsWord("WITH") AndAlso ns(start + 1).IsWord("TIES") Then start += 2
-        End If
-        Dim e = start
-        While e < ns.Count AndAlso Not ns(e).IsWord("FROM", "INTO", "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "EXCEPT", "INTERSECT") AndAlso Not ns(e).IsKind(TK.Semi)
-            e += 1
-        End While
-        Return e
-    End Function
-
-    ''' <summary>TOP n -> LIMIT n; als = expr -> expr AS als; AS 'als' -> AS "als".</summary>
+    ''' <summary>SELECT TOP n .. -> SELECT .. LIMIT n; AS 'als' -> AS "als".</summary>
     Private Sub SelectLists(ns As List(Of Node))
         For i = 0 To ns.Count - 2
             If ns(i).IsWord("AS") AndAlso ns(i + 1).IsKind(TK.Str) Then ns(i + 1) = Node.Leaf(TK.QName, ns(i + 1).Tok.Text)
         Next
-        For i = ns.Count - 1 To 0 Step -1
-            If Not ns(i).IsWord("SELECT") Then Continue For
-            Dim st As Integer
-            Dim e = SelectList(ns, i, st)
-            ' als = expr
-            Dim items = SplitCommas(ns.GetRange(st, e - st))
-            Dim changed = False
-            For Each it In items
-                If it.Count > 2 AndAlso (IsName(it(0)) OrElse it(0).IsKind(TK.Str)) AndAlso it(1).IsOp("=") Then
-                    Dim name = Node.Leaf(TK.QName, it(0).Tok.Text)
-                    it.RemoveRange(0, 2)
-                    it.Add(Node.Leaf(TK.Word, "AS")) : it.Add(name)
-                    changed = True
-                End If
-            Next
-            If changed Then
-                ns.RemoveRange(st, e - st)
-                Dim joined = JoinCommas(items)
-                ns.InsertRange(st, joined)
-                e = st + joined.Count
-            End If
-            ' TOP
-            Dim t = i + 1
-            If t < ns.Count AndAlso ns(t).IsWord("DISTINCT", "ALL") Then t += 1
-            If t + 1 < ns.Count AndAlso ns(t).IsWord("TOP") Then
-                Dim lim = ns(t + 1)
-                Dim cut = 2
-                If t + cut < ns.Count AndAlso ns(t + cut).IsWord("PERCENT") Then cut += 1
-                If t + cut + 1 < ns.Count AndAlso ns(t + cut).IsWord("WITH") AndAlso ns(t + cut + 1).IsWord("TIES") Then cut += 2
-                ns.RemoveRange(t, cut)
-                Dim m = t
-                While m < ns.Count AndAlso Not ns(m).IsWord("UNION", "EXCEPT", "INTERSECT") AndAlso Not ns(m).IsKind(TK.Semi)
-                    m += 1
-                End While
-                ns.Insert(m, lim)
-                ns.Insert(m, Node.Leaf(TK.Word, "LIMIT"))
-            End If
-        Next
+        Dim t = ns.FindIndex(Function(n) n.IsWord("SELECT")) + 1
+        If t > 0 AndAlso t + 1 < ns.Count AndAlso ns(t).IsWord("TOP") Then
+            Dim lim = ns(t + 1)
+            ns.RemoveRange(t, 2)
+            ns.Add(Node.Leaf(TK.Word, "LIMIT"))
+            ns.Add(lim)
+        End If
     End Sub
 
     ''' <summary>
@@ -230,22 +155,20 @@ Friend Class Translator
         Dim colsCache As New Dictionary(Of Integer, HashSet(Of String))
         Dim onRanges As New List(Of Tuple(Of Integer, Integer, Integer))   ' start, end, sources known
         While i < ns.Count
-            If ns(i).IsWord("WHERE", "GROUP", "ORDER", "HAVING", "UNION", "EXCEPT", "INTERSECT", "LIMIT") Then Exit While
-            If ns(i).IsWord("INNER", "LEFT", "RIGHT", "FULL", "CROSS", "OUTER", "JOIN") OrElse ns(i).IsKind(TK.Comma) Then i += 1 : Continue While
+            If ns(i).IsWord("WHERE", "GROUP", "ORDER", "LIMIT") Then Exit While
+            If ns(i).IsWord("INNER", "LEFT", "OUTER", "JOIN") Then i += 1 : Continue While
             If ns(i).IsWord("ON") Then
                 Dim e = i + 1
-                While e < ns.Count AndAlso Not ns(e).IsWord("INNER", "LEFT", "RIGHT", "FULL", "CROSS", "JOIN", "WHERE", "GROUP", "ORDER", "HAVING", "UNION", "EXCEPT", "INTERSECT", "LIMIT") AndAlso Not ns(e).IsKind(TK.Comma)
+                While e < ns.Count AndAlso Not ns(e).IsWord("INNER", "LEFT", "JOIN", "WHERE", "GROUP", "ORDER", "LIMIT")
                     e += 1
                 End While
                 onRanges.Add(Tuple.Create(i + 1, e, sources.Count))
                 i = e : Continue While
             End If
-            ' a source: name[.name] or (group), then [AS] als
-            Dim st = i
+            ' a source: name or (group), then [AS] als
+            Dim src = ns.GetRange(i, 1)
             i += 1
-            While i + 1 < ns.Count AndAlso ns(i).IsKind(TK.Dot) : i += 2 : End While
-            Dim src = ns.GetRange(st, i - st)
-            Dim als As String = If(src(src.Count - 1).IsGroup, Nothing, src(src.Count - 1).Tok.Text)
+            Dim als As String = If(src(0).IsGroup, Nothing, src(0).Tok.Text)
             If i < ns.Count AndAlso ns(i).IsWord("AS") Then i += 1
             If i < ns.Count AndAlso IsName(ns(i)) Then als = ns(i).Tok.Text : i += 1
             sources.Add(Tuple.Create(als, src))
@@ -280,7 +203,6 @@ Friend Class Translator
             If Not IsName(n) Then Continue For
             If j > 0 AndAlso ns(j - 1).IsKind(TK.Dot) Then Continue For
             If j + 1 < ns.Count AndAlso (ns(j + 1).IsKind(TK.Dot) OrElse ns(j + 1).IsParen) Then Continue For
-            If n.IsWord("NULL") Then Continue For
             Dim name = n.Tok.Text
             Dim seen = Enumerable.Range(0, known).Where(Function(k) colsOf(k).Contains(name)).ToList()
             If seen.Count <> 1 OrElse sources(seen(0)).Item1 Is Nothing Then Continue For
@@ -301,12 +223,7 @@ Friend Class Translator
     Public Const NowSql As String = "strftime('%Y-%m-%d %H:%M:%S','now','localtime')"
 
     Private Shared ReadOnly Renames As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-        {"ISNULL", "ifnull"}, {"LEN", "tsql_len"}, {"DATALENGTH", "length"}, {"CHARINDEX", "tsql_charindex"},
-        {"SUBSTRING", "tsql_substring"}, {"LEFT", "tsql_left"}, {"RIGHT", "tsql_right"}, {"ISNUMERIC", "tsql_isnumeric"},
-        {"REPLICATE", "tsql_replicate"}, {"SPACE", "tsql_space"}, {"REVERSE", "tsql_reverse"}, {"CONCAT", "tsql_concat"},
-        {"FLOOR", "tsql_floor"}, {"CEILING", "tsql_ceiling"}, {"POWER", "tsql_power"}, {"ASCII", "unicode"},
-        {"NCHAR", "char"}, {"STRING_AGG", "group_concat"}, {"OBJECT_ID", "tsql_object_id"}, {"COUNT_BIG", "count"},
-        {"REPLACE", "tsql_replace"}, {"STR", "tsql_str"}}
+        {"ISNULL", "ifnull"}, {"LEN", "tsql_len"}, {"CHARINDEX", "tsql_charindex"}, {"SUBSTRING", "tsql_substring"}}
 
     Private Function Calls(ns As List(Of Node)) As List(Of Node)
         Dim r As New List(Of Node)
@@ -317,9 +234,7 @@ Friend Class Translator
                 r.AddRange(CallNode("tsql_var", One(Node.Leaf(TK.Str, VarKey(n.Tok.Text)))))
                 i += 1 : Continue While
             End If
-            If n.IsWord("CURRENT_TIMESTAMP") Then r.Add(Node.Leaf(TK.Raw, NowSql)) : i += 1 : Continue While
-            If n.Tok IsNot Nothing AndAlso (n.Tok.Kind = TK.Word OrElse n.Tok.Kind = TK.QName) AndAlso i + 1 < ns.Count AndAlso ns(i + 1).IsParen AndAlso
-               Not (i > 0 AndAlso (ns(i - 1).IsKind(TK.Dot) OrElse ns(i - 1).IsWord("INTO", "FROM", "JOIN", "UPDATE", "TABLE", "VIEW", "REFERENCES", "EXEC", "EXECUTE", "PROCEDURE", "PROC", "FUNCTION", "APPLY"))) AndAlso Not n.IsWord("IN", "EXISTS", "VALUES", "AS", "ON", "OVER", "INTO", "FROM", "JOIN", "AND", "OR", "NOT", "WHERE", "THEN", "ELSE", "WHEN", "SELECT", "BY", "IS", "LIKE", "TABLE", "KEY", "UNIQUE", "REFERENCES", "CHECK") Then
+            If IsName(n) AndAlso i + 1 < ns.Count AndAlso ns(i + 1).IsParen AndAlso Not (i > 0 AndAlso (ns(i - 1).IsKind(TK.Dot) OrElse ns(i - 1).IsWord("INTO"))) Then
                 r.AddRange(MapCall(n.Tok, ns(i + 1).Kids))
                 i += 2 : Continue While
             End If
@@ -331,26 +246,18 @@ Friend Class Translator
     Private Function MapCall(t As Tok, kids As List(Of Node)) As List(Of Node)
         Dim name = t.Text, up = name.ToUpperInvariant()
         Dim args = SplitCommas(kids)
-        Dim f = If(t.Kind = TK.QName OrElse t.Qualified OrElse Not Renames.ContainsKey(name), S.GetObject(name), Nothing)
-        If f IsNot Nothing AndAlso f.Kind = "FN" OrElse (t.Qualified AndAlso f Is Nothing) Then
+        Dim f = If(t.Qualified, S.GetObject(name), Nothing)
+        If f IsNot Nothing AndAlso f.Kind = "FN" Then
             args.Insert(0, One(Node.Leaf(TK.Str, name)))
             Return CallNode("tsql_call", args.ToArray())
         End If
         Select Case up
-            Case "GETDATE", "SYSDATETIME" : Return One(Node.Leaf(TK.Raw, NowSql))
-            Case "GETUTCDATE", "SYSUTCDATETIME" : Return One(Node.Leaf(TK.Raw, "strftime('%Y-%m-%d %H:%M:%S','now')"))
+            Case "GETDATE" : Return One(Node.Leaf(TK.Raw, NowSql))
             Case "SCOPE_IDENTITY" : Return CallNode("tsql_var", One(Node.Leaf(TK.Str, "@@scope_identity")))
-            Case "NEWID" : Return One(Node.Leaf(TK.Raw, "lower(hex(randomblob(16)))"))
             Case "YEAR", "MONTH", "DAY" : Return CallNode("tsql_datepart", One(Node.Leaf(TK.Str, up.ToLowerInvariant())), kids)
-            Case "DATEPART", "DATENAME", "DATEDIFF", "DATEADD"
-                args(0) = One(Node.Leaf(TK.Str, args(0)(0).Tok.Text.ToLowerInvariant()))
-                Return CallNode("tsql_" & up.ToLowerInvariant(), args.ToArray())
-            Case "CAST", "TRY_CAST"
+            Case "CAST"
                 Dim asAt = kids.FindLastIndex(Function(k) k.IsWord("AS"))
                 Return CallNode("tsql_cast", kids.GetRange(0, asAt), One(Node.Leaf(TK.Str, TypeText(kids.Skip(asAt + 1)))))
-            Case "CONVERT", "TRY_CONVERT"
-                Dim typ = One(Node.Leaf(TK.Str, TypeText(args(0))))
-                Return If(args.Count > 2, CallNode("tsql_cast", args(1), typ, args(2)), CallNode("tsql_cast", args(1), typ))
         End Select
         If Renames.ContainsKey(name) Then Return CallNode(Renames(name), args.ToArray())
         Return New List(Of Node) From {New Node With {.Tok = t}, Node.Paren(kids)}
@@ -366,7 +273,7 @@ Friend Class Translator
 
     ' ---- + ---------------------------------------------------------------------------------
 
-    ''' <summary>a + b -> tsql_add(a, b) unless both are number literals; * / % bind tighter, - as tight as +.</summary>
+    ''' <summary>a + b -> tsql_add(a, b); * / % bind tighter, - as tight as +.</summary>
     Private Function Plus(ns As List(Of Node)) As List(Of Node)
         If Not ns.Any(Function(n) n.IsOp("+")) Then Return ns
         Dim out As New List(Of Node)
@@ -380,7 +287,7 @@ Friend Class Translator
                 Dim k = j + 1
                 Dim t = ReadTerm(ns, k)
                 If t Is Nothing Then Exit While
-                If ns(j).IsOp("+") AndAlso Not (IsNumLit(acc) AndAlso IsNumLit(t)) Then
+                If ns(j).IsOp("+") Then
                     acc = CallNode("tsql_add", acc, t)
                 Else
                     acc = New List(Of Node)(acc) From {ns(j)}
@@ -392,10 +299,6 @@ Friend Class Translator
             i = j
         End While
         Return out
-    End Function
-
-    Private Shared Function IsNumLit(ns As List(Of Node)) As Boolean
-        Return ns.Count > 0 AndAlso ns(ns.Count - 1).IsKind(TK.Num) AndAlso ns.Take(ns.Count - 1).All(Function(n) n.IsOp("-", "+"))
     End Function
 
     Private Function ReadTerm(ns As List(Of Node), ByRef j As Integer) As List(Of Node)
@@ -410,12 +313,10 @@ Friend Class Translator
     End Function
 
     Private Function ReadFactor(ns As List(Of Node), ByRef j As Integer) As Boolean
-        While j < ns.Count AndAlso ns(j).IsOp("-", "+", "~") : j += 1 : End While
+        While j < ns.Count AndAlso ns(j).IsOp("-", "+") : j += 1 : End While
         If j >= ns.Count Then Return False
         Dim n = ns(j)
         If n.IsGroup OrElse n.IsKind(TK.Num) OrElse n.IsKind(TK.Str) OrElse n.IsKind(TK.Var) OrElse n.IsKind(TK.Raw) OrElse IsName(n) OrElse n.IsWord("NULL") Then
-            j += 1
-        ElseIf n.IsKind(TK.Word) AndAlso j + 1 < ns.Count AndAlso ns(j + 1).IsParen AndAlso n.IsWord("LEFT", "RIGHT") Then
             j += 1
         Else
             Return False
