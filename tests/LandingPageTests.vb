@@ -91,6 +91,15 @@ Public Class LandingPageTests
     End Sub
 
     <Fact>
+    Public Sub PribevanGivesALifeGroupLeaderTheDownloadsButNoLeaderGroups()
+        Dim p = S.NewPerson()
+        S.Join(p, S.NewGroup("Life Group", "Leader", 4), "Leader")
+        Dim html = S.GetPage("LandingPage_PRIBEVAN.aspx", p.LoginID)
+        Assert.Contains("Path=\PRIBEVAN&Embed=1&BuildPath=1", WebUtility.HtmlDecode(html))
+        Assert.DoesNotContain("id=""pnlMyCtc""", html)
+    End Sub
+
+    <Fact>
     Public Sub APersonWithNoGroupsSeesThosePanelsHiddenAndTheMembersDownloads()
         Dim p = S.NewPerson()
         Dim pages = {"Elim|", "Faith|Path=\BrateRen\Members&Embed=1", "HOPE|Path=\HOPE&BuildPath=1", "PRIBEVAN|Path=\PRIBEVAN\Members&Embed=1",

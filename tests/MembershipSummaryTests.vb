@@ -66,7 +66,7 @@ Public Class MembershipSummaryTests
     <InlineData("PersonSummary_Seltano")>
     Public Sub PersonSummaryShowsTheParticularsOnlyToSomeoneAllowed(page As String)
         Dim p = S.NewPerson(), stranger = S.NewPerson()
-        S.Exec("UPDATE tblCtcPersons SET BirthdayDD = '1', BirthdayMM = '1', BirthdayYY = '1990' WHERE PersonID = @p0", p.PersonID)
+        S.Exec("UPDATE tblCtcPersons SET Title = 'Rev', BirthdayDD = '1', BirthdayMM = '1', BirthdayYY = '1990' WHERE PersonID = @p0", p.PersonID)
         S.Exec("UPDATE tblCtcRoles SET Tel1 = '61234567', Mobile = '91234567', AddrP1 = '12 Kent Road' WHERE RoleID = @p0", p.RoleID)
         S.Exec("INSERT INTO tblCtcMembership (PersonID, MemberNo, Status) VALUES (@p0, 'M-777', 'Active')", p.PersonID)
         For Each kv In {"Marital Status=Married", "Occupation=Engineer", "Current School=Rivervale Primary", "Educational Level=Degree"}
@@ -79,6 +79,7 @@ Public Class MembershipSummaryTests
                            "Married", "Engineer", "Rivervale Primary", "Degree", "ThumbnailAccess.aspx?fileid=" & fileId}
             Assert.Contains(shown, html)
         Next
+        Assert.Matches("id=""lblTitle""[^>]*>Rev<", html)
         Dim refused = S.GetPage(page & ".aspx?PID=" & p.PersonID, stranger.LoginID)
         Assert.Contains(NoPermission, refused)
         Assert.DoesNotContain(p.First, refused)

@@ -66,10 +66,12 @@ Public Class MyProfileTests
         Next
 
         Dim edit = S.PostBack(page, html, p.LoginID, button:="btnEdit")
-        Dim saved = S.PostBack(page, edit, p.LoginID, button:="btnSave", fields:=F("txtLastName", "O'Brien", "txtTel1", "68889999"))
+        Dim saved = S.PostBack(page, edit, p.LoginID, button:="btnSave", fields:=F("txtLastName", "O'Brien", "txtTel1", "68889999", "rblTitle", "Mr"))
         Assert.Contains("alert('Record updated successfully.')", saved)
         Assert.Equal("O'Brien", Person(p, "LastName"))
         Assert.Equal("68889999", Person(p, "Tel1"))
+        Assert.Equal("Mr", Person(p, "Title")) ' the first title of the list
+        Assert.Equal("Singapore", Person(p, "Country")) ' kept though not touched
         Assert.Equal("O'Brien", Value(S.GetPage(page, p.LoginID), "txtLastName"))
     End Sub
 
@@ -160,6 +162,15 @@ Public Class MyProfileTests
         Assert.Contains("Languages=English (Fluent)", data)
         Assert.Contains("Skills=Music", data)
         Assert.Equal(1, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0 AND TagName = @p1", p.RoleID, "MINISTRY\" & ministry & "(Member)")))
+    End Sub
+
+    <Fact>
+    Public Sub HopeSaveInsertsTheMembershipRowForANonMember()
+        Dim p = Profiled()
+        Dim edit = S.PostBack("MyProfile_HOPE.aspx", S.GetPage("MyProfile_HOPE.aspx", p.LoginID), p.LoginID, button:="btnEdit")
+        Dim saved = S.PostBack("MyProfile_HOPE.aspx", edit, p.LoginID, button:="btnSave", fields:=F("SalDate", "2012-12-12"))
+        Assert.Contains("alert('Record updated successfully.')", saved)
+        Assert.Equal("2012-12-12", CDate(S.Exec("SELECT SalDate FROM tblCtcMembership WHERE PersonID = @p0", p.PersonID)).ToString("yyyy-MM-dd"))
     End Sub
 
     <Fact>
