@@ -107,19 +107,7 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
 
     ''' <summary>Runs sql on the site's database with args bound as @p0, @p1, ...; returns the first column of the first row.</summary>
     Public Function Exec(sql As String, ParamArray args() As Object) As Object
-        Using cn = SqlServer.SqlServerFactory.Instance.CreateConnection()
-            cn.ConnectionString = "Data Source=" & Db
-            cn.Open()
-            Using cmd = cn.CreateCommand()
-                cmd.CommandText = sql
-                For i = 0 To args.Length - 1
-                    Dim p = cmd.CreateParameter()
-                    p.ParameterName = "@p" & i : p.Value = If(args(i), DBNull.Value)
-                    cmd.Parameters.Add(p)
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
+        Return Run(sql, args, Function(cmd) cmd.ExecuteScalar())
     End Function
 
     ''' <summary>Runs an INSERT and returns SCOPE_IDENTITY().</summary>
@@ -128,6 +116,15 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
     End Function
 
     Public Function Rows(sql As String, ParamArray args() As Object) As DataTable
+        Return Run(sql, args, Function(cmd)
+                                  Dim t As New DataTable()
+                                  Using r = cmd.ExecuteReader() : t.Load(r) : End Using
+                                  Return t
+                              End Function)
+    End Function
+
+    ''' <summary>Runs work on a command for sql on the site's database, args bound as @p0, @p1, ...</summary>
+    Private Function Run(Of T)(sql As String, args() As Object, work As Func(Of Common.DbCommand, T)) As T
         Using cn = SqlServer.SqlServerFactory.Instance.CreateConnection()
             cn.ConnectionString = "Data Source=" & Db
             cn.Open()
@@ -138,9 +135,7 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
                     p.ParameterName = "@p" & i : p.Value = If(args(i), DBNull.Value)
                     cmd.Parameters.Add(p)
                 Next
-                Dim t As New DataTable()
-                Using r = cmd.ExecuteReader() : t.Load(r) : End Using
-                Return t
+                Return work(cmd)
             End Using
         End Using
     End Function
