@@ -81,7 +81,7 @@ Public Class SqlServerConnection
     Public Overrides Sub Open()
         Fns.RegisterAll()
         FilePath = ResolvePath(_cs)
-        Sqlite = New SqliteConnection("Data Source=" & FilePath & ";Version=3")
+        Sqlite = New SqliteConnection("Data Source=" & FilePath & ";Version=3;Journal Mode=WAL")
         Sqlite.Open()
         Using cmd = Sqlite.CreateCommand()
             cmd.CommandText = "PRAGMA busy_timeout=30000; PRAGMA journal_mode=WAL; PRAGMA synchronous=NORMAL;"
