@@ -184,7 +184,7 @@ Public Class MyProfile
 			Return False
 		End If
 
-		If Not IsNumeric(txtBirthdayYY.Text) And (txtBirthdayYY.Text <> "" Or txtBirthdayYY.Text <> "Year") Then
+		If Not IsNumeric(txtBirthdayYY.Text) And (txtBirthdayYY.Text <> "" And txtBirthdayYY.Text <> "Year") Then
 			lblError.Text &= "Invalid birthday year.<br>"
 			Return False
 		End If

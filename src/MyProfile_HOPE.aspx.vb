@@ -391,7 +391,7 @@ EH:
 
         If ExecSQLScalar("SELECT COUNT(*) FROM tblCtcPersons WHERE PersonID NOT IN (SELECT PersonID FROM tblCtcMembership) AND PersonID = " & PersonID) = 0 Then
             If rblTitle.SelectedIndex < 0 Then : lblError.Text &= "Please select a title <br>" : Return False
-            ElseIf Not IsNumeric(txtBirthdayYY.Text) And (txtBirthdayYY.Text <> "" Or txtBirthdayYY.Text <> "Year") Then : lblError.Text &= "Invalid birthday year.<br>" : Return False
+            ElseIf Not IsNumeric(txtBirthdayYY.Text) And (txtBirthdayYY.Text <> "" And txtBirthdayYY.Text <> "Year") Then : lblError.Text &= "Invalid birthday year.<br>" : Return False
 
             ElseIf IsNumeric(txtBirthdayYY.Text) And (txtBirthdayYY.Text <> "" Or txtBirthdayYY.Text <> "Year") Then
                 If Not (Len(txtBirthdayYY.Text) = 4 And InStr("12", Left(txtBirthdayYY.Text, 1), CompareMethod.Text) > 0 And IsNumeric(txtBirthdayYY.Text)) Then

@@ -91,6 +91,20 @@ Public Class MyProfileTests
         Assert.Equal(p.First, Person(p, "FirstName"))
     End Sub
 
+    <Theory>
+    <InlineData("MyProfile.aspx")>
+    <InlineData("MyProfile_HOPE.aspx")>
+    Public Sub AnEmptyBirthYearIsAcceptedAndOneThatIsNotANumberRefused(page As String)
+        Dim p = Profiled(member:=True)
+        Dim edit = S.PostBack(page, S.GetPage(page, p.LoginID), p.LoginID, button:="btnEdit")
+        Dim refused = S.PostBack(page, edit, p.LoginID, button:="btnSave", fields:=F("txtBirthdayYY", "19x5", "txtFirstName", "Later"))
+        Assert.Contains("Invalid birthday year.", refused)
+        Assert.Equal(p.First, Person(p, "FirstName"))
+        Dim saved = S.PostBack(page, edit, p.LoginID, button:="btnSave", fields:=F("txtBirthdayYY", "", "txtFirstName", "Later"))
+        Assert.Contains("alert('Record updated successfully.')", saved)
+        Assert.Equal("Later", Person(p, "FirstName"))
+    End Sub
+
     <Fact>
     Public Sub MyProfile2RefusesAPhoneThatIsNotEightDigitsFrom689()
         Dim p = Profiled()
