@@ -86,8 +86,8 @@ Public Module modData
     End Function
 
     ''' <summary>
-    ''' Runs SQL and puts its first result set in dt (a new table: empty when there is no row or on failure); returns
-    ''' the number of rows.
+    ''' Runs SQL and adds the rows of its first result set to dt (its columns too, where dt lacks them); a new table
+    ''' when dt is Nothing (empty on failure). Returns the number of rows added.
     ''' </summary>
     Public Function ExecSQLDR(SQL As String, ByRef dt As DataTable, Optional TimeOut As Integer = 240, Optional ThrowOnError As Boolean = False, Optional ByRef ErrMsg As String = "") As Integer
         Dim Result As New DataTable
@@ -100,7 +100,7 @@ Public Module modData
                                                End Using
                                                Return 0
                                            End Function)
-        dt = Result
+        If dt Is Nothing Then dt = Result Else dt.Merge(Result, False, MissingSchemaAction.Add)
         Return Result.Rows.Count
     End Function
 

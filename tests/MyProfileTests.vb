@@ -164,18 +164,28 @@ Public Class MyProfileTests
         S.Join(p, S.NewGroup("Cell", "Leader", 4), "Leader")
         Dim ministry = Site.Unique("Choir")
         S.Exec("INSERT INTO tblCtcRoleTags (RoleID, TagName) VALUES (@p0, @p1)", other.RoleID, "Ministry\" & ministry)
-        Dim html = S.GetPage("MyProfile_HOPE.aspx", p.LoginID)
+        Dim url = "MyProfile_HOPE.aspx?PID=" & p.PersonID & "&LID=" & p.PersonID
+        Dim html = S.GetPage(url, p.LoginID)
         Assert.Equal("2001-02-03", Value(html, "SalDate"))
 
-        Dim edit = S.PostBack("MyProfile_HOPE.aspx", html, p.LoginID, button:="btnEdit")
-        Dim saved = S.PostBack("MyProfile_HOPE.aspx", edit, p.LoginID, button:="btnSave", fields:=F("SalDate", "2011-11-11",
+        Dim edit = S.PostBack(url, html, p.LoginID, button:="btnEdit")
+        Dim saved = S.PostBack(url, edit, p.LoginID, button:="btnSave", fields:=F("SalDate", "2011-11-11",
                                "hfLang", "English (Fluent)", "hfSkills", "Music", "ddlMinistryName", ministry, "ddlMinistryRole", "Member"))
         Assert.Contains("alert('Record updated successfully.')", saved)
         Assert.Equal("2011-11-11", CDate(S.Exec("SELECT SalDate FROM tblCtcMembership WHERE PersonID = @p0", p.PersonID)).ToString("yyyy-MM-dd"))
         Dim data = S.Rows("SELECT FieldName, FieldData FROM tblCtcRoleData WHERE RoleID = @p0 ORDER BY FieldName", p.RoleID).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)) & "=" & CStr(r(1))).ToList()
         Assert.Contains("Languages=English (Fluent)", data)
         Assert.Contains("Skills=Music", data)
-        Assert.Equal(1, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0 AND TagName = @p1", p.RoleID, "MINISTRY\" & ministry & "(Member)")))
+        Dim tag = "MINISTRY\" & ministry & "(Member)"
+        Assert.Equal(1, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0 AND TagName = @p1", p.RoleID, tag)))
+        Assert.Matches(Regex.Escape(tag) & "</td><td>" & Now.ToString("d MMM yyyy", Globalization.CultureInfo.InvariantCulture), WebUtility.HtmlDecode(saved)) ' the date it was added
+
+        ' deleted straight away, on the page the Save returned
+        Dim del = Regex.Match(WebUtility.HtmlDecode(saved), "__doPostBack\('(dgTag\$[^']*)'").Groups(1).Value
+        Dim after = S.PostBackResponse(url, saved, p.LoginID, target:=del)
+        Assert.Equal(HttpStatusCode.OK, after.StatusCode)
+        Assert.DoesNotContain(tag, WebUtility.HtmlDecode(after.Content.ReadAsStringAsync().Result))
+        Assert.Equal(0, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0 AND TagName = @p1", p.RoleID, tag)))
     End Sub
 
     <Fact>

@@ -250,7 +250,7 @@ CREATE TABLE tblCtcRoleTags (
     TagName NVARCHAR(200) NOT NULL,
     CreatedBy INT NULL,
     CreatedDate DATETIME NULL DEFAULT GETDATE(),
-    ModifiedDate DATETIME NULL
+    ModifiedDate DATETIME NULL DEFAULT GETDATE()
 )
 GO
 
