@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
-# Builds VelsaVel, creates the stand-in database when missing, and serves src/ with fastcgi-mono-server4 behind
-# nginx on 127.0.0.1:$PORT (default 8080) until stopped (Ctrl-C); then it ends the two processes it started.
+# Builds VelsaVel, creates the stand-in database when missing, and serves src/ as the application /VelsaVel with
+# fastcgi-mono-server4 behind nginx on 127.0.0.1:$PORT (default 8080) until stopped (Ctrl-C); then it ends the two
+# processes it started.
 set -eu
 cd "$(dirname "$0")"
 ROOT=$PWD
@@ -35,11 +36,11 @@ http {
   client_max_body_size 50m;
   server {
     listen 127.0.0.1:$PORT;
-    root $ROOT/src;
-    location / {
+    location /VelsaVel/ {
+      alias $ROOT/src/;
       fastcgi_pass 127.0.0.1:$FPORT;
       include /etc/nginx/fastcgi_params;
-      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_param SCRIPT_FILENAME \$request_filename;
       fastcgi_param PATH_INFO "";
     }
   }
@@ -57,13 +58,13 @@ trap stop EXIT
 trap 'exit 0' INT TERM
 
 # stubs/ first on the PATH: its vbnc compiles the VB markup
-PATH="$ROOT/stubs:$PATH" MONO_IOMAP=all fastcgi-mono-server4 "/applications=/:$ROOT/src/" \
+PATH="$ROOT/stubs:$PATH" MONO_IOMAP=all fastcgi-mono-server4 "/applications=/VelsaVel:$ROOT/src/" \
   "/socket=tcp:127.0.0.1:$FPORT" >"$T/fastcgi.log" 2>&1 &
 PIDS+=($!)
 nginx -p "$T" -e "$T/error.log" -c "$T/nginx.conf" &
 PIDS+=($!)
 
-echo "VelsaVel: http://127.0.0.1:$PORT/ (for example http://127.0.0.1:$PORT/MyProfile.aspx; Ctrl-C stops)"
+echo "VelsaVel: http://127.0.0.1:$PORT/VelsaVel/ (for example http://127.0.0.1:$PORT/VelsaVel/MyProfile.aspx; Ctrl-C stops)"
 wait -n "${PIDS[@]}" || true
 echo "a server stopped unexpectedly; its log:" >&2
 tail -n 20 "$T/fastcgi.log" "$T/error.log" >&2

@@ -149,13 +149,18 @@ Public Class MyProfileTests
     <InlineData("MyProfile_HOPE.aspx")>
     Public Sub UploadingAPhotoStoresItAndShowsItsThumbnail(page As String)
         Dim p = Profiled()
-        Dim jpeg As Byte() = {255, 216, 255, 224, 0, 16, 74, 70, 73, 70, 0, 1, 255, 217}
+        Dim png As Byte() = {137, 80, 78, 71, 13, 10, 26, 10, 0, 0, 0, 13, 73, 72, 68, 82}
         Dim html = S.PostBack(page, S.GetPage(page, p.LoginID), p.LoginID,
-                              files:=New Dictionary(Of String, Tuple(Of String, Byte())) From {{"qafImgPhoto", Tuple.Create("me.jpg", jpeg)}})
+                              files:=New Dictionary(Of String, Tuple(Of String, Byte())) From {{"qafImgPhoto", Tuple.Create("me.png", png)}})
         Dim fileId = S.Exec("SELECT NF.FileID FROM tblCtcRoles R INNER JOIN tblKBNuggetFiles NF ON NF.InfoID = R.InfoID WHERE R.RoleID = @p0", p.RoleID)
         Assert.NotNull(fileId)
         Assert.Contains("ThumbnailAccess.aspx?fileid=" & fileId, html)
         Assert.Contains("ThumbnailAccess.aspx?fileid=" & fileId, S.GetPage(page, p.LoginID))
+        ' the image the page shows, its URL taken relative to the page
+        Dim src = WebUtility.HtmlDecode(Regex.Match(html, "src=""([^""]*ThumbnailAccess\.aspx\?fileid=" & fileId & ")""").Groups(1).Value)
+        Dim image = S.Send(Net.Http.HttpMethod.Get, New Uri(New Uri(S.BaseUrl & page), src).ToString(), p.LoginID)
+        Assert.Equal("image/png", image.Content.Headers.ContentType.MediaType)
+        Assert.Equal(png, image.Content.ReadAsByteArrayAsync().Result)
     End Sub
 
     <Fact>

@@ -1,5 +1,6 @@
-' Test harness: serves a copy of the built site (fastcgi-mono-server4 behind nginx, as start.sh does) on a fresh
-' stand-in database made from schema.sql, and the helpers the tests use to make data and drive pages and handlers.
+' Test harness: serves a copy of the built site as the application /VelsaVel (fastcgi-mono-server4 behind nginx, as
+' start.sh does) on a fresh stand-in database made from schema.sql, and the helpers the tests use to make data and
+' drive pages and handlers.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
@@ -41,14 +42,14 @@ Public Class Site
 events {{ worker_connections 256; }}
 http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi_temp_path {Temp}/fastcgi;
   proxy_temp_path {Temp}/proxy; uwsgi_temp_path {Temp}/uwsgi; scgi_temp_path {Temp}/scgi; client_max_body_size 50m;
-  server {{ listen 127.0.0.1:{web}; root {Dir};
-    location / {{ fastcgi_pass 127.0.0.1:{fcgi}; include /etc/nginx/fastcgi_params;
-      fastcgi_param SCRIPT_FILENAME $document_root$fastcgi_script_name; fastcgi_param PATH_INFO """"; }} }} }}"
+  server {{ listen 127.0.0.1:{web};
+    location /VelsaVel/ {{ alias {Dir}/; fastcgi_pass 127.0.0.1:{fcgi}; include /etc/nginx/fastcgi_params;
+      fastcgi_param SCRIPT_FILENAME $request_filename; fastcgi_param PATH_INFO """"; }} }} }}"
         File.WriteAllText(Path.Combine(Temp, "nginx.conf"), conf)
-        Start($"exec fastcgi-mono-server4 /applications=/:{Dir}/ /socket=tcp:127.0.0.1:{fcgi} >{Temp}/fastcgi.log 2>&1")
+        Start($"exec fastcgi-mono-server4 /applications=/VelsaVel:{Dir}/ /socket=tcp:127.0.0.1:{fcgi} >{Temp}/fastcgi.log 2>&1")
         Start($"exec nginx -p {Temp} -e {Temp}/error.log -c {Temp}/nginx.conf")
 
-        BaseUrl = $"http://127.0.0.1:{web}/"
+        BaseUrl = $"http://127.0.0.1:{web}/VelsaVel/"
         Http = New HttpClient(New HttpClientHandler With {.UseCookies = False, .AllowAutoRedirect = False}) With {.Timeout = TimeSpan.FromMinutes(5)}
         Dim until = Now.AddSeconds(90)
         Do
@@ -312,7 +313,9 @@ http {{ access_log {Temp}/access.log; client_body_temp_path {Temp}/body; fastcgi
             Dim mp As New MultipartFormDataContent()
             For Each kv In values : mp.Add(New StringContent(kv.Value), """" & kv.Key & """") : Next
             For Each kv In files
-                mp.Add(New ByteArrayContent(kv.Value.Item2), """" & find(kv.Key) & """", """" & kv.Value.Item1 & """")
+                Dim part As New ByteArrayContent(kv.Value.Item2)
+                part.Headers.ContentType = New Headers.MediaTypeHeaderValue(System.Web.MimeMapping.GetMimeMapping(kv.Value.Item1)) ' as a browser sends it
+                mp.Add(part, """" & find(kv.Key) & """", """" & kv.Value.Item1 & """")
             Next
             content = mp
         End If
