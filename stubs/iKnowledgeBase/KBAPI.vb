@@ -8,6 +8,11 @@ Imports System.Web
 
 Public Module KBAPI
 
+    ''' <summary>The folder on disk that the KBUploadPath appSetting names, where the files are kept.</summary>
+    Friend Function UploadFolder() As String
+        Return ResolvePath(ConfigurationManager.AppSettings("KBUploadPath"))
+    End Function
+
     ''' <summary>The FileID of the newest file of the nugget named FileName with one of the Extensions (split by Separator); 0 when none.</summary>
     Public Function SearchForFileInNugget(InfoID As Integer, FileName As String, Extensions As String, Optional Separator As String = ",",
                                           Optional ConnectionString As String = "") As Integer
@@ -31,7 +36,7 @@ Public Module KBAPI
     ''' </summary>
     Public Function SavePostedFileToNugget(InfoID As Integer, PostedFile As HttpPostedFile, Optional SaveAsName As String = "",
                                            Optional ReplacesFileID As Integer = 0) As Integer
-        Dim Folder As String = ResolvePath(ConfigurationManager.AppSettings("KBUploadPath"))
+        Dim Folder As String = UploadFolder()
         Dim Name As String = Path.GetFileName(PostedFile.FileName)
         If SaveAsName <> "" Then Name = SaveAsName & Path.GetExtension(Name).ToLowerInvariant()
         Dim FileID As Integer = ScalarInt("INSERT INTO tblKBUploadFiles (FileName, ContentType, FileSize) VALUES (@Name, @Type, @Size); SELECT SCOPE_IDENTITY();",

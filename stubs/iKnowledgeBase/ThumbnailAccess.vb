@@ -2,7 +2,6 @@
 ' (registered at that path in web.config): sends the stored file of the tblKBUploadFiles row N, kept under the
 ' KBUploadPath folder (see KBAPI), with its content type; 404 when there is no such row or file. It makes no
 ' smaller image.
-Imports System.Configuration
 Imports System.IO
 Imports System.Web
 
@@ -21,9 +20,8 @@ Public Class ThumbnailAccess
         If Integer.TryParse(context.Request.QueryString("fileid"), FileID) Then
             Row = ReadRow("SELECT FilePath, ContentType FROM tblKBUploadFiles WHERE FileID = @FileID", "@FileID", FileID)
         End If
-        Dim FullPath As String = If(Row Is Nothing OrElse Row("FilePath") = "", "",
-                                    Path.Combine(ResolvePath(ConfigurationManager.AppSettings("KBUploadPath")), Row("FilePath")))
-        If FullPath = "" OrElse Not File.Exists(FullPath) Then
+        Dim FullPath As String = If(Row Is Nothing, "", Path.Combine(UploadFolder(), Row("FilePath")))
+        If Not File.Exists(FullPath) Then
             context.Response.StatusCode = 404
             Exit Sub
         End If
