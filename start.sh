@@ -9,7 +9,7 @@ PORT=${PORT:-8080}
 
 dotnet build src/VelsaVel.vbproj
 DB=src/App_Data/VelsaVel.db
-mkdir -p src/App_Data/Mail src/App_Data/Logs src/App_Data/KB
+mkdir -p src/App_Data/Mail src/App_Data/Logs src/App_Data/KB src/App_Data/Files
 if [ ! -f "$DB" ]; then
   mono src/bin/SqlServer.exe "$DB" stubs/SqlServer/schema.sql stubs/SqlServer/seed.sql || { rm -f "$DB"; exit 1; }
 fi

@@ -29,7 +29,7 @@ Public Class FileHandler
 
     Private Sub DownloadFile(context As HttpContext)
         Dim DirPath As String = NZStr(HttpUtility.UrlDecode(context.Request.Params("DirPath")), "")
-        If Not File.Exists(DirPath) Then
+        If Not File.Exists(DirPath) OrElse Not InFileFolder(DirPath) Then
             ModuleLog("DownloadFile(): File does not exists.", SeverityLvl.DebugInfo)
             Return
         End If
@@ -80,7 +80,7 @@ Public Class FileHandler
 
     Private Sub OpenFile(context As HttpContext)
         Dim DirPath As String = NZStr(HttpUtility.UrlDecode(context.Request.Params("DirPath")), "")
-        If Not File.Exists(DirPath) Then
+        If Not File.Exists(DirPath) OrElse Not InFileFolder(DirPath) Then
             ModuleLog("DownloadFile(): File does not exists.", SeverityLvl.DebugInfo)
             Return
         End If
@@ -129,6 +129,12 @@ Public Class FileHandler
         HttpContext.Current.Response.WriteFile(sourceFile.FullName)
         HttpContext.Current.Response.End()
     End Sub
+
+    ''' <summary>Whether the file lies inside the folder that the FileHandlerPath appSetting names (a "~/" path).</summary>
+    Private Function InFileFolder(FilePath As String) As Boolean
+        Dim Folder As String = Path.GetFullPath(HttpContext.Current.Server.MapPath(System.Configuration.ConfigurationManager.AppSettings("FileHandlerPath")))
+        Return Path.GetFullPath(FilePath).StartsWith(Folder.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
+    End Function
 
     Private Function GetJSONStr(RetVal As Integer, RetMsg As String, RetData As String) As String
         Dim writer As JsonWriter = New JsonWriter()

@@ -93,6 +93,13 @@ ProcessRequest_Error:
         End Get
     End Property
     ' ======================================================================
+    ' Class: HasPersonPermission - whether the signed-in login may act on the person; if not, the answer says so
+    Private Function HasPersonPermission(ByVal PersonID As Integer, ByVal Perm As iContact.Permission) As Boolean
+        If iContact.HavePersonPermission(PersonID, Perm) Then Return True
+        SendJSON(ResultCodes.GeneralError, "You do not have permission for this record.")
+        Return False
+    End Function
+    ' ======================================================================
     ' Class: UpdateProfile
     Private Sub UpdateProfile(ByRef Data As Object, ByVal RAW_JSON As String)
         Dim Title As String = Nothing
@@ -261,6 +268,7 @@ ProcessRequest_Error:
         Dim CurrentLoginID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             CurrentLoginID = modData.NZInt(Data.PID, 0)
+            If CurrentLoginID > 0 AndAlso Not HasPersonPermission(CurrentLoginID, iContact.Permission.Edit) Then Exit Sub
         Else
             CurrentLoginID = IGWebAppSecure.Main.GetCurrentEntityID()
         End If
@@ -331,6 +339,7 @@ ProcessRequest_Error:
         Dim PersonID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             PersonID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         End If
         Dim RoleID As Integer = modData.NZInt(modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID  = " & PersonID & " AND LEN(ISNULL(Organisation, '')) = 0;"), 0)
         ModuleLog("Role Data for RoleID " & RoleID & ": " & RAW_JSON, SeverityLvl.InfoOnly)
@@ -391,6 +400,7 @@ ProcessRequest_Error:
         Dim PersonID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             PersonID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         End If
         Dim roleid As Integer = modData.NZInt(modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID = " & PersonID & " AND LEN(ISNULL(Organisation, '')) = 0;"), 0)
         strSQL = "SELECT TOP 1 1 FROM tblCtcRoleTags WHERE RoleID = " & roleid & " AND TagName = " & modData.SQLQuotes(modData.NZStr(Data.Tagname, ""), modData.DBType.DBStringN) & ";"
@@ -415,6 +425,7 @@ ProcessRequest_Error:
         Dim PersonID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             PersonID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         End If
         Dim roleid As Integer = modData.NZInt(modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID = " & PersonID & " AND LEN(ISNULL(Organisation, '')) = 0;"), 0)
         strSQL = "DELETE FROM tblCtcRoleTags " & _
@@ -498,6 +509,7 @@ ProcessRequest_Error:
         Dim GrpType As String = Nothing
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             PersonID = modData.NZInt(Data.PID, 0)
+            If Not HideID AndAlso Not HasPersonPermission(PersonID, iContact.Permission.View) Then Exit Sub
         Else
             PersonID = IGWebAppSecure.Main.GetCurrentEntityID()
         End If
@@ -640,6 +652,7 @@ ProcessRequest_Error:
         Dim PersonID As Integer
         If modJSON.HasProperty(Data, "PID") Then
             PersonID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         Else
             PersonID = iContact.iContact.GetCurrentPersonID()
         End If
@@ -723,6 +736,7 @@ ProcessRequest_Error:
         Dim CurrentRoleID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
             CurrentRoleID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(CurrentRoleID, iContact.Permission.Edit) Then Exit Sub
         End If
         Dim start As Integer = RoleA.LastIndexOf("(")
         Dim last As Integer = RoleA.LastIndexOf(")")
@@ -771,8 +785,11 @@ ProcessRequest_Error:
     Private Sub DeleteRelation(ByVal Data As Object)
         Dim strSQL As String = String.Empty
 
+        ' Only a relation of a person the login may see: its own, or any for a security admin.
         strSQL = "DELETE FROM tblCtcRelationships " & _
-                    "WHERE LinkID=" & modData.SQLQuotes(Data.LinkID, modData.DBType.DBStringN)
+                    "WHERE LinkID=" & modData.SQLQuotes(Data.LinkID, modData.DBType.DBStringN) & _
+                    " AND EXISTS (SELECT 1 FROM tblCtcRelationships R INNER JOIN tblCtcRoles RL ON RL.RoleID = R.RoleID_B " & _
+                    "WHERE R.LinkID = tblCtcRelationships.LinkID AND [dbo].[fnCtc_IsSelfOrSecurityAdmin](" & IGWebAppSecure.Main.GetCurrentLoginID() & ", RL.PersonID) = 1)"
         Dim RowsAffected As Integer = modData.NZInt(modData.ExecSQLNonQuery(strSQL), 0)
         If RowsAffected = 0 Then
             SendJSON(ResultCodes.SQLGeneralError, "Error in deleting records into tblCtcRelationships.")

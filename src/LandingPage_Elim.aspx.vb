@@ -76,7 +76,7 @@ Public Class LandingPage_Elim
             ' The query joins matching names with commas, so two pastors come back as "A,B". Only
             ' roles with the 4 bit set count: mask 5 matches, mask 3 does not. An empty result
             ' hides the panel.
-            lblContactZP.Text = NZStr(ExecSQLScalar(sSQL, 240, False, ""), "")
+            lblContactZP.Text = Server.HtmlEncode(NZStr(ExecSQLScalar(sSQL, 240, False, ""), ""))
             pnlContactZP.Visible = Len(lblContactZP.Text) > 0
             ContactZP.NavigateUrl = "NotifyLeaders.aspx?Type=ZP&GroupID=" & nGroupID
         Else

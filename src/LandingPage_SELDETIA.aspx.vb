@@ -144,7 +144,7 @@ Public Class LandingPage_SELDETIA
             "INNER JOIN tblCtcRoleTags RT ON GR.TagName=RT.TagName INNER JOIN vwCtcPRoles PR ON PR.RoleID=RT.RoleID " &
             "WHERE GL.ChildGroupID=" & ZPGroupID & " AND GL.Matrix=1 AND GR.GroupRoleBitMask & 4 = 4; " &
             "SELECT @GLNames;"
-            lblContactZP.Text = NZStr(ExecSQLScalar(sSQL), "")
+            lblContactZP.Text = Server.HtmlEncode(NZStr(ExecSQLScalar(sSQL), ""))
 
             ' The contact link is offered only when at least one leader name was found.
             pnlContactZP.Visible = Len(lblContactZP.Text) > 0
@@ -178,7 +178,7 @@ Public Class LandingPage_SELDETIA
                 "INNER JOIN tblCtcRoleTags RT ON GR.TagName=RT.TagName INNER JOIN vwCtcPRoles PR ON PR.RoleID=RT.RoleID " &
                 "WHERE GL.ChildGroupID=" & DPGroupID & " AND GL.Matrix=1 AND GR.GroupRoleBitMask & 4 = 4; " &
                 "SELECT @GLNames;"
-                lblContactDP.Text = NZStr(ExecSQLScalar(sSQL), "")
+                lblContactDP.Text = Server.HtmlEncode(NZStr(ExecSQLScalar(sSQL), ""))
 
                 pnlContactDP.Visible = Len(lblContactDP.Text) > 0
 

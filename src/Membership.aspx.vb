@@ -5,10 +5,12 @@ Public Class Membership
     Inherits Page
     Public dt As DataTable
     Public PersonID As Integer
+    ' Set once Page_Load has found the permission; a save needs it.
+    Private Allowed As Boolean
 
     ''' <summary>
     ''' Any one of Edit, ViewDetail or View permission is enough to open the page; otherwise the
-    ''' browser alerts, closes the top window, and nothing loads.
+    ''' browser alerts, closes the top window, and nothing loads or saves.
     ''' </summary>
     Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
         On Error GoTo ErrHandler
@@ -21,6 +23,7 @@ Public Class Membership
             Me.ClientScript.RegisterClientScriptBlock(Me.GetType, "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")
             Exit Sub
         End If
+        Allowed = True
 
         ' Loading only on the first request keeps posted values from being overwritten before
         ' btnSave_Click reads them.
@@ -37,7 +40,7 @@ ErrHandler:
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        SaveData()
+        If Allowed Then SaveData()
     End Sub
 
     Private Sub InitPage()

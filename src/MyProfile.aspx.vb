@@ -14,6 +14,7 @@ Public Class MyProfile
 		If Not String.IsNullOrEmpty(Request.QueryString("PID")) Then
 			PersonID = Integer.Parse(Request.QueryString("PID"))
 			pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID"))))
+			If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
 		Else
 			PersonID = NZInt(modData.ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID)))
 			pRoleID = NZInt(GetPersonalRoleID(PersonID))
@@ -75,7 +76,7 @@ Public Class MyProfile
 			   txtOtherName.Text, Nothing, Nothing, lblError.Text)
 
 		Me.ViewState("LID") = NZInt(sAddrStyle)
-		lblDisplayName.Text = Me.txtDisplayName.Text
+		lblDisplayName.Text = Server.HtmlEncode(Me.txtDisplayName.Text)
 		AssignDDL(sSalutaion, rblTitle)
 		AssignDDL(sSex, rblSex)
 		AssignDDL(sBirthdayDD, ddlBirthdayDD)
@@ -275,7 +276,7 @@ Public Class MyProfile
 	End Sub
 
 	Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles qafImgPhoto.OnInfoIDChange
-		If NZInt(pRoleID) = 0 Then Me.ViewState("PRoleID") = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+		If NZInt(pRoleID) = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : Me.ViewState("PRoleID") = pRoleID
 		UpdatePersonRoleContact2(pRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, qafImgPhoto.InfoID, lblError.Text)
         If qafImgPhoto.AttachmentReplacesFileID <> qafImgPhoto.SavedFileID Then
             ' remember this linkage.

@@ -66,7 +66,7 @@ Public Class MyProfile2
 
         Me.ViewState.Item("LID") = NZInt(sLoginID, 0)
 
-        lblDisplayName.Text = txtDisplayName.Text
+        lblDisplayName.Text = Server.HtmlEncode(txtDisplayName.Text)
 
         AssignDDL(sTelLabel, rblTitle)
         AssignDDL(sSex, rblSex)
@@ -313,7 +313,8 @@ Public Class MyProfile2
 
     Private Sub qafImgPhoto_OnInfoIDChange(sender As Object, e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
         If NZInt(pRoleID) = 0 Then
-            ViewState("PRoleID") = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+            pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+            ViewState("PRoleID") = pRoleID
         End If
         iContact.UpdatePersonRoleContact2(pRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, qafImgPhoto.InfoID, lblError.Text)
 

@@ -235,7 +235,7 @@
                 <asp:TemplateColumn HeaderText="Name">
                     <ItemTemplate>
                         <asp:LinkButton ID="lnkRoleID" runat="server" CausesValidation="false"
-                            CommandArgument='<%# Eval("RoleID_A") %>' Text='<%# Eval("DisplayName") %>' />
+                            CommandArgument='<%# Eval("RoleID_A") %>' Text='<%# Server.HtmlEncode(Convert.ToString(Eval("DisplayName"))) %>' />
                     </ItemTemplate>
                 </asp:TemplateColumn>
                 <asp:BoundColumn DataField="RelKeyAB" HeaderText="Relationship" />

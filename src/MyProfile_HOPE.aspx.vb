@@ -23,6 +23,7 @@ Partial Public Class MyProfile_HOPE
         If Not String.IsNullOrEmpty(Request.QueryString("PID")) Then
             PersonID = Integer.Parse(Request.QueryString("PID"))
             pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID"))))
+            If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
         Else
             PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID)))
             pRoleID = NZInt(GetPersonalRoleID(PersonID))
@@ -103,7 +104,7 @@ Partial Public Class MyProfile_HOPE
         GetPersonDetails2(iPersonID, strTitle, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, txtSuffix.Text, txtDisplayName.Text, strGender, strBirthdayDD, _
             strBirthdayMM, txtBirthdayYY.Text, Nothing, strLID, strOther1, strOther2, strOther3, strOther4, txtOtherName.Text, txtNRIC.Text, Nothing, lblError.Text)
         ViewState("LID") = NZInt(strLID)
-        lblDisplayName.Text = txtDisplayName.Text
+        lblDisplayName.Text = Server.HtmlEncode(txtDisplayName.Text)
 
         AssignDDL(strTitle, rblTitle)
         AssignDDL(strGender, rblSex)
@@ -526,7 +527,7 @@ EH:
     End Sub
 
     Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles qafImgPhoto.OnInfoIDChange
-        If NZInt(pRoleID) = 0 Then ViewState("PRoleID") = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+        If NZInt(pRoleID) = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : ViewState("PRoleID") = pRoleID
         UpdatePersonRoleContact2(pRoleID, , , , , , , , , , , , , , , , , , , , , , , , , , , , , , qafImgPhoto.InfoID, lblError.Text)
         If qafImgPhoto.AttachmentReplacesFileID <> qafImgPhoto.SavedFileID Then
             qafImgPhoto.AttachmentReplacesFileID = qafImgPhoto.SavedFileID
@@ -797,7 +798,7 @@ errorhandling:
                 "ORDER BY MyRelationLevel.RelLevel,MyRelationLevel.RelKeyAB,vwCtcPRoles.DisplayName "
         Dim dt As DataTable = Nothing
 
-        dgRelationship.Columns(2).HeaderText = txtLastName.Text & " " & txtFirstName.Text & "'s"
+        dgRelationship.Columns(2).HeaderText = Server.HtmlEncode(txtLastName.Text & " " & txtFirstName.Text) & "'s"
 
         If ExecSQLDR(strSQL, dt) > 0 Then
             dgRelationship.DataSource = dt
@@ -815,7 +816,7 @@ errorhandling:
             Dim temp As String = ddlRelation.SelectedItem.Text
             Dim pos As Integer = temp.IndexOf("/")
             RelationA = Left(temp, pos) : RelationB = temp.Substring(pos + 1)
-            Relation.InnerHtml = txtLastName.Text & " " & txtFirstName.Text & " <B>" & RelationA & "</B> of " & FamilyACTBPerson.Text & " <BR>" & FamilyACTBPerson.Text & " <B>" & RelationB & "</B> of " & txtLastName.Text & " " & txtFirstName.Text
+            Relation.InnerHtml = Server.HtmlEncode(txtLastName.Text & " " & txtFirstName.Text) & " <B>" & RelationA & "</B> of " & Server.HtmlEncode(FamilyACTBPerson.Text) & " <BR>" & Server.HtmlEncode(FamilyACTBPerson.Text) & " <B>" & RelationB & "</B> of " & Server.HtmlEncode(txtLastName.Text & " " & txtFirstName.Text)
         Else
             RelationInfo.Attributes("style") = "DISPLAY: none;"
         End If

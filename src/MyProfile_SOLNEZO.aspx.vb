@@ -18,6 +18,7 @@ Partial Public Class MyProfile_SOLNEZO
         If Not String.IsNullOrEmpty(Request.QueryString("PID")) Then
             PersonID = Integer.Parse(Request.QueryString("PID"))
             pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID")), Nothing), 0)
+            If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
         Else
             PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID, 0), 240, False, ""), 0)
             pRoleID = NZInt(GetPersonalRoleID(PersonID, Nothing), 0)
@@ -77,7 +78,7 @@ Partial Public Class MyProfile_SOLNEZO
 
         '-- Personal particulars
         Me.ViewState("LID") = NZInt(sEmail1, 0)
-        lblDisplayName.Text = txtDisplayName.Text
+        lblDisplayName.Text = Server.HtmlEncode(txtDisplayName.Text)
 
         AssignDDL(sSalutation, rblTitle, False, "", 0, True)
         AssignDDL(sSex, rblSex, False, "", 0, True)
@@ -253,7 +254,8 @@ Partial Public Class MyProfile_SOLNEZO
 
     Private Sub qafImgPhoto_OnInfoIDChange(sender As Object, e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
         If NZInt(pRoleID, 0) = 0 Then
-            Me.ViewState("PRoleID") = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL", 240) - 1
+            pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL", 240) - 1
+            Me.ViewState("PRoleID") = pRoleID
         End If
         UpdatePersonRoleContact2(pRoleID, Nothing, Nothing, Nothing, Nothing, _
                        Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, _

@@ -78,6 +78,7 @@ Public Class OnlineSignup_PRIBEVAN
                                & "Mobile," _
                                & "Email1," _
                                & "PersonID," _
+                               & "InfoID," _
                                & "CreatedDate," _
                                & "CreatedBy" _
                                & ") " _
@@ -101,6 +102,8 @@ Public Class OnlineSignup_PRIBEVAN
                               & SQLQuotes(txtEmail1.Text, DBType.DBStringN) _
                                & ", " _
                                & "@PID" _
+                               & ", " _
+                               & SQLQuotes(IIf(qafImgPhoto.InfoID > 0, qafImgPhoto.InfoID, DBNull.Value), DBType.DBNumeric) _
                                & ", GETDATE(),1);"
 
         s = s & "DECLARE @LID integer; INSERT INTO tblsecLogins(UserName,DispName,Pwd) VALUES(" _
@@ -139,7 +142,8 @@ Public Class OnlineSignup_PRIBEVAN
 
     Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
         If NZInt(pRoleID, 0) = 0 Then
-            ViewState("PRoleID") = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+            pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
+            ViewState("PRoleID") = pRoleID
         End If
         iContact.iContact.UpdatePersonRoleContact2(pRoleID, , , , , , , , , , , , , , , , , , , , , , , , , , , , , , qafImgPhoto.InfoID, lblError.Text)
         ' check whether photo is replaced

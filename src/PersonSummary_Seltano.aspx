@@ -22,23 +22,23 @@
             </tr>
             <tr>
                 <td>Last Name</td>
-                <td><asp:Label ID="LastName" runat="server" Text='<%# If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("LastName"), "") %>' /></td>
+                <td><asp:Label ID="LastName" runat="server" Text='<%# Server.HtmlEncode(Convert.ToString(If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("LastName"), ""))) %>' /></td>
             </tr>
             <tr>
                 <td>Other Name</td>
-                <td><asp:Label ID="OtherName" runat="server" Text='<%# If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("OtherName"), "") %>' /></td>
+                <td><asp:Label ID="OtherName" runat="server" Text='<%# Server.HtmlEncode(Convert.ToString(If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("OtherName"), ""))) %>' /></td>
             </tr>
             <tr>
                 <td>Middle Name</td>
-                <td><asp:Label ID="MiddleName" runat="server" Text='<%# If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("MiddleName"), "") %>' /></td>
+                <td><asp:Label ID="MiddleName" runat="server" Text='<%# Server.HtmlEncode(Convert.ToString(If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("MiddleName"), ""))) %>' /></td>
             </tr>
             <tr>
                 <td>First Name</td>
-                <td><asp:Label ID="FirstName" runat="server" Text='<%# If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("FirstName"), "") %>' /></td>
+                <td><asp:Label ID="FirstName" runat="server" Text='<%# Server.HtmlEncode(Convert.ToString(If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("FirstName"), ""))) %>' /></td>
             </tr>
             <tr>
                 <td>Display Name</td>
-                <td><asp:Label ID="DisplayName" runat="server" Text='<%# If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("DisplayName"), "") %>' /></td>
+                <td><asp:Label ID="DisplayName" runat="server" Text='<%# Server.HtmlEncode(Convert.ToString(If(TblPerson IsNot Nothing AndAlso TblPerson.Rows.Count > 0, TblPerson.Rows(0)("DisplayName"), ""))) %>' /></td>
             </tr>
             <tr>
                 <td>Sex</td>

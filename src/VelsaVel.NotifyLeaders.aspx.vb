@@ -93,7 +93,7 @@ ErrHandler:
         "INNER JOIN tblCtcGroupRoles GR ON GL.ParentGroupID=GR.GroupID " & _
         "INNER JOIN tblCtcRoleTags RT ON GR.TagName=RT.TagName " & _
         "INNER JOIN vwCtcPRoles PR ON PR.RoleID=RT.RoleID " & _
-        "WHERE GL.ChildGroupID=" & childGroupID & " AND GL.Matrix=1 AND GR.GroupRoleBitMask & 4 = 4; " & _
+        "WHERE GL.ChildGroupID=" & childGroupID & " AND GL.Matrix=1 AND GR.GroupRoleBitMask & 4 = 4 AND LEN(PR.Email1) > 0; " & _
         "SELECT @Result;"
         Return NZStr(ExecSQLScalar(TSQL, 240, False, ""), "")
     End Function
@@ -104,7 +104,7 @@ ErrHandler:
         "FROM tblCtcGroupRoles GR " & _
         "INNER JOIN tblCtcRoleTags RT ON GR.TagName=RT.TagName " & _
         "INNER JOIN vwCtcPRoles PR ON PR.RoleID=RT.RoleID " & _
-        "WHERE GR.GroupID=" & leaderGroupID & " AND GR.GroupRoleBitMask & 4 = 4; " & _
+        "WHERE GR.GroupID=" & leaderGroupID & " AND GR.GroupRoleBitMask & 4 = 4 AND LEN(PR.Email1) > 0; " & _
         "SELECT @Result;"
         Return NZStr(ExecSQLScalar(TSQL, 240, False, ""), "")
     End Function

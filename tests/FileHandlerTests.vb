@@ -1,4 +1,4 @@
-' FileHandler.ashx: sends a server file with its content type, as an attachment or inline.
+' FileHandler.ashx: sends a file of its folder (FileHandlerPath) with its content type, as an attachment or inline.
 Imports System.IO
 Imports System.Net.Http
 Imports Xunit
@@ -17,7 +17,7 @@ Public Class FileHandlerTests
 
     <Fact>
     Public Sub DownloadAndOpenSendTheFileAsAttachmentOrInline()
-        Dim file = Path.Combine(S.Temp, Site.Unique("report") & ".pdf")
+        Dim file = Path.Combine(S.Dir, "App_Data", "Files", Site.Unique("report") & ".pdf")
         Dim bytes = Text.Encoding.ASCII.GetBytes("%PDF-1.4 test " & file)
         IO.File.WriteAllBytes(file, bytes)
         For Each kv In {({"DownloadFile", "attachment"}), ({"OpenFile", "inline"})}
@@ -29,9 +29,13 @@ Public Class FileHandlerTests
     End Sub
 
     <Fact>
-    Public Sub AMissingFileSendsNothing()
-        Dim r = Fetch("DownloadFile", Path.Combine(S.Temp, "missing.pdf"))
-        Assert.Equal(0, r.Content.ReadAsByteArrayAsync().Result.Length)
-        Assert.False(r.Content.Headers.Contains("Content-Disposition"))
+    Public Sub AMissingFileOrOneOutsideTheFolderSendsNothing()
+        Dim outside = Path.Combine(S.Temp, "outside.pdf")
+        IO.File.WriteAllText(outside, "%PDF-1.4 outside")
+        For Each kv In {({"DownloadFile", Path.Combine(S.Dir, "App_Data", "Files", "missing.pdf")}), ({"DownloadFile", outside}), ({"OpenFile", outside})}
+            Dim r = Fetch(kv(0), kv(1))
+            Assert.Equal(0, r.Content.ReadAsByteArrayAsync().Result.Length)
+            Assert.False(r.Content.Headers.Contains("Content-Disposition"))
+        Next
     End Sub
 End Class

@@ -108,6 +108,10 @@ Public Class JsonHandlerTests
         Assert.Contains(p.Key, JS(S.Json("GetProfileHideEntityKeyIfNotSelfOrAdmin", data, admin.LoginID)))
         Dim forStranger = JS(S.Json("GetProfileHideEntityKeyIfNotSelfOrAdmin", data, stranger.LoginID))
         Assert.Contains(p.Name, forStranger) : Assert.DoesNotContain(p.Key, forStranger)
+        ' the unrestricted profile: self or admin only
+        Assert.Contains(p.Key, JS(S.Json("GetProfile", data, admin.LoginID)))
+        Dim refused = S.Json("GetProfile", data, stranger.LoginID)
+        Assert.NotEqual(0, CInt(refused("RetVal"))) : Assert.DoesNotContain(p.Key, JS(refused))
     End Sub
 
     <Fact>
@@ -122,6 +126,12 @@ Public Class JsonHandlerTests
         Assert.Equal("9 Hill Road", S.Exec("SELECT AddrP1 FROM tblCtcRoles WHERE RoleID = @p0", p.RoleID))
         Assert.Equal("Single", S.Exec("SELECT MaStat FROM tblCtcMembership WHERE PersonID = @p0", p.PersonID))
         Assert.Equal(1, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRoleTags WHERE RoleID = @p0 AND TagName = @p1", p.RoleID, S.TagOf(cong, "Member"))))
+
+        Dim stranger = S.NewPerson()
+        Dim refused = S.Json("UpdateProfile", "{""PID"":" & p.PersonID & ",""Details"":" & Details("FirstName", "Taken", "AddrP1", "Elsewhere") & "}", stranger.LoginID)
+        Assert.NotEqual(0, CInt(refused("RetVal")))
+        Assert.Equal("Bea", S.Exec("SELECT FirstName FROM tblCtcPersons WHERE PersonID = @p0", p.PersonID))
+        Assert.Equal("9 Hill Road", S.Exec("SELECT AddrP1 FROM tblCtcRoles WHERE RoleID = @p0", p.RoleID))
     End Sub
 
     <Fact>
@@ -152,6 +162,9 @@ Public Class JsonHandlerTests
         Assert.Equal(0, CInt(send("Malaysian")("RetVal")))
         Dim t = S.Rows("SELECT FieldName, FieldData FROM tblCtcRoleData WHERE RoleID = @p0 ORDER BY FieldName", p.RoleID)
         Assert.Equal({"Nationality=Malaysian", "Schools=NUS"}, t.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)) & "=" & CStr(r(1))))
+        Dim refused = S.Json("UpdateOtherDetails", "{""PID"":" & p.PersonID & ",""OtherDetails"":" & Details("Nationality", "Taken") & "}", S.NewPerson().LoginID)
+        Assert.NotEqual(0, CInt(refused("RetVal")))
+        Assert.Equal("Malaysian", S.Exec("SELECT FieldData FROM tblCtcRoleData WHERE RoleID = @p0 AND FieldName = 'Nationality'", p.RoleID))
     End Sub
 
     Private Function NewRelation(sexA As String) As Integer
@@ -188,6 +201,8 @@ Public Class JsonHandlerTests
         Dim link = S.Insert("INSERT INTO tblCtcRelationships (RoleID_A, RoleID_B, RelKeyAB) VALUES (@p0, @p1, 'Brother')", q.RoleID, p.RoleID)
         S.Exec("UPDATE tblCtcRelationships SET LinkID = @p0 WHERE RelationshipID = @p0", link)
         S.Exec("INSERT INTO tblCtcRelationships (LinkID, RoleID_A, RoleID_B, RelKeyAB) VALUES (@p0, @p1, @p2, 'Brother')", link, p.RoleID, q.RoleID)
+        Assert.NotEqual(0, CInt(S.Json("DeleteRelation", JS(New With {.LinkID = link}), S.NewPerson().LoginID)("RetVal")))
+        Assert.Equal(2, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRelationships WHERE LinkID = @p0", link)))
         Assert.Equal(0, CInt(S.Json("DeleteRelation", JS(New With {.LinkID = link}), p.LoginID)("RetVal")))
         Assert.Equal(0, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRelationships WHERE LinkID = @p0", link)))
         Assert.Equal("Error in deleting records into tblCtcRelationships.", S.Json("DeleteRelation", JS(New With {.LinkID = link}), p.LoginID)("RetMsg"))

@@ -28,6 +28,7 @@ Public Class LandingPageTests
         pastor = S.NewPerson()
         Dim zone = S.NewGroup("Zone", "Leader", 4)
         S.Join(pastor, zone, "Leader")
+        S.Exec("UPDATE tblCtcPersons SET DisplayName = DisplayName + ' <Ps>' WHERE PersonID = @p0", pastor.PersonID)
         S.Exec("INSERT INTO tblCtcGroupsLayout (ParentGroupID, ChildGroupID, Matrix) VALUES (@p0, @p1, 1)", zone, groups(0))
         S.Exec("INSERT INTO tblCtcGroupHierarchy (ParentGroupID, ChildGroupID, ChildLabel) VALUES (@p0, @p1, @p2)", zone, groups(0),
                "Church/English/SELDETIA/SDC Office/Essential Cell/English District/Zone/Cell")
@@ -70,7 +71,7 @@ Public Class LandingPageTests
         Assert.Contains(LinkText(html, "MyCtc1"), groups.Take(slots).Select(AddressOf Name))
         Assert.Contains(download, WebUtility.HtmlDecode(html))
         If page.EndsWith("Elim") OrElse page.EndsWith("SELDETIA") Then
-            Assert.Contains(pastor.Name, Regex.Match(html, "id=""lblContactZP""[^>]*>([^<]*)<").Groups(1).Value)
+            Assert.Contains(pastor.Name & " &lt;Ps&gt;", Regex.Match(html, "id=""lblContactZP""[^>]*>([^<]*)<").Groups(1).Value)
             Assert.Contains("href=""NotifyLeaders.aspx?Type=ZP&amp;GroupID=" & groups(0) & """", html)
         End If
     End Sub

@@ -59,6 +59,10 @@ Public Class MembershipSummaryTests
         Dim html = S.GetPage("Membership.aspx?PID=" & p.PersonID, stranger.LoginID)
         Assert.Contains(NoPermission, html)
         Assert.DoesNotContain("M-SECRET", html)
+        Dim saved = S.PostBack("Membership.aspx?PID=" & p.PersonID, html, stranger.LoginID, button:="btnSave",
+                               fields:=New Dictionary(Of String, String) From {{"MemberNo", "M-STRANGER"}})
+        Assert.DoesNotContain("Save successful!", saved)
+        Assert.Equal("M-SECRET", Stored(p, "MemberNo"))
     End Sub
 
     <Theory>
@@ -66,7 +70,7 @@ Public Class MembershipSummaryTests
     <InlineData("PersonSummary_Seltano")>
     Public Sub PersonSummaryShowsTheParticularsOnlyToSomeoneAllowed(page As String)
         Dim p = S.NewPerson(), stranger = S.NewPerson()
-        S.Exec("UPDATE tblCtcPersons SET Title = 'Rev', BirthdayDD = '1', BirthdayMM = '1', BirthdayYY = '1990' WHERE PersonID = @p0", p.PersonID)
+        S.Exec("UPDATE tblCtcPersons SET Title = 'Rev', DisplayName = 'Tan <Ah Kow>', BirthdayDD = '1', BirthdayMM = '1', BirthdayYY = '1990' WHERE PersonID = @p0", p.PersonID)
         S.Exec("UPDATE tblCtcRoles SET Tel1 = '61234567', Mobile = '91234567', AddrP1 = '12 Kent Road' WHERE RoleID = @p0", p.RoleID)
         S.Exec("INSERT INTO tblCtcMembership (PersonID, MemberNo, Status) VALUES (@p0, 'M-777', 'Active')", p.PersonID)
         For Each kv In {"Marital Status=Married", "Occupation=Engineer", "Current School=Rivervale Primary", "Educational Level=Degree"}
@@ -80,6 +84,7 @@ Public Class MembershipSummaryTests
             Assert.Contains(shown, html)
         Next
         Assert.Matches("id=""lblTitle""[^>]*>Rev<", html)
+        Assert.Matches("id=""DisplayName""[^>]*>Tan &lt;Ah Kow&gt;<", html)
         Dim refused = S.GetPage(page & ".aspx?PID=" & p.PersonID, stranger.LoginID)
         Assert.Contains(NoPermission, refused)
         Assert.DoesNotContain(p.First, refused)

@@ -54,7 +54,9 @@ Public Class MyProfileTests
     <InlineData("MyProfile_HOPE.aspx")>
     Public Sub OpenShowsTheProfileAndEditSaveStoresChanges(page As String)
         Dim p = Profiled()
+        S.Exec("UPDATE tblCtcPersons SET DisplayName = 'Tan <Ah Kow>' WHERE PersonID = @p0", p.PersonID)
         Dim html = S.GetPage(page, p.LoginID)
+        Assert.Matches("id=""lblDisplayName""[^>]*>Tan &lt;Ah Kow&gt;<", html)
         Assert.Equal(p.First, Value(html, "txtFirstName"))
         Assert.Equal(p.Last, Value(html, "txtLastName"))
         Assert.Matches("<input[^>]*value=""F""[^>]*checked|<input[^>]*checked=""checked""[^>]*value=""F""", html)
@@ -73,6 +75,19 @@ Public Class MyProfileTests
         Assert.Equal("Mr", Person(p, "Title")) ' the first title of the list
         Assert.Equal("Singapore", Person(p, "Country")) ' kept though not touched
         Assert.Equal("O'Brien", Value(S.GetPage(page, p.LoginID), "txtLastName"))
+    End Sub
+
+    <Theory>
+    <InlineData("MyProfile.aspx")>
+    <InlineData("MyProfile_SOLNEZO.aspx")>
+    <InlineData("MyProfile_HOPE.aspx")>
+    Public Sub AnotherPersonsProfileOpensOnlyForASecurityAdmin(page As String)
+        Dim p = Profiled(), stranger = S.NewPerson(), admin = S.NewPerson()
+        S.SecGroup(admin, "Security Admin")
+        Dim refused = S.GetPage(page & "?PID=" & p.PersonID, stranger.LoginID)
+        Assert.Contains("alert('You do not have permission to view this record.')", refused)
+        Assert.DoesNotContain(p.First, refused)
+        Assert.Equal(p.First, Value(S.GetPage(page & "?PID=" & p.PersonID, admin.LoginID), "txtFirstName"))
     End Sub
 
     <Theory>
@@ -220,6 +235,7 @@ Public Class MyProfileTests
     <Fact>
     Public Sub HopeAddsAndDeletesAFamilyRelation()
         Dim p = Profiled(), q = S.NewPerson()
+        S.Exec("UPDATE tblCtcPersons SET LastName = 'Tan <Jr>' WHERE PersonID = @p0", p.PersonID)
         Dim rel = Site.Unique("Aunt")
         S.Exec("INSERT INTO tblCtcRelationSetUp (RelationshipAB, RelKeyAB, RelSexA, RelationshipLevel) VALUES (@p0, @p1, 'F', 1)", rel & "/Nephew", rel)
         Dim edit = S.PostBack("MyProfile_HOPE.aspx", S.GetPage("MyProfile_HOPE.aspx", p.LoginID), p.LoginID, button:="btnEdit")
@@ -227,6 +243,8 @@ Public Class MyProfileTests
         Dim added = S.PostBack("MyProfile_HOPE.aspx", edit, p.LoginID, button:="btnAdd",
                                fields:=F("FamilyACTBPerson", q.Name & " (" & q.RoleID & ")", "ddlRelation", relValue))
         Assert.Contains(">" & q.Name & "<", added)
+        Assert.Contains("Tan &lt;Jr&gt; " & p.First & " <B>", added) ' the names shown as text
+        Assert.DoesNotContain("<Jr>", added)
         Assert.Equal(2, CInt(S.Exec("SELECT COUNT(*) FROM tblCtcRelationships WHERE RoleID_A IN (@p0, @p1) AND RoleID_B IN (@p0, @p1)", p.RoleID, q.RoleID)))
 
         Dim deleted = S.PostBack("MyProfile_HOPE.aspx", added, p.LoginID, target:="btnDelete")
@@ -251,11 +269,14 @@ Public Class MyProfileTests
         Dim saved = S.PostBack("OnlineSignup_PRIBEVAN.aspx", html, 0, button:="btnSave", fields:=F("rblTitle", "Mr", "txtFirstName", "Kai",
                                "txtMiddleName", "Ming", "txtLastName", last, "txtNRIC", nric, "rblSex", "M", "ddlBirthdayDD", "5", "ddlBirthdayMM", "6",
                                "txtBirthdayYY", "1985", "txtPostalCode", "119000", "txtAddrP1", "3 Dover Road", "txtTel1", "61112222",
-                               "txtEmail1", "kai@example.com", "txtPwd", "pw1"))
+                               "txtEmail1", "kai@example.com", "txtPwd", "pw1"),
+                               files:=New Dictionary(Of String, Tuple(Of String, Byte())) From {{"qafImgPhoto", Tuple.Create("me.png", New Byte() {137, 80, 78, 71})}})
         Assert.Contains("alert('Signup successfully.')", saved)
         Dim row = S.Rows("SELECT PersonID, DisplayName, LoginID, FirstName FROM tblCtcPersons WHERE EntityKey = @p0", nric).Rows(0)
         Assert.Equal("Ming" & last, row("DisplayName"))
         Assert.Equal("3 Dover Road", S.Exec("SELECT AddrP1 FROM tblCtcRoles WHERE PersonID = @p0 AND PostalCode = '119000'", row("PersonID")))
+        Assert.Equal("Photo.png", S.Exec("SELECT UF.FileName FROM tblCtcRoles R INNER JOIN tblKBNuggetFiles NF ON NF.InfoID = R.InfoID " &
+                                         "INNER JOIN tblKBUploadFiles UF ON UF.FileID = NF.FileID WHERE R.PersonID = @p0", row("PersonID")))
         Assert.Equal(nric, S.Exec("SELECT UserName FROM tblSecLogins WHERE LoginID = @p0", row("LoginID")))
     End Sub
 

@@ -47,6 +47,18 @@ Public Class NotifyLeadersTests
     End Sub
 
     <Fact>
+    Public Sub ALeaderWithoutAnEmailDropsNoOtherAddress()
+        Dim zone = CInt(S.Exec("SELECT ParentGroupID FROM tblCtcGroupsLayout WHERE ChildGroupID = @p0", Cell))
+        Dim zoneNoMail = S.NewPerson(), zoneOther = S.NewPerson(), cellNoMail = S.NewPerson(), cellOther = S.NewPerson()
+        S.Exec("UPDATE tblCtcRoles SET Email1 = NULL WHERE RoleID IN (@p0, @p1)", zoneNoMail.RoleID, cellNoMail.RoleID)
+        S.Join(zoneNoMail, zone, "Leader") : S.Join(zoneOther, zone, "Leader")
+        S.Join(cellNoMail, Cell, "Leader") : S.Join(cellOther, Cell, "Leader")
+        Dim html = S.GetPage("NotifyLeaders.aspx?Type=ZP&GroupID=" & Cell, Leader.LoginID)
+        Assert.Equal({Pastor.Email, zoneOther.Email}, Value(html, "txtTo").Split(","c).OrderBy(Function(x) x <> Pastor.Email))
+        Assert.Equal({Leader.Email, cellOther.Email}, Value(html, "txtCc").Split(","c).OrderBy(Function(x) x <> Leader.Email))
+    End Sub
+
+    <Fact>
     Public Sub SendingWithoutAMessageIsRefused()
         Dim url = "NotifyLeaders.aspx?Type=ZP&GroupID=" & Cell
         Dim sent = S.PostBack(url, S.GetPage(url, Leader.LoginID), Leader.LoginID, target:="cfmSendEmail")

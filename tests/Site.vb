@@ -33,7 +33,7 @@ Public Class Site
             If f.EndsWith(".aspx") OrElse f.EndsWith(".ashx") OrElse f.EndsWith("web.config") Then File.Copy(f, Path.Combine(Dir, Path.GetFileName(f)))
         Next
         CopyDir(Path.Combine(src, "bin"), Path.Combine(Dir, "bin"))
-        For Each d In {"Mail", "Logs", "KB"} : Directory.CreateDirectory(Path.Combine(Dir, "App_Data", d)) : Next
+        For Each d In {"Mail", "Logs", "KB", "Files"} : Directory.CreateDirectory(Path.Combine(Dir, "App_Data", d)) : Next
         Db = Path.Combine(Dir, "App_Data", "VelsaVel.db")
         SqlServer.Setup.RunScripts(Db, Path.Combine(Root, "stubs", "SqlServer", "schema.sql"))
 
