@@ -740,7 +740,7 @@ ProcessRequest_Error:
         End If
         Dim start As Integer = RoleA.LastIndexOf("(")
         Dim last As Integer = RoleA.LastIndexOf(")")
-        Dim iLen As Integer = last - (start + 1)
+        Dim iLen As Integer = Math.Max(last - (start + 1), 0)
         Dim rolebid As Integer = 0
         Dim RolebIDStr As String = RoleA.Substring(start + 1, iLen)
         rolebid = modData.NZInt(RolebIDStr, 0)

@@ -33,12 +33,12 @@ Public Class LandingPage_Elim
                         TakeAtt1.Visible = True : TakeAtt1.Text = NZStr(DR("GroupName"), "")
                         TakeAtt1.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(DR("GroupID"), 0)
                         EditHist1.Visible = True : EditHist1.Text = NZStr(DR("GroupName"), "")
-                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & NZStr(DR("GroupName"), "")
+                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(DR("GroupName"), ""))
                     Case 2
                         TakeAtt2.Visible = True : TakeAtt2.Text = NZStr(DR("GroupName"), "")
                         TakeAtt2.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(DR("GroupID"), 0)
                         EditHist2.Visible = True : EditHist2.Text = NZStr(DR("GroupName"), "")
-                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & NZStr(DR("GroupName"), "")
+                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(DR("GroupName"), ""))
                     Case Else : Exit For
                 End Select
                 nRows += 1
@@ -94,10 +94,10 @@ Public Class LandingPage_Elim
                 Select Case nRows
                     Case 1
                         MyCtc1.Visible = True : MyCtc1.Text = NZStr(DR("GroupName"), "")
-                        MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & NZStr(DR("GroupName"), "")
+                        MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(DR("GroupName"), ""))
                     Case 2
                         MyCtc2.Visible = True : MyCtc2.Text = NZStr(DR("GroupName"), "")
-                        MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & NZStr(DR("GroupName"), "")
+                        MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & NZInt(DR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(DR("GroupName"), ""))
                     Case Else : Exit For
                 End Select
                 nRows += 1

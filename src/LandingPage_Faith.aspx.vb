@@ -126,12 +126,12 @@ Public Class LandingPage_Faith
                         MyCtc1.Visible = True
                         CType(MyCtc1, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
                         MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & _
-                                     NZInt(aDR("GroupID"), 0) & "&Title=" & NZStr(aDR("GroupName"), "")
+                                     NZInt(aDR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(aDR("GroupName"), ""))
                     Case 2
                         MyCtc2.Visible = True
                         CType(MyCtc2, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
                         MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & _
-                                     NZInt(aDR("GroupID"), 0) & "&Title=" & NZStr(aDR("GroupName"), "")
+                                     NZInt(aDR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(aDR("GroupName"), ""))
                     Case Else
                         Exit For
                 End Select

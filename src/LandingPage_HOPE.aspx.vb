@@ -83,7 +83,7 @@ Public Class LandingPage_HOPE
                         CType(EditHist1, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
                         ' Same group as the attendance link, but this one opens tab 4; the My
                         ' Groups links below pass no TabKey.
-                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & NZStr(drTmp("GroupName"), "")
+                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case 2
                         TakeAtt2.Visible = True
@@ -91,7 +91,7 @@ Public Class LandingPage_HOPE
                         TakeAtt2.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & NZInt(iCurUserPID, 0)
                         EditHist2.Visible = True
                         CType(EditHist2, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
-                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & NZStr(drTmp("GroupName"), "")
+                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case 3
                         TakeAtt3.Visible = True
@@ -99,7 +99,7 @@ Public Class LandingPage_HOPE
                         TakeAtt3.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & NZInt(iCurUserPID, 0)
                         EditHist3.Visible = True
                         CType(EditHist3, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
-                        EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & NZStr(drTmp("GroupName"), "")
+                        EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case Else
                         Exit For
@@ -143,15 +143,15 @@ Public Class LandingPage_HOPE
                                 Case 1
                                     MyCtc1.Visible = True
                                     CType(MyCtc1, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
-                                    MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & NZStr(drTmp3("GroupName"), "")
+                                    MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case 2
                                     MyCtc2.Visible = True
                                     CType(MyCtc2, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
-                                    MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & NZStr(drTmp3("GroupName"), "")
+                                    MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case 3
                                     MyCtc3.Visible = True
                                     CType(MyCtc3, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
-                                    MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & NZStr(drTmp3("GroupName"), "")
+                                    MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case Else
                                     Exit For
                             End Select

@@ -66,7 +66,7 @@ Public Class LandingPage_PRIBEVAN
                         ' TabKey=4 opens the history tab for the group; the leader links below use
                         ' TabKey=2.
                         EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" &
-                                        NZInt(dr("GroupID"), 0) & "&Title=" & NZStr(dr("GroupName"), "")
+                                        NZInt(dr("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName"), ""))
 
 
                     Case 2
@@ -76,7 +76,7 @@ Public Class LandingPage_PRIBEVAN
                         EditHist2.Visible = True
                         EditHist2.Text = NZStr(dr("GroupName"), "")
                         EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" &
-                                        NZInt(dr("GroupID"), 0) & "&Title=" & NZStr(dr("GroupName"), "")
+                                        NZInt(dr("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName"), ""))
 
 
                     Case 3
@@ -86,7 +86,7 @@ Public Class LandingPage_PRIBEVAN
                         EditHist3.Visible = True
                         EditHist3.Text = NZStr(dr("GroupName"), "")
                         EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" &
-                                        NZInt(dr("GroupID"), 0) & "&Title=" & NZStr(dr("GroupName"), "")
+                                        NZInt(dr("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName"), ""))
 
                     Case Else
                         Exit For
@@ -131,20 +131,20 @@ Public Class LandingPage_PRIBEVAN
                                     MyCtc1.Visible = True
                                     MyCtc1.Text = NZStr(dr2("GroupName"), "")
                                     MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" &
-                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & NZStr(dr2("GroupName"), "")
+                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr2("GroupName"), ""))
 
 
                                 Case 2
                                     MyCtc2.Visible = True
                                     MyCtc2.Text = NZStr(dr2("GroupName"), "")
                                     MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" &
-                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & NZStr(dr2("GroupName"), "")
+                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr2("GroupName"), ""))
 
                                 Case 3
                                     MyCtc3.Visible = True
                                     MyCtc3.Text = NZStr(dr2("GroupName"), "")
                                     MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" &
-                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & NZStr(dr2("GroupName"), "")
+                                                 NZInt(dr2("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(dr2("GroupName"), ""))
 
                                 Case Else
                                     Exit For

@@ -75,7 +75,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "4" & _
                         "&TabParam=" & NZInt(oDR("GroupID")) & _
-                        "&Title=" & NZStr(oDR("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR("GroupName")))
                     Case 2
                         TakeAtt2.Visible = True
                         TakeAtt2.Text = NZStr(oDR("GroupName"))
@@ -87,7 +87,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "4" & _
                         "&TabParam=" & NZInt(oDR("GroupID")) & _
-                        "&Title=" & NZStr(oDR("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR("GroupName")))
                     Case 3
                         TakeAtt3.Visible = True
                         TakeAtt3.Text = NZStr(oDR("GroupName"))
@@ -99,7 +99,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "4" & _
                         "&TabParam=" & NZInt(oDR("GroupID")) & _
-                        "&Title=" & NZStr(oDR("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR("GroupName")))
                     ' There are only three slots per section; any further groups are not shown.
                     Case Else
                         Exit For
@@ -207,7 +207,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "2" & _
                         "&TabParam=" & NZInt(oDR1("GroupID")) & _
-                        "&Title=" & NZStr(oDR1("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR1("GroupName")))
                     Case 2
                         MyCtc2.Visible = True
                         MyCtc2.Text = NZStr(oDR1("GroupName"))
@@ -216,7 +216,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "2" & _
                         "&TabParam=" & NZInt(oDR1("GroupID")) & _
-                        "&Title=" & NZStr(oDR1("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR1("GroupName")))
                     Case 3
                         MyCtc3.Visible = True
                         MyCtc3.Text = NZStr(oDR1("GroupName"))
@@ -225,7 +225,7 @@ Public Class LandingPage_SELDETIA
                         "&DynType=" & "Groups" & _
                         "&TabKey=" & "2" & _
                         "&TabParam=" & NZInt(oDR1("GroupID")) & _
-                        "&Title=" & NZStr(oDR1("GroupName"))
+                        "&Title=" & Uri.EscapeDataString(NZStr(oDR1("GroupName")))
                     Case Else
                         Exit For
                 End Select

@@ -69,21 +69,21 @@ Partial Class LandingPage_SOLNEZO
                         TakeAtt1.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(dr("GroupID"))
                         EditHist1.Visible = True
                         EditHist1.Text = NZStr(dr("GroupName"))
-                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                        EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                     Case 2
                         TakeAtt2.Visible = True
                         TakeAtt2.Text = NZStr(dr("GroupName"))
                         TakeAtt2.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(dr("GroupID"))
                         EditHist2.Visible = True
                         EditHist2.Text = NZStr(dr("GroupName"))
-                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                        EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                     Case 3
                         TakeAtt3.Visible = True
                         TakeAtt3.Text = NZStr(dr("GroupName"))
                         TakeAtt3.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(dr("GroupID"))
                         EditHist3.Visible = True
                         EditHist3.Text = NZStr(dr("GroupName"))
-                        EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                        EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                     Case Else
                         Exit For
                 End Select
@@ -132,15 +132,15 @@ Partial Class LandingPage_SOLNEZO
                                 Case 1
                                     MyCtc1.Visible = True
                                     MyCtc1.Text = NZStr(dr("GroupName"))
-                                    MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                                    MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                                 Case 2
                                     MyCtc2.Visible = True
                                     MyCtc2.Text = NZStr(dr("GroupName"))
-                                    MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                                    MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                                 Case 3
                                     MyCtc3.Visible = True
                                     MyCtc3.Text = NZStr(dr("GroupName"))
-                                    MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & NZStr(dr("GroupName"))
+                                    MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(dr("GroupID")) & "&Title=" & Uri.EscapeDataString(NZStr(dr("GroupName")))
                                 Case Else
                                     Exit For
                             End Select

@@ -85,6 +85,7 @@ ErrHandler:
         Exit Sub
 ErrHandler:
         ModuleLog("VelsaVel.Membership.aspx.vb Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotifyUrgent)
+        lblError.Text = "Error saving record! Please try again and check with your administrator if this persists."
     End Sub
 
 End Class

@@ -172,7 +172,7 @@ Partial Public Class MyProfile_HOPE
         ExecSQLDR(IsMinistrySQl, dtMinistry)
 
         For Each dr As DataRow In dtMinistry.Rows
-            ddlMinistryName.Items.Add(dr("TagName"))
+            If ddlMinistryName.Items.FindByText(dr("TagName")) Is Nothing Then ddlMinistryName.Items.Add(dr("TagName"))
         Next
 
         lblMembType.Text = ExecSQLScalar("SELECT MemberType FROM tblCtcMembership WHERE PersonID=" & SQLQuotes(PersonID, DBType.DBNumeric))
@@ -742,6 +742,8 @@ EH:
         Return 1
 
 errorhandling:
+        ModuleLog("VelsaVel.MyProfile_HOPE.aspx.vb UpdateOtherDetails Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify)
+        lblError.Text &= "Error saving other details.<br>"
         Return 0
     End Function
 
@@ -771,6 +773,8 @@ errorhandling:
         Return 1
 
 errorhandling:
+        ModuleLog("VelsaVel.MyProfile_HOPE.aspx.vb UpdateMinistry Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify)
+        lblError.Text &= "Error saving ministry.<br>"
         Return 0
     End Function
 

@@ -128,7 +128,7 @@ Public Class OnlineSignup_PRIBEVAN
         spEditInfo.Attributes("style") = "display:block;"
     End Sub
     Protected Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
-        DoInsert()
+        If Page.IsValid Then DoInsert()
     End Sub
 
     Private Sub qafImgPhoto_OnFileUploaded(ByVal sender As Object, ByVal e As EventArgs) Handles qafImgPhoto.OnFileUploaded

@@ -87,7 +87,7 @@ ErrHandler:
     End Function
 
     Private Function GetParentLeaderEmails(ByVal childGroupID As Integer) As String
-        Dim TSQL As String = "DECLARE @Result nvarchar(500); " & _
+        Dim TSQL As String = "DECLARE @Result nvarchar(MAX); " & _
         "SELECT @Result=COALESCE(@Result+',','')+PR.Email1 " & _
         "FROM tblCtcGroupsLayout GL " & _
         "INNER JOIN tblCtcGroupRoles GR ON GL.ParentGroupID=GR.GroupID " & _
@@ -99,7 +99,7 @@ ErrHandler:
     End Function
 
     Private Function GetGroupLeaderEmails(ByVal leaderGroupID As Integer) As String
-        Dim TSQL As String = "DECLARE @Result nvarchar(500); " & _
+        Dim TSQL As String = "DECLARE @Result nvarchar(MAX); " & _
         "SELECT @Result=COALESCE(@Result+',','')+PR.Email1 " & _
         "FROM tblCtcGroupRoles GR " & _
         "INNER JOIN tblCtcRoleTags RT ON GR.TagName=RT.TagName " & _

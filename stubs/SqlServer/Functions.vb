@@ -68,7 +68,7 @@ Friend Module Fns
         Return Text(a) & Text(b)
     End Function
 
-    ''' <summary>CAST to a T-SQL type (INT, BIT, DATETIME, DATE, NVARCHAR(n)); the types of variables, parameters and columns.</summary>
+    ''' <summary>CAST to a T-SQL type (INT, BIT, DATETIME, DATE, NVARCHAR(n), NVARCHAR(MAX)); the types of variables, parameters and columns.</summary>
     Public Function ConvertTo(v As Object, typ As String) As Object
         If v Is Nothing OrElse String.IsNullOrEmpty(typ) Then Return v
         Dim p = typ.IndexOf("("c)
@@ -84,7 +84,7 @@ Friend Module Fns
                 Return If(typ = "DATE", dt.ToString("yyyy-MM-dd", Inv), FormatDate(dt))
             Case "NVARCHAR"
                 Dim s = Text(v)
-                Dim n = CInt(typ.Substring(p + 1, typ.Length - p - 2))
+                Dim n = If(typ.EndsWith("(MAX)"), Integer.MaxValue, CInt(typ.Substring(p + 1, typ.Length - p - 2)))
                 Return If(s.Length > n, s.Substring(0, n), s)
         End Select
         Return v
