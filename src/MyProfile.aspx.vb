@@ -322,7 +322,7 @@ Public Class MyProfile
 			Dim dlist As GridView = e.Row.FindControl("dgGroups")
 			Dim RoleName As String = NZStr(e.Row.DataItem("RoleName"))
 
-            dlist.Visible = HideRole(RoleName)
+            dlist.Visible = ShowRole(RoleName)
 
             dlist.Attributes.Add("style", "margin-bottom:10px;")
             If Len(RoleName) > 0 Then
@@ -339,7 +339,7 @@ Public Class MyProfile
                 Dim dt As New DataTable
                 If ExecSQLDR(str, dt) > 0 Then
 
-                    dlist.Columns(0).HeaderText = NZStr("You are " & IIf(isVowel(RoleName), "a ", "") & RoleName & " of the following group(s):")
+                    dlist.Columns(0).HeaderText = NZStr("You are " & IIf(TakesArticleA(RoleName), "a ", "") & RoleName & " of the following group(s):")
                     dlist.DataSource = dt
                     dlist.DataBind()
 
@@ -401,7 +401,7 @@ Public Class MyProfile
 		End If
 	End Function
 
-	Private Function isVowel(Input As String) As Boolean
+	Private Function TakesArticleA(Input As String) As Boolean
 		Dim tmp As String = Left(Input, 1)
 		If CBool(InStr("AEIOU", tmp)) Then
 			Return False
@@ -410,7 +410,7 @@ Public Class MyProfile
 		End If
 	End Function
 
-	Private Function HideRole(RoleName As String) As Boolean
+	Private Function ShowRole(RoleName As String) As Boolean
 		Return Not NZBool(ExecSQLScalar("SELECT Count(LookupKey) FROM tblCtcLookup WHERE LookupCat='HideRole' AND LookupKey=" & modData.SQLQuotes(RoleName)))
 	End Function
 #End Region

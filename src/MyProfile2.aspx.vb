@@ -370,9 +370,9 @@ Public Class MyProfile2
             Dim dgGroups As GridView = e.Row.FindControl("dgGroups")
             Dim RoleName As String = NZStr(e.Row.DataItem("RoleName"), "")
 
-            ' HideRole returns True when the role is not listed, so a role listed under 'HideRole'
+            ' ShowRole returns True when the role is not listed, so a role listed under 'HideRole'
             ' gets a hidden grid.
-            dgGroups.Visible = HideRole(RoleName)
+            dgGroups.Visible = ShowRole(RoleName)
 
             dgGroups.Attributes.Add("style", "margin-bottom:10px;")
 
@@ -386,10 +386,10 @@ Public Class MyProfile2
                                                     " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dtGroups As New DataTable
                 If ExecSQLDR(sqlGetNormalGroups, dtGroups) > 0 Then
-                    ' isVowel returns True when the name does not start with an uppercase vowel,
+                    ' TakesArticleA returns True when the name does not start with an uppercase vowel,
                     ' so "a " is added only in that case. For example, "Leader" gives "You are a
                     ' Leader of …" and "Elder" gives "You are Elder of …".
-                    dgGroups.Columns(0).HeaderText = NZStr("You are " & IIf(isVowel(RoleName), "a ", "") & RoleName & " of the following group(s):", "")
+                    dgGroups.Columns(0).HeaderText = NZStr("You are " & IIf(TakesArticleA(RoleName), "a ", "") & RoleName & " of the following group(s):", "")
                     dgGroups.DataSource = dtGroups
                     dgGroups.DataBind()
                 End If
@@ -477,7 +477,7 @@ Public Class MyProfile2
     End Function
 
 
-    Private Function isVowel(Input As String) As Boolean
+    Private Function TakesArticleA(Input As String) As Boolean
         Dim sStart As String = Left(Input, 1)
         If InStr("AEIOU", sStart) <> 0 Then
             Return False
@@ -486,7 +486,7 @@ Public Class MyProfile2
         End If
     End Function
 
-    Private Function HideRole(RoleName As String) As Boolean
+    Private Function ShowRole(RoleName As String) As Boolean
         Dim sqlCheck As String = "SELECT Count(LookupKey) FROM tblCtcLookup WHERE LookupCat='HideRole' AND LookupKey=" & SQLQuotes(RoleName, DBType.DBStringN)
         Dim bResult As Boolean = NZBool(ExecSQLScalar(sqlCheck), False)
         Return Not bResult

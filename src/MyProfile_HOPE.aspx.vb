@@ -568,7 +568,7 @@ EH:
         If e.Row.RowType = DataControlRowType.Separator Or e.Row.RowType = DataControlRowType.DataRow Then
             Dim dg As GridView = CType(e.Row.FindControl("dgGroups"), GridView)
             Dim RoleName As String = NZStr(e.Row.DataItem("RoleName"), "")
-            dg.Visible = HideRole(RoleName)
+            dg.Visible = ShowRole(RoleName)
             dg.Attributes.Add("style", "margin-bottom:10px;")
 
             If Len(RoleName) > 0 Then
@@ -582,7 +582,7 @@ EH:
                                  " WHERE PersonID=" & SQLQuotes(NZInt(PersonID), DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(RoleName, ""), DBType.DBStringN) & " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dt As New DataTable
                 If ExecSQLDR(strSQL, dt) > 0 Then
-                    dg.Columns(0).HeaderText = NZStr("You are " & IIf(isVowel(RoleName), "a ", "") & RoleName & " of the following group(s):", "")
+                    dg.Columns(0).HeaderText = NZStr("You are " & IIf(TakesArticleA(RoleName), "a ", "") & RoleName & " of the following group(s):", "")
                     dg.DataSource = dt
                     dg.DataBind()
                 End If
@@ -644,14 +644,14 @@ EH:
         End If
     End Function
 
-    Private Function isVowel(ByVal Input As String) As Boolean
+    Private Function TakesArticleA(ByVal Input As String) As Boolean
         Select Case InStr("AEIOU", Left(Input, 1))
             Case Is > 0 : Return False
             Case Else : Return True
         End Select
     End Function
 
-    Private Function HideRole(ByVal RoleName As String) As Boolean
+    Private Function ShowRole(ByVal RoleName As String) As Boolean
         Return Not NZBool(ExecSQLScalar("SELECT Count(LookupKey) FROM tblCtcLookup WHERE LookupCat='HideRole' AND LookupKey=" & SQLQuotes(RoleName, DBType.DBStringN)), False)
     End Function
 

@@ -304,8 +304,8 @@ Partial Public Class MyProfile_SOLNEZO
             Dim dgGroups As GridView = CType(e.Row.FindControl("dgGroups"), GridView)
 
             Dim oRole As String = NZStr(e.Row.DataItem("RoleName"), "")
-            Dim bHideRole As Boolean = HideRole(oRole)
-            dgGroups.Visible = bHideRole
+            Dim bShowRole As Boolean = ShowRole(oRole)
+            dgGroups.Visible = bShowRole
             dgGroups.Attributes.Add("style", "margin-bottom:10px;")
             If Len(oRole) > 0 Then
                 Dim roleGroupsSQL As String = _
@@ -319,7 +319,7 @@ Partial Public Class MyProfile_SOLNEZO
                     " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dtGroups As New DataTable
                 If ExecSQLDR(roleGroupsSQL, dtGroups, 240, False, "") > 0 Then
-                    dgGroups.Columns(0).HeaderText = NZStr("You are " & IIf(isVowel(oRole), "a ", "") & oRole & " of the following group(s):", "")
+                    dgGroups.Columns(0).HeaderText = NZStr("You are " & IIf(TakesArticleA(oRole), "a ", "") & oRole & " of the following group(s):", "")
                     dgGroups.DataSource = dtGroups
                     dgGroups.DataBind()
                 End If
@@ -385,7 +385,7 @@ Partial Public Class MyProfile_SOLNEZO
     End Function
 
 
-    Private Function isVowel(ByVal Input As String) As Boolean
+    Private Function TakesArticleA(ByVal Input As String) As Boolean
         Const VOWEL As String = "AEIOU"
         Dim FirstLetter As String = Left(Input, 1)
 
@@ -396,7 +396,7 @@ Partial Public Class MyProfile_SOLNEZO
         Return True
     End Function
 
-    Private Function HideRole(ByVal RoleName As String) As Boolean
+    Private Function ShowRole(ByVal RoleName As String) As Boolean
         Return Not (NZBool(ExecSQLScalar("SELECT Count(LookupKey) FROM tblCtcLookup WHERE LookupCat='HideRole' AND LookupKey=" & SQLQuotes(RoleName, DBType.DBStringN), 240, False, ""), False))
     End Function
 

@@ -154,7 +154,7 @@ Public Class OnlineSignup_PRIBEVAN
                 & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & qafImgPhoto.AttachmentReplacesFileID
         End If
     End Sub
-    Private Function isVowel(ByVal Input As String) As Boolean
+    Private Function TakesArticleA(ByVal Input As String) As Boolean
         Dim firstLetter As String = Left(Input, 1)
         If InStr("AEIOU", firstLetter) Then
             Return False
