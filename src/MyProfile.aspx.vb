@@ -49,11 +49,11 @@ Public Class MyProfile
 
 #Region "Particulars"
 	Private Sub LoadParticulars(ByVal iPersonID As Integer)
-        Dim sBirthdayDD, sBirthdayMM, sAddrStyle, sAddrHouseNo, sAddrUnitNo, sAddrBuilding, sAddrStreet, sSex As String
+        Dim sBirthdayDD, sBirthdayMM, sLoginID, sAddrHouseNo, sAddrUnitNo, sAddrBuilding, sAddrStreet, sSex As String
         sSex = String.Empty
         sBirthdayDD = String.Empty
         sBirthdayMM = String.Empty
-        sAddrStyle = String.Empty
+        sLoginID = String.Empty
         sAddrHouseNo = String.Empty
         sAddrUnitNo = String.Empty
         sAddrBuilding = String.Empty
@@ -61,9 +61,9 @@ Public Class MyProfile
 
 		qafImgPhoto.InfoID = GetPersonInfoID(iPersonID)
 
-		Dim sSalutaion As String = ""
+		Dim sSalutation As String = ""
 		Call GetPersonDetails2(iPersonID,
-			   sSalutaion,
+			   sSalutation,
 			   txtFirstName.Text,
 			   txtMiddleName.Text,
 			   txtLastName.Text,
@@ -72,12 +72,12 @@ Public Class MyProfile
 			   sSex,
 			   sBirthdayDD, sBirthdayMM,
 			   txtBirthdayYY.Text, Nothing,
-			   sAddrStyle, sAddrHouseNo, sAddrUnitNo, sAddrBuilding, sAddrStreet,
+			   sLoginID, sAddrHouseNo, sAddrUnitNo, sAddrBuilding, sAddrStreet,
 			   txtOtherName.Text, Nothing, Nothing, lblError.Text)
 
-		Me.ViewState("LID") = NZInt(sAddrStyle)
+		Me.ViewState("LID") = NZInt(sLoginID)
 		lblDisplayName.Text = Server.HtmlEncode(Me.txtDisplayName.Text)
-		AssignDDL(sSalutaion, rblTitle)
+		AssignDDL(sSalutation, rblTitle)
 		AssignDDL(sSex, rblSex)
 		AssignDDL(sBirthdayDD, ddlBirthdayDD)
 		AssignDDL(sBirthdayMM, ddlBirthdayMM)
@@ -97,19 +97,19 @@ Public Class MyProfile
 #Region "Me: Roles"
 	Private Sub LoadRoles(ByVal iPersonID As Integer, Optional ByVal iRoleID As Integer = -1)
 		Dim sTitle As String = ""
-		Dim sAddrStyle As String, sAddrLevel As String, sCountry As String
-		sAddrStyle = ""
+		Dim sLoginID As String, sAddrLevel As String, sCountry As String
+		sLoginID = ""
 		sAddrLevel = ""
 		sCountry = ""
 		Dim sAddrUnitNo As String = ""
 		Dim sAddrBuilding As String = ""
 
-		GetRoleDetails2(iRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, sAddrStyle, Nothing, Nothing, Nothing,
+		GetRoleDetails2(iRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, sLoginID, Nothing, Nothing, Nothing,
 							txtAddrP1.Text, txtAddrP2.Text, txtAddrP3.Text, txtAddrP4.Text, Nothing, txtCity.Text, txtState.Text, sCountry, txtPostalCode.Text, txtTel1.Text,
 							txtTel2.Text, txtFax.Text, txtMobile.Text, txtEmail1.Text, txtEmail2.Text, Nothing, Nothing, sAddrLevel, sTitle, sAddrUnitNo, sAddrBuilding,
 			   Nothing, Nothing)
 
-		Me.ViewState("LID") = NZInt(sAddrStyle)
+		Me.ViewState("LID") = NZInt(sLoginID)
 
 		AssignDDL(sCountry, ddlCountry, True)
 		txtCountry.Text = NZStr(sCountry)

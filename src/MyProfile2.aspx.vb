@@ -60,15 +60,15 @@ Public Class MyProfile2
         Dim sDetail4 As String = String.Empty
 
         Me.qafImgPhoto.InfoID = GetPersonInfoID(iPersonID)
-        Dim sTelLabel As String = ""
+        Dim sTitle As String = ""
 
-        Call GetPersonDetails2(iPersonID, sTelLabel, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, txtSuffix.Text, txtDisplayName.Text, sSex, sBirthDay, sBirthMonth, txtBirthdayYY.Text, , sLoginID, sDetail1, sDetail2, sDetail3, sDetail4, txtOtherName.Text, , , lblError.Text)
+        Call GetPersonDetails2(iPersonID, sTitle, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, txtSuffix.Text, txtDisplayName.Text, sSex, sBirthDay, sBirthMonth, txtBirthdayYY.Text, , sLoginID, sDetail1, sDetail2, sDetail3, sDetail4, txtOtherName.Text, , , lblError.Text)
 
         Me.ViewState.Item("LID") = NZInt(sLoginID, 0)
 
         lblDisplayName.Text = Server.HtmlEncode(txtDisplayName.Text)
 
-        AssignDDL(sTelLabel, rblTitle)
+        AssignDDL(sTitle, rblTitle)
         AssignDDL(sSex, rblSex)
         AssignDDL(sBirthDay, ddlBirthdayDD)
         AssignDDL(sBirthMonth, ddlBirthdayMM)

@@ -62,7 +62,7 @@ Partial Public Class MyProfile_SOLNEZO
         sSex = String.Empty
         sBirthdayDD = String.Empty
         sBirthdayMM = String.Empty
-        Dim sEmail1 = String.Empty
+        Dim sLoginID = String.Empty
         Dim sEmail2 = String.Empty
         Dim sFax = String.Empty
         Dim sTel2 = String.Empty
@@ -74,10 +74,10 @@ Partial Public Class MyProfile_SOLNEZO
 
         GetPersonDetails2(iPersonID, sSalutation, txtFirstName.Text, txtMiddleName.Text, txtLastName.Text, _
             txtSuffix.Text, txtDisplayName.Text, sSex, sBirthdayDD, sBirthdayMM, txtBirthdayYY.Text, Nothing, _
-            sEmail1, sEmail2, sTel1, sTel2, sFax, txtOtherName.Text, Nothing, Nothing, lblError.Text)
+            sLoginID, sEmail2, sTel1, sTel2, sFax, txtOtherName.Text, Nothing, Nothing, lblError.Text)
 
         '-- Personal particulars
-        Me.ViewState("LID") = NZInt(sEmail1, 0)
+        Me.ViewState("LID") = NZInt(sLoginID, 0)
         lblDisplayName.Text = Server.HtmlEncode(txtDisplayName.Text)
 
         AssignDDL(sSalutation, rblTitle, False, "", 0, True)
@@ -105,17 +105,17 @@ Partial Public Class MyProfile_SOLNEZO
         Dim sAddrP3 = ""
         Dim sAddrP2 = ""
         Dim sAddrP1 = ""
-        Dim sRoleName = ""
+        Dim sLoginID = ""
         '--> Address details
         GetRoleDetails2(iRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, _
-                   Nothing, Nothing, Nothing, Nothing, Nothing, sRoleName, _
+                   Nothing, Nothing, Nothing, Nothing, Nothing, sLoginID, _
                    Nothing, Nothing, Nothing, txtAddrP1.Text, txtAddrP2.Text, txtAddrP3.Text, txtAddrP4.Text, _
                    Nothing, txtCity.Text, txtState.Text, sCountry, txtPostalCode.Text, _
                    txtTel1.Text, txtTel2.Text, txtFax.Text, txtMobile.Text, txtEmail1.Text, txtEmail2.Text, _
                    Nothing, Nothing, _
                    sAddrP1, sAddrP2, sAddrP3, sAddrP4, _
                    Nothing, Nothing)
-        Me.ViewState("LID") = NZInt(sRoleName, 0)
+        Me.ViewState("LID") = NZInt(sLoginID, 0)
 
         '-- Address details
         AssignDDL(sCountry, ddlCountry, True, "", 0, True)
