@@ -264,36 +264,36 @@ ProcessRequest_Error:
             End Select
         Next
         Dim strRetMsg As String = ""
-        Dim PersonID As Integer = 0
-        Dim CurrentLoginID As Integer = iContact.GetCurrentPersonID()
+        Dim RoleID As Integer = 0
+        Dim PersonID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
-            CurrentLoginID = modData.NZInt(Data.PID, 0)
-            If CurrentLoginID > 0 AndAlso Not HasPersonPermission(CurrentLoginID, iContact.Permission.Edit) Then Exit Sub
+            PersonID = modData.NZInt(Data.PID, 0)
+            If PersonID > 0 AndAlso Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         Else
-            CurrentLoginID = IGWebAppSecure.Main.GetCurrentEntityID()
+            PersonID = IGWebAppSecure.Main.GetCurrentEntityID()
         End If
         Dim iLoginId As Integer = IGWebAppSecure.Main.GetCurrentLoginID()
-        If modData.NZInt(CurrentLoginID, 0) <= 0 Then
+        If modData.NZInt(PersonID, 0) <= 0 Then
             If modData.NZInt(modData.ExecSQLScalar("SELECT TOP 1 1 FROM vwCtcPRoles WHERE EntityKey = " & modData.SQLQuotes(EntityKey, modData.DBType.DBStringN)), 0) = 0 Then
                 'Insert new user if the relevant info not found.
-                CurrentLoginID = iContact2.CreatePersonEntity(EntityKey, Title, FirstName, MiddleName, LastName, OtherName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, PersonRemarks, 0, False, "Default", strRetMsg)
-                If CurrentLoginID > 0 Then
-                    PersonID = iContact2.CreateRoleEntity(CurrentLoginID, Organisation, Designation, Department, Address, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, 0, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, Nothing, 0, False, strRetMsg)
+                PersonID = iContact2.CreatePersonEntity(EntityKey, Title, FirstName, MiddleName, LastName, OtherName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, PersonRemarks, 0, False, "Default", strRetMsg)
+                If PersonID > 0 Then
+                    RoleID = iContact2.CreateRoleEntity(PersonID, Organisation, Designation, Department, Address, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, 0, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, Nothing, 0, False, strRetMsg)
                     Dim iNewID As Integer
                     iNewID = IGWebAppSecure.Main.AddNewUser(EntityKey, DisplayName, "A", pwd)
-                    modData.ExecSQLScalar("UPDATE tblCtcPersons SET LoginID=" & modData.NZInt(iNewID, 0) & " WHERE PersonID=" & modData.NZInt(CurrentLoginID, 0))
-                    modData.ExecSQLNonQuery("INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & CurrentLoginID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & ");")
+                    modData.ExecSQLScalar("UPDATE tblCtcPersons SET LoginID=" & modData.NZInt(iNewID, 0) & " WHERE PersonID=" & modData.NZInt(PersonID, 0))
+                    modData.ExecSQLNonQuery("INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & PersonID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & ");")
                     Dim sSQL As String = Nothing
                     If Len(GrpType4) > 0 Then
                         sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(PersonID, 0) & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
-                                "AND RoleID = " & modData.NZInt(PersonID, 0) & "; " & _
-                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & PersonID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
                     Else
                         sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(PersonID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
-                               "AND RoleID = " & modData.NZInt(PersonID, 0) & "; " & _
-                               "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & PersonID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
+                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
+                               "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                               "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
                     End If
                     ModuleLog("Deletion of congregation roletag: " & sSQL)
                     modData.ExecSQLNonQuery(sSQL)
@@ -303,27 +303,27 @@ ProcessRequest_Error:
                 Exit Sub
             End If
         Else
-            iContact2.UpdatePersonEntity(CurrentLoginID, EntityKey, Nothing, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, OtherName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, PersonRemarks, Nothing, True, Nothing)
-            PersonID = modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID = " & modData.SQLQuotes(CurrentLoginID, modData.DBType.DBNumeric) & " AND LEN(ISNULL(Organisation, '')) = 0;")
+            iContact2.UpdatePersonEntity(PersonID, EntityKey, Nothing, Title, FirstName, MiddleName, LastName, Suffix, DisplayName, OtherName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, PersonRemarks, Nothing, True, Nothing)
+            RoleID = modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID = " & modData.SQLQuotes(PersonID, modData.DBType.DBNumeric) & " AND LEN(ISNULL(Organisation, '')) = 0;")
 
             ' Update Role data
-            iContact2.UpdateRoleEntity(modData.NZInt(PersonID, 0), Nothing, Organisation, Designation, Department, Address, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, Nothing, True, Nothing)
+            iContact2.UpdateRoleEntity(modData.NZInt(RoleID, 0), Nothing, Organisation, Designation, Department, Address, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, Nothing, True, Nothing)
 
             ' Update my membership data
-            modData.ExecSQLNonQuery("UPDATE tblCtcMembership SET MaStat = " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & " WHERE PersonID = " & CurrentLoginID & "; " & _
-                                    "IF @@ROWCOUNT = 0 BEGIN INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & CurrentLoginID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & "); END ")
+            modData.ExecSQLNonQuery("UPDATE tblCtcMembership SET MaStat = " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & " WHERE PersonID = " & PersonID & "; " & _
+                                    "IF @@ROWCOUNT = 0 BEGIN INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & PersonID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & "); END ")
 
             Dim sSQL As String = Nothing
             If Len(GrpType4) > 0 Then
                 sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(PersonID, 0) & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
-                                "AND RoleID = " & modData.NZInt(PersonID, 0) & "; " & _
-                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & PersonID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
             Else
                 sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(PersonID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
-                               "AND RoleID = " & modData.NZInt(PersonID, 0) & "; " & _
-                               "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & PersonID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
+                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
+                               "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                               "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
             End If
             ModuleLog("Deletion of congregation roletag: " & sSQL)
             modData.ExecSQLNonQuery(sSQL)
@@ -732,17 +732,17 @@ ProcessRequest_Error:
     Private Sub SaveRelation(ByVal Data As Object, RAW_JSON As String)
         Dim strSQL As String = String.Empty
         Dim dt As DataTable = Nothing
-        Dim RoleA As String = modData.NZStr(Data.RoleID, "")
-        Dim CurrentRoleID As Integer = iContact.GetCurrentPersonID()
+        Dim RoleB As String = modData.NZStr(Data.RoleID, "")
+        Dim PersonID As Integer = iContact.GetCurrentPersonID()
         If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
-            CurrentRoleID = modData.NZInt(Data.PID, 0)
-            If Not HasPersonPermission(CurrentRoleID, iContact.Permission.Edit) Then Exit Sub
+            PersonID = modData.NZInt(Data.PID, 0)
+            If Not HasPersonPermission(PersonID, iContact.Permission.Edit) Then Exit Sub
         End If
-        Dim start As Integer = RoleA.LastIndexOf("(")
-        Dim last As Integer = RoleA.LastIndexOf(")")
+        Dim start As Integer = RoleB.LastIndexOf("(")
+        Dim last As Integer = RoleB.LastIndexOf(")")
         Dim iLen As Integer = Math.Max(last - (start + 1), 0)
         Dim rolebid As Integer = 0
-        Dim RolebIDStr As String = RoleA.Substring(start + 1, iLen)
+        Dim RolebIDStr As String = RoleB.Substring(start + 1, iLen)
         rolebid = modData.NZInt(RolebIDStr, 0)
         ModuleLog(rolebid, SeverityLvl.DebugInfo)
         Dim strErrMsg As String = String.Empty
@@ -756,13 +756,13 @@ ProcessRequest_Error:
             SendJSON(ResultCodes.BadInput, strErrMsg)
             Exit Sub
         End If
-        strSQL = "SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & CurrentRoleID & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"
+        strSQL = "SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & PersonID & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"
         Dim roleaid As Integer = modData.NZInt(modData.ExecSQLScalar(strSQL), 0)
         strSQL = "SELECT  Count(*) FROM tblCtcRelationships " & _
                  "WHERE (RoleID_A=" & modData.SQLQuotes(rolebid, modData.DBType.DBStringN) & " AND RoleID_B=" & modData.SQLQuotes(roleaid, modData.DBType.DBStringN) & ") " & _
                  "OR (RoleID_B=" & modData.SQLQuotes(rolebid, modData.DBType.DBStringN) & " AND RoleID_A=" & modData.SQLQuotes(roleaid, modData.DBType.DBStringN) & ")"
-        Dim CheckExistinngRelation As Integer = CInt(modData.ExecSQLScalar(strSQL))
-        If CheckExistinngRelation > 1 Then
+        Dim ExistingRelations As Integer = CInt(modData.ExecSQLScalar(strSQL))
+        If ExistingRelations > 1 Then
             strErrMsg = strErrMsg & "Relationship Exist"
             SendJSON(ResultCodes.RelationshipTblError_Exist, strErrMsg)
             Exit Sub

@@ -837,14 +837,14 @@ errorhandling:
         ElseIf RelationID <= 0 Then : strError &= "<BR> Relation Required" : Return False
         End If
 
-        Dim CurrentRoleIDA, NewRoleID_A, NewRoleID_B As Integer
+        Dim ExistingRelations, NewRoleID_A, NewRoleID_B As Integer
 
         NewRoleID_B = NZInt(ExecSQLScalar("SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & GetPersonID(RoleID) & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"))
         NewRoleID_A = NZInt(pRoleID)
 
-        CurrentRoleIDA = ExecSQLScalar("SELECT  Count(*) FROM tblCtcRelationships WHERE (RoleID_A=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_B=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ") OR (RoleID_B=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_A=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ")")
+        ExistingRelations = ExecSQLScalar("SELECT  Count(*) FROM tblCtcRelationships WHERE (RoleID_A=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_B=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ") OR (RoleID_B=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_A=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ")")
 
-        If CurrentRoleIDA > 1 Then : strError &= "<BR> Relationship Exist" : Return False
+        If ExistingRelations > 1 Then : strError &= "<BR> Relationship Exist" : Return False
         ElseIf NewRoleID_A = NewRoleID_B Then : strError &= "<BR> You cannot create relationship to your self" : Return False
         End If
         Return True
