@@ -165,19 +165,19 @@ Public Class LandingPage_PRIBEVAN
         End If
 
         ' Security-group checks use the login ID, while the group queries above use the person ID.
-        Dim whatsql As String = "SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Payment Coordinator' AND LoginID = " & GetCurrentLoginID()
+        strSQL = "SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Payment Coordinator' AND LoginID = " & GetCurrentLoginID()
 
 
-        If ExecSQLScalar(whatsql, 240, False, "") > 0 Then
+        If ExecSQLScalar(strSQL, 240, False, "") > 0 Then
             ModuleLog("SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Payment Coordinator' AND LoginID = " & GetCurrentLoginID(), modLogging.SeverityLvl.InfoOnly, False, False)
             pnlCollection.Visible = True
         End If
 
         ' Members of the Finance Report group get pnlGroupReg.
-        whatsql = "SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Finance Report' AND LoginID = " & GetCurrentLoginID()
+        strSQL = "SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Finance Report' AND LoginID = " & GetCurrentLoginID()
 
 
-        If ExecSQLScalar(whatsql, 240, False, "") > 0 Then
+        If ExecSQLScalar(strSQL, 240, False, "") > 0 Then
             ModuleLog("SELECT COUNT(*) FROM tblSecGroupPersons SGP INNER JOIN tblSecGroups SG ON SGP.SecGroupID = SG.SecGroupID WHERE SecGroupName = 'Finance Report' AND LoginID = " & GetCurrentLoginID(), modLogging.SeverityLvl.InfoOnly, False, False)
             pnlGroupReg.Visible = True
         End If

@@ -18,7 +18,7 @@ Public Class LandingPage_SELDETIA
     End Sub
 
     Private Sub InitLinks()
-        Dim sSQL As String, oDR As DataRow, R As DataTable, oDR1 As DataRow
+        Dim sSQL As String, oDR As DataRow, oDT As DataTable, oDR1 As DataRow
         Dim lPersonID As Integer
         Dim iCnt As Integer = 0, ZPGroupID As Integer, DPGroupID As Integer
         Dim DPGroupLabel As String, ZPGroupLabel As String
@@ -53,16 +53,16 @@ Public Class LandingPage_SELDETIA
             "FROM vwAttendanceTakers " &
             "WHERE PersonID=" & lPersonID & " " &
             "ORDER BY DispOrder"
-        R = Nothing
+        oDT = Nothing
         ' The counter starts at 1 so the first row fills slot 1. Rows arrive in DispOrder, so the
         ' three lowest DispOrder groups get the slots.
         iCnt = 1
-        If ExecSQLDR(sSQL, R) > 0 Then
+        If ExecSQLDR(sSQL, oDT) > 0 Then
             pnlTakeAtt.Visible = True
             pnlEditHist.Visible = True
             ' Each group fills a matching pair: a take-attendance link and an edit-history link
             ' (tab 4) for the same GroupID.
-            For Each oDR In R.Rows
+            For Each oDR In oDT.Rows
                 Select Case iCnt
                     Case 1
                         TakeAtt1.Visible = True
@@ -192,12 +192,12 @@ Public Class LandingPage_SELDETIA
                "FROM vwGenesisLeaders " &
                "WHERE PersonID=" & lPersonID & " " &
                "ORDER BY GroupName"
-        ' R and the counter are reset because this query reuses them after the attendance query.
-        R = Nothing
+        ' oDT and the counter are reset because this query reuses them after the attendance query.
+        oDT = Nothing
         iCnt = 1
-        If ExecSQLDR(sSQL, R) > 0 Then
+        If ExecSQLDR(sSQL, oDT) > 0 Then
             pnlMyCtc.Visible = True
-            For Each oDR1 In R.Rows
+            For Each oDR1 In oDT.Rows
                 Select Case iCnt
                     Case 1
                         MyCtc1.Visible = True

@@ -52,8 +52,8 @@ Partial Public Class MyProfile_HOPE
             LoadOthers()
 
             'Load User Group
-            Dim usneGroup As String = NZStr(ExecSQLScalar("SELECT Description FROM tblCtcLookup WHERE LookupCat='UseOldGroups'"))
-            Dim bUseNormalGroup As Boolean = NZBool(usneGroup, False)
+            Dim UseOldGroups As String = NZStr(ExecSQLScalar("SELECT Description FROM tblCtcLookup WHERE LookupCat='UseOldGroups'"))
+            Dim bUseNormalGroup As Boolean = NZBool(UseOldGroups, False)
             dgNormalGroups.Visible = bUseNormalGroup
             gvGroups.Visible = Not bUseNormalGroup
 
@@ -622,8 +622,8 @@ EH:
 
     Function isGroupLeader(ByVal GroupType As String, RoleName As String) As String
         If NZInt(ExecSQLScalar("SELECT Count(LookupKey) FROM tblCtcLookup WHERE LookupCat='islGroupLeader' AND LookupKey=" & SQLQuotes(GroupType, DBType.DBStringN) & " AND Description=" & SQLQuotes(RoleName, DBType.DBStringN)), 0) > 0 Then
-            Dim Lets As String = "SELECT Description FROM tblCtcLookup WHERE LookupCat='iscGroupLeader' AND LookupKey=" & SQLQuotes(GroupType, DBType.DBStringN)
-            Return " (" & NZStr(ExecSQLScalar(Lets), "") & ")"
+            Dim strSQL As String = "SELECT Description FROM tblCtcLookup WHERE LookupCat='iscGroupLeader' AND LookupKey=" & SQLQuotes(GroupType, DBType.DBStringN)
+            Return " (" & NZStr(ExecSQLScalar(strSQL), "") & ")"
         Else
             Return ""
         End If
