@@ -273,7 +273,7 @@ ProcessRequest_Error:
             PersonID = IGWebAppSecure.Main.GetCurrentEntityID()
         End If
         Dim iLoginId As Integer = IGWebAppSecure.Main.GetCurrentLoginID()
-        If modData.NZInt(PersonID, 0) <= 0 Then
+        If PersonID <= 0 Then
             If modData.NZInt(modData.ExecSQLScalar("SELECT TOP 1 1 FROM vwCtcPRoles WHERE EntityKey = " & modData.SQLQuotes(EntityKey, modData.DBType.DBStringN)), 0) = 0 Then
                 'Insert new user if the relevant info not found.
                 PersonID = iContact2.CreatePersonEntity(EntityKey, Title, FirstName, MiddleName, LastName, OtherName, Suffix, DisplayName, Sex, BirthdayDD, BirthdayMM, BirthdayYY, PersonRemarks, 0, False, "Default", strRetMsg)
@@ -281,18 +281,18 @@ ProcessRequest_Error:
                     RoleID = iContact2.CreateRoleEntity(PersonID, Organisation, Designation, Department, Address, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, 0, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, Nothing, 0, False, strRetMsg)
                     Dim iNewID As Integer
                     iNewID = IGWebAppSecure.Main.AddNewUser(EntityKey, DisplayName, "A", pwd)
-                    modData.ExecSQLScalar("UPDATE tblCtcPersons SET LoginID=" & modData.NZInt(iNewID, 0) & " WHERE PersonID=" & modData.NZInt(PersonID, 0))
+                    modData.ExecSQLScalar("UPDATE tblCtcPersons SET LoginID=" & iNewID & " WHERE PersonID=" & PersonID)
                     modData.ExecSQLNonQuery("INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & PersonID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & ");")
                     Dim sSQL As String = Nothing
                     If Len(GrpType4) > 0 Then
                         sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
-                                "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "AND RoleID = " & RoleID & "; " & _
                                 "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
                     Else
                         sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
-                               "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType = " & "'Congregation'" & ") " & _
+                               "AND RoleID = " & RoleID & "; " & _
                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
                     End If
                     ModuleLog("Deletion of congregation roletag: " & sSQL)
@@ -307,7 +307,7 @@ ProcessRequest_Error:
             RoleID = modData.ExecSQLScalar("SELECT RoleID FROM vwCtcPRoles WHERE PersonID = " & modData.SQLQuotes(PersonID, modData.DBType.DBNumeric) & " AND LEN(ISNULL(Organisation, '')) = 0;")
 
             ' Update Role data
-            iContact2.UpdateRoleEntity(modData.NZInt(RoleID, 0), Nothing, Organisation, Designation, Department, Address, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, Nothing, True, Nothing)
+            iContact2.UpdateRoleEntity(RoleID, Nothing, Organisation, Designation, Department, Address, AddrP1, AddrP2, AddrP3, AddrP4, AddrP5, City, State, Country, PostalCode, Tel1, Tel2, Fax, Mobile, Email1, Email2, Website1, Website2, Nothing, True, Nothing)
 
             ' Update my membership data
             modData.ExecSQLNonQuery("UPDATE tblCtcMembership SET MaStat = " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & " WHERE PersonID = " & PersonID & "; " & _
@@ -316,13 +316,13 @@ ProcessRequest_Error:
             Dim sSQL As String = Nothing
             If Len(GrpType4) > 0 Then
                 sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
-                                "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "AND RoleID = " & RoleID & "; " & _
                                 "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
             Else
                 sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & modData.NZInt(RoleID, 0) & " AND GroupType = " & "'Congregation'" & ") " & _
-                               "AND RoleID = " & modData.NZInt(RoleID, 0) & "; " & _
+                               "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType = " & "'Congregation'" & ") " & _
+                               "AND RoleID = " & RoleID & "; " & _
                                "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
             End If
             ModuleLog("Deletion of congregation roletag: " & sSQL)

@@ -51,11 +51,11 @@ Public Class LandingPage_Faith
                 Select Case Ctr
                     Case 1
                         TakeAtt1.Visible = True
-                        CType(TakeAtt1, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
+                        TakeAtt1.Text = NZStr(aDR("GroupName"), "")
                         TakeAtt1.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(aDR("GroupID"), 0)
                     Case 2
                         TakeAtt2.Visible = True
-                        CType(TakeAtt2, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
+                        TakeAtt2.Text = NZStr(aDR("GroupName"), "")
                         TakeAtt2.URL = "../EventAttendance/EventAttendance.aspx?GroupID=" & NZInt(aDR("GroupID"), 0)
                     Case Else
                         Exit For
@@ -124,12 +124,12 @@ Public Class LandingPage_Faith
                 Select Case Ctr
                     Case 1
                         MyCtc1.Visible = True
-                        CType(MyCtc1, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
+                        MyCtc1.Text = NZStr(aDR("GroupName"), "")
                         MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & _
                                      NZInt(aDR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(aDR("GroupName"), ""))
                     Case 2
                         MyCtc2.Visible = True
-                        CType(MyCtc2, System.Web.UI.WebControls.LinkButton).Text = NZStr(aDR("GroupName"), "")
+                        MyCtc2.Text = NZStr(aDR("GroupName"), "")
                         MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=2&TabParam=" & _
                                      NZInt(aDR("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(aDR("GroupName"), ""))
                     Case Else

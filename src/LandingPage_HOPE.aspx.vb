@@ -77,28 +77,28 @@ Public Class LandingPage_HOPE
                 Select Case lMax
                     Case 1
                         TakeAtt1.Visible = True
-                        CType(TakeAtt1, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
-                        TakeAtt1.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & NZInt(iCurUserPID, 0)
+                        TakeAtt1.Text = NZStr(drTmp("GroupName"), "")
+                        TakeAtt1.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & iCurUserPID
                         EditHist1.Visible = True
-                        CType(EditHist1, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
+                        EditHist1.Text = NZStr(drTmp("GroupName"), "")
                         ' Same group as the attendance link, but this one opens tab 4; the My
                         ' Groups links below pass no TabKey.
                         EditHist1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case 2
                         TakeAtt2.Visible = True
-                        CType(TakeAtt2, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
-                        TakeAtt2.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & NZInt(iCurUserPID, 0)
+                        TakeAtt2.Text = NZStr(drTmp("GroupName"), "")
+                        TakeAtt2.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & iCurUserPID
                         EditHist2.Visible = True
-                        CType(EditHist2, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
+                        EditHist2.Text = NZStr(drTmp("GroupName"), "")
                         EditHist2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case 3
                         TakeAtt3.Visible = True
-                        CType(TakeAtt3, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
-                        TakeAtt3.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & NZInt(iCurUserPID, 0)
+                        TakeAtt3.Text = NZStr(drTmp("GroupName"), "")
+                        TakeAtt3.URL = "../EventAttendance/Attendance01.aspx?GID=" & NZInt(drTmp("GroupID"), 0) & "&PID=" & iCurUserPID
                         EditHist3.Visible = True
-                        CType(EditHist3, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp("GroupName"), "")
+                        EditHist3.Text = NZStr(drTmp("GroupName"), "")
                         EditHist3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabKey=4&TabParam=" & NZInt(drTmp("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp("GroupName"), ""))
 
                     Case Else
@@ -142,15 +142,15 @@ Public Class LandingPage_HOPE
                             Select Case lMax
                                 Case 1
                                     MyCtc1.Visible = True
-                                    CType(MyCtc1, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
+                                    MyCtc1.Text = NZStr(drTmp3("GroupName"), "")
                                     MyCtc1.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case 2
                                     MyCtc2.Visible = True
-                                    CType(MyCtc2, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
+                                    MyCtc2.Text = NZStr(drTmp3("GroupName"), "")
                                     MyCtc2.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case 3
                                     MyCtc3.Visible = True
-                                    CType(MyCtc3, Web.UI.WebControls.LinkButton).Text = NZStr(drTmp3("GroupName"), "")
+                                    MyCtc3.Text = NZStr(drTmp3("GroupName"), "")
                                     MyCtc3.URL = "../../BCMain/tabs.htm?Prefix=Ctc&DynType=Groups&TabParam=" & NZInt(drTmp3("GroupID"), 0) & "&Title=" & Uri.EscapeDataString(NZStr(drTmp3("GroupName"), ""))
                                 Case Else
                                     Exit For
@@ -176,7 +176,7 @@ Public Class LandingPage_HOPE
         sSQL = "SELECT COUNT(*) FROM tblSecGroupPersons P LEFT JOIN tblSecGroups G ON P.SecGroupID=G.SecGroupID" &
                 " INNER JOIN (	SELECT Target,AdminTarget FROM tblFAFacilities ) F ON " &
                 "(F.Target LIKE '%{'+ G.SecGroupName + '}%' OR F.AdminTarget LIKE '%{'+ G.SecGroupName + '}%') " &
-                "WHERE P.LoginID=" & NZInt(iCurLoginID, 0)
+                "WHERE P.LoginID=" & iCurLoginID
         ' Counts facilities whose Target or AdminTarget holds one of the login's security group
         ' names in braces, so group Staff matches "{Staff}"; a null result counts as 0 and keeps
         ' the links hidden.

@@ -17,9 +17,9 @@ Public Class Membership
 
         PersonID = NZInt(Request.QueryString("PID"), 0)
 
-        If Not (iContact.iContact.HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.Edit) Or _
-                iContact.iContact.HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.ViewDetail) Or _
-                iContact.iContact.HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.View)) Then
+        If Not (iContact.iContact.HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Or _
+                iContact.iContact.HavePersonPermission(PersonID, iContact.iContact.Permission.ViewDetail) Or _
+                iContact.iContact.HavePersonPermission(PersonID, iContact.iContact.Permission.View)) Then
             Me.ClientScript.RegisterClientScriptBlock(Me.GetType, "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")
             Exit Sub
         End If
@@ -32,7 +32,7 @@ Public Class Membership
             LoadData()
         End If
 
-        ClientScript.GetPostBackEventReference(btnSave, btnSave.ID.ToString)
+        ClientScript.GetPostBackEventReference(btnSave, btnSave.ID)
         Exit Sub
 ' Errors are only logged; the user sees no message.
 ErrHandler:

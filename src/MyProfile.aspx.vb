@@ -16,7 +16,7 @@ Public Class MyProfile
 			pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID"))))
 			If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
 		Else
-			PersonID = NZInt(modData.ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID)))
+			PersonID = NZInt(modData.ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & LoginID))
 			pRoleID = NZInt(GetPersonalRoleID(PersonID))
 		End If
 		If Not Page.IsPostBack Then
@@ -271,18 +271,18 @@ Public Class MyProfile
 			' remember this linkage.
 			qafImgPhoto.AttachmentReplacesFileID = qafImgPhoto.SavedFileID
 			qafImgPhoto.Text = "Click to replace the photo"
-			qafImgPhoto.ImageUrl = Request.ApplicationPath & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & CStr(qafImgPhoto.AttachmentReplacesFileID)
+			qafImgPhoto.ImageUrl = Request.ApplicationPath & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & qafImgPhoto.AttachmentReplacesFileID
 		End If
 	End Sub
 
 	Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles qafImgPhoto.OnInfoIDChange
-		If NZInt(pRoleID) = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : Me.ViewState("PRoleID") = pRoleID
+		If pRoleID = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : Me.ViewState("PRoleID") = pRoleID
 		UpdatePersonRoleContact2(pRoleID, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, qafImgPhoto.InfoID, lblError.Text)
         If qafImgPhoto.AttachmentReplacesFileID <> qafImgPhoto.SavedFileID Then
             ' remember this linkage.
             qafImgPhoto.AttachmentReplacesFileID = qafImgPhoto.SavedFileID
             qafImgPhoto.Text = "Click to replace the photo"
-            qafImgPhoto.ImageUrl = Request.ApplicationPath & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & CStr(qafImgPhoto.AttachmentReplacesFileID)
+            qafImgPhoto.ImageUrl = Request.ApplicationPath & "/iKB/InfoNugget/ExtFunc/ThumbnailAccess.aspx?fileid=" & qafImgPhoto.AttachmentReplacesFileID
 
         End If
 
@@ -293,7 +293,7 @@ Public Class MyProfile
 
 #Region "Groups"
 	Private Sub loadGroups(ByVal PersonID As Integer)
-		Dim str As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & NZInt(PersonID) & ")"
+		Dim str As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & PersonID & ")"
 		Dim dt As New DataTable
 		If ExecSQLDR(str, dt) > 0 Then
 			gvGroups.DataSource = dt
@@ -333,7 +333,7 @@ Public Class MyProfile
                                     " INNER JOIN tblCtcGroups ON tblCtcGroupRoles.GroupID = tblCtcGroups.GroupID " &
                                     " INNER JOIN tblCtcGroupTypeTemplate ON tblCtcGroups.GroupType = tblCtcGroupTypeTemplate.GroupType " &
                                     " INNER JOIN vwCtcPRoles ON vwCtcPRoles.RoleID = tblCtcRoleTags.RoleID " &
-                                    " WHERE PersonID=" & SQLQuotes(NZInt(PersonID)) &
+                                    " WHERE PersonID=" & SQLQuotes(PersonID) &
                                     " AND RoleName=" & SQLQuotes(NZStr(RoleName)) &
                                     " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dt As New DataTable

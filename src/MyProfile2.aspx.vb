@@ -17,7 +17,7 @@ Public Class MyProfile2
 
         ' TOP 1 picks one person when a login maps to several role rows. With no match the ID
         ' becomes 0.
-        PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID)))
+        PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & LoginID))
         pRoleID = NZInt(GetPersonalRoleID(PersonID))
         If Page.IsPostBack = False Then
 
@@ -312,7 +312,7 @@ Public Class MyProfile2
     End Sub
 
     Private Sub qafImgPhoto_OnInfoIDChange(sender As Object, e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
-        If NZInt(pRoleID) = 0 Then
+        If pRoleID = 0 Then
             pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
             ViewState("PRoleID") = pRoleID
         End If
@@ -327,7 +327,7 @@ Public Class MyProfile2
 
     Private Sub loadGroups(PersonID As Integer)
         Dim sqlGetGroups As String = "SELECT  DISTINCT RoleName " &
-                                    "FROM  [dbo].[tfCtc_GetMyProfileGroups] (" & NZInt(PersonID) & " )"
+                                    "FROM  [dbo].[tfCtc_GetMyProfileGroups] (" & PersonID & " )"
 
         Dim dtGroups As New DataTable
         ' The grid is bound only when rows come back, so with no groups it stays unbound and shows
@@ -382,7 +382,7 @@ Public Class MyProfile2
                                                     " INNER JOIN tblCtcGroups ON tblCtcGroupRoles.GroupID = tblCtcGroups.GroupID " &
                                                     " INNER JOIN tblCtcGroupTypeTemplate ON tblCtcGroups.GroupType = tblCtcGroupTypeTemplate.GroupType " &
                                                     " INNER JOIN vwCtcPRoles ON vwCtcPRoles.RoleID = tblCtcRoleTags.RoleID " &
-                                                    " WHERE PersonID=" & SQLQuotes(NZInt(PersonID, 0), DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(RoleName, ""), DBType.DBStringN) &
+                                                    " WHERE PersonID=" & SQLQuotes(PersonID, DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(RoleName, ""), DBType.DBStringN) &
                                                     " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dtGroups As New DataTable
                 If ExecSQLDR(sqlGetNormalGroups, dtGroups) > 0 Then

@@ -25,7 +25,7 @@ Partial Public Class MyProfile_HOPE
             pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID"))))
             If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
         Else
-            PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID)))
+            PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & LoginID))
             pRoleID = NZInt(GetPersonalRoleID(PersonID))
         End If
         If ddlRelation.SelectedIndex > 0 Then : RelationInfo.Attributes("style") = "DISPLAY: block;" : Else : RelationInfo.Attributes("style") = "DISPLAY: none;" : End If
@@ -527,7 +527,7 @@ EH:
     End Sub
 
     Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles qafImgPhoto.OnInfoIDChange
-        If NZInt(pRoleID) = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : ViewState("PRoleID") = pRoleID
+        If pRoleID = 0 Then pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1 : ViewState("PRoleID") = pRoleID
         UpdatePersonRoleContact2(pRoleID, , , , , , , , , , , , , , , , , , , , , , , , , , , , , , qafImgPhoto.InfoID, lblError.Text)
         If qafImgPhoto.AttachmentReplacesFileID <> qafImgPhoto.SavedFileID Then
             qafImgPhoto.AttachmentReplacesFileID = qafImgPhoto.SavedFileID
@@ -538,7 +538,7 @@ EH:
     End Sub
 
     Private Sub loadGroups(ByVal PersonID As Integer)
-        Dim strSQL As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & NZInt(PersonID) & ")"
+        Dim strSQL As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & PersonID & ")"
         Dim dt As New DataTable
         If ExecSQLDR(strSQL, dt) > 0 Then
             gvGroups.DataSource = dt
@@ -579,7 +579,7 @@ EH:
                                  " INNER JOIN tblCtcGroups ON tblCtcGroupRoles.GroupID = tblCtcGroups.GroupID " & _
                                  " INNER JOIN tblCtcGroupTypeTemplate ON tblCtcGroups.GroupType = tblCtcGroupTypeTemplate.GroupType " & _
                                  " INNER JOIN vwCtcPRoles ON vwCtcPRoles.RoleID = tblCtcRoleTags.RoleID " & _
-                                 " WHERE PersonID=" & SQLQuotes(NZInt(PersonID), DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(RoleName, ""), DBType.DBStringN) & " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
+                                 " WHERE PersonID=" & SQLQuotes(PersonID, DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(RoleName, ""), DBType.DBStringN) & " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dt As New DataTable
                 If ExecSQLDR(strSQL, dt) > 0 Then
                     dg.Columns(0).HeaderText = NZStr("You are " & IIf(TakesArticleA(RoleName), "a ", "") & RoleName & " of the following group(s):", "")
@@ -596,7 +596,7 @@ EH:
                 Dim lnk As IGWebAppSecure.RedirectLinkButton = CType(e.Row.FindControl("rlbtnGroup"), IGWebAppSecure.RedirectLinkButton)
                 Dim lnk2 As IGWebAppSecure.RedirectLinkButton = CType(e.Row.FindControl("rlbtnAttendance"), IGWebAppSecure.RedirectLinkButton)
                 Dim dg As GridView = CType(e.Row.FindControl("dgGroups"), GridView)
-                CType(lnk, LinkButton).Text = NZStr(e.Row.DataItem("Groups"), "") & _
+                lnk.Text = NZStr(e.Row.DataItem("Groups"), "") & _
                     IIf(Len(NZStr(getSubGroup(NZInt(e.Row.DataItem("GroupID"), 0)), "")) > 0, " (" & getSubGroup(NZInt(e.Row.DataItem("GroupID"), 0)) & ")", "") & _
                     isGroupLeader(NZStr(e.Row.DataItem("GroupType"), ""), NZStr(e.Row.DataItem("RoleName"), ""))
                 lnk.URL &= NZInt(e.Row.DataItem("GroupID"), 0)
@@ -840,7 +840,7 @@ errorhandling:
         Dim ExistingRelations, NewRoleID_A, NewRoleID_B As Integer
 
         NewRoleID_B = NZInt(ExecSQLScalar("SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & GetPersonID(RoleID) & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"))
-        NewRoleID_A = NZInt(pRoleID)
+        NewRoleID_A = pRoleID
 
         ExistingRelations = ExecSQLScalar("SELECT  Count(*) FROM tblCtcRelationships WHERE (RoleID_A=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_B=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ") OR (RoleID_B=" & SQLQuotes(NewRoleID_A, DBType.DBStringN) & " AND RoleID_A=" & SQLQuotes(NewRoleID_B, DBType.DBStringN) & ")")
 
@@ -854,7 +854,7 @@ errorhandling:
         Dim NewRoleID_A, NewRoleID_B As Integer
 
         NewRoleID_B = NZInt(ExecSQLScalar("SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & GetPersonID(RoleID) & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"))
-        NewRoleID_A = NZInt(pRoleID) : Dim PersonID_A As Integer = NZInt(PersonID)
+        NewRoleID_A = pRoleID : Dim PersonID_A As Integer = PersonID
 
         If NZInt(RelationshipAdd(NewRoleID_A, NewRoleID_B, RelLookUpID, , , strError)) > 0 Then
             LoadRelation()
@@ -865,7 +865,7 @@ errorhandling:
     Private Sub dgRelationship_DeleteCommand(source As Object, e As DataGridCommandEventArgs) Handles dgRelationship.DeleteCommand
         Dim strLID As String, PersonID_A As Integer
         strLID = e.Item.Cells(0).Text
-        PersonID_A = NZInt(PersonID)
+        PersonID_A = PersonID
         If NZInt(RelationshipRemove(strLID, lblError.Text)) > 0 Then
             LoadRelation()
         End If

@@ -20,7 +20,7 @@ Partial Public Class MyProfile_SOLNEZO
             pRoleID = NZInt(GetPersonalRoleID(Integer.Parse(Request.QueryString("PID")), Nothing), 0)
             If Not HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Then CloseMe("You do not have permission to view this record.")
         Else
-            PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & NZInt(LoginID, 0), 240, False, ""), 0)
+            PersonID = NZInt(ExecSQLScalar("SELECT TOP 1 PersonID FROM vwCtcPRoles WHERE LoginID=" & LoginID, 240, False, ""), 0)
             pRoleID = NZInt(GetPersonalRoleID(PersonID, Nothing), 0)
         End If
 
@@ -253,7 +253,7 @@ Partial Public Class MyProfile_SOLNEZO
     End Sub
 
     Private Sub qafImgPhoto_OnInfoIDChange(sender As Object, e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
-        If NZInt(pRoleID, 0) = 0 Then
+        If pRoleID = 0 Then
             pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL", 240) - 1
             Me.ViewState("PRoleID") = pRoleID
         End If
@@ -270,7 +270,7 @@ Partial Public Class MyProfile_SOLNEZO
     End Sub
 
     Private Sub loadGroups(ByVal PersonID As Integer)
-        Dim sSQL As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & NZInt(PersonID, 0) & ")"
+        Dim sSQL As String = "SELECT DISTINCT RoleName FROM [dbo].[tfCtc_GetMyProfileGroups] (" & PersonID & ")"
         Dim dt As New DataTable
         If ExecSQLDR(sSQL, dt, 240, False, "") > 0 Then
             gvGroups.DataSource = dt
@@ -315,7 +315,7 @@ Partial Public Class MyProfile_SOLNEZO
                     " INNER JOIN tblCtcGroups ON tblCtcGroupRoles.GroupID = tblCtcGroups.GroupID " & _
                     " INNER JOIN tblCtcGroupTypeTemplate ON tblCtcGroups.GroupType = tblCtcGroupTypeTemplate.GroupType " & _
                     " INNER JOIN vwCtcPRoles ON vwCtcPRoles.RoleID = tblCtcRoleTags.RoleID " & _
-                    " WHERE PersonID=" & SQLQuotes(NZInt(PersonID, 0), DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(oRole, ""), DBType.DBStringN) & _
+                    " WHERE PersonID=" & SQLQuotes(PersonID, DBType.DBStringN) & " AND RoleName=" & SQLQuotes(NZStr(oRole, ""), DBType.DBStringN) & _
                     " ORDER BY tblCtcGroupTypeTemplate.DispOrder, tblCtcGroupTypeTemplate.GroupType "
                 Dim dtGroups As New DataTable
                 If ExecSQLDR(roleGroupsSQL, dtGroups, 240, False, "") > 0 Then

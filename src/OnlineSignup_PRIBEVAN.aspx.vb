@@ -141,7 +141,7 @@ Public Class OnlineSignup_PRIBEVAN
     End Sub
 
     Private Sub qafImgPhoto_OnInfoIDChange(ByVal sender As Object, ByVal e As EventArgs) Handles qafImgPhoto.OnInfoIDChange
-        If NZInt(pRoleID, 0) = 0 Then
+        If pRoleID = 0 Then
             pRoleID = GetNextNo("MIN(RoleID)", "tblCtcRoles", "WHERE PersonID = " & PersonID & " AND Organisation IS NULL") - 1
             ViewState("PRoleID") = pRoleID
         End If

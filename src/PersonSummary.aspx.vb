@@ -26,9 +26,9 @@ Public Class PersonSummary
         PersonID = NZInt(Request.QueryString("PID"), 0)
 
         '' First, check that we have atleast  read permission for this person/org
-        If Not (HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.Read) Or _
-            HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.ReadOnlyAssigned) Or _
-            HavePersonPermission(NZInt(PersonID, 0), iContact.iContact.Permission.Update)) Then
+        If Not (HavePersonPermission(PersonID, iContact.iContact.Permission.Read) Or _
+            HavePersonPermission(PersonID, iContact.iContact.Permission.ReadOnlyAssigned) Or _
+            HavePersonPermission(PersonID, iContact.iContact.Permission.Update)) Then
 
             ' Denied users get an alert and the top window is closed; Exit Sub stops all loading.
             ClientScript.RegisterClientScriptBlock(Me.GetType(), "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")

@@ -17,7 +17,7 @@ Partial Public Class PersonSummary_Seltano
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         On Error GoTo ErrHandler
         PersonID = NZInt(Request.QueryString("PID"))
-        If Not (HavePersonPermission(NZInt(PersonID), iContact.iContact.Permission.Add) Or HavePersonPermission(NZInt(PersonID), iContact.iContact.Permission.Edit) Or HavePersonPermission(NZInt(PersonID), iContact.iContact.Permission.View)) Then
+        If Not (HavePersonPermission(PersonID, iContact.iContact.Permission.Add) Or HavePersonPermission(PersonID, iContact.iContact.Permission.Edit) Or HavePersonPermission(PersonID, iContact.iContact.Permission.View)) Then
             ClientScript.RegisterClientScriptBlock(Me.GetType, "nopermission", "<script>alert('You do not have permission to view this record.');top.close();</script>")
             Exit Sub
         End If
