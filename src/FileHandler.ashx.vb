@@ -14,11 +14,6 @@ Public Class FileHandler
     Public errMsg As String
 
     Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
-        Dim errMsg As String = String.Empty
-        Dim actionType As String = String.Empty
-        Dim srcType As Integer = 0
-        Dim dt As DataTable = Nothing
-
         Dim action As String = context.Request.Params("Action")
         If action = "DownloadFile" Then
             DownloadFile(context)

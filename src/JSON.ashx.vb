@@ -19,11 +19,6 @@ Public Class JSON : Implements System.Web.IHttpHandler, IReadOnlySessionState
         If modJSON.PreprocessWebPart(context, WebPart, True, False, False) = False Then
             Exit Sub
         End If
-        Dim strMsg As String
-        Dim intEntityID As Integer
-        Dim strRetStr As String = String.Empty
-        strMsg = String.Empty
-        intEntityID = 0
         Dim PersonID As Integer
         Select Case context.Request.Params("Action")
             Case "GetGroups"
@@ -272,7 +267,6 @@ ProcessRequest_Error:
         Else
             PersonID = IGWebAppSecure.Main.GetCurrentEntityID()
         End If
-        Dim iLoginId As Integer = IGWebAppSecure.Main.GetCurrentLoginID()
         If PersonID <= 0 Then
             If modData.NZInt(modData.ExecSQLScalar("SELECT TOP 1 1 FROM vwCtcPRoles WHERE EntityKey = " & modData.SQLQuotes(EntityKey, modData.DBType.DBStringN)), 0) = 0 Then
                 'Insert new user if the relevant info not found.

@@ -854,7 +854,7 @@ errorhandling:
         Dim NewRoleID_A, NewRoleID_B As Integer
 
         NewRoleID_B = NZInt(ExecSQLScalar("SELECT TOP 1 RoleID FROM tblCtcRoles WHERE PersonID = " & GetPersonID(RoleID) & " AND LEN(ISNULL(Organisation,'')) = 0 ORDER BY RoleID"))
-        NewRoleID_A = pRoleID : Dim PersonID_A As Integer = PersonID
+        NewRoleID_A = pRoleID
 
         If NZInt(RelationshipAdd(NewRoleID_A, NewRoleID_B, RelLookUpID, , , strError)) > 0 Then
             LoadRelation()
@@ -863,9 +863,8 @@ errorhandling:
     End Sub
 
     Private Sub dgRelationship_DeleteCommand(source As Object, e As DataGridCommandEventArgs) Handles dgRelationship.DeleteCommand
-        Dim strLID As String, PersonID_A As Integer
+        Dim strLID As String
         strLID = e.Item.Cells(0).Text
-        PersonID_A = PersonID
         If NZInt(RelationshipRemove(strLID, lblError.Text)) > 0 Then
             LoadRelation()
         End If
