@@ -15,65 +15,65 @@ Public Class JSON : Implements System.Web.IHttpHandler, IReadOnlySessionState
     End Sub
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
         On Error GoTo ProcessRequest_Error
-        Dim WebPart As Object = Nothing
-        If modJSON.PreprocessWebPart(context, WebPart, True, False, False) = False Then
+        Dim Data As Object = Nothing
+        If modJSON.PreprocessWebPart(context, Data, True, False, False) = False Then
             Exit Sub
         End If
         Dim PersonID As Integer
         Select Case context.Request.Params("Action")
             Case "GetGroups"
-                GetGroups(WebPart)
+                GetGroups(Data)
             Case "GenMinistry"
                 GenMinistry()
             Case "UpdateProfile"
-                UpdateProfile(WebPart, context.Request.Form("data"))
+                UpdateProfile(Data, context.Request.Form("data"))
             Case "UpdateOtherDetails"
-                UpdateOtherDetails(WebPart, context.Request.Form("data"))
+                UpdateOtherDetails(Data, context.Request.Form("data"))
             Case "GenNationality"
                 GenNationality()
             Case "GenCountries"
                 GenCountries()
             Case "GetProfile"
-                GetProfile(WebPart, False)
+                GetProfile(Data, False)
             Case "GetProfileHideEntityKey"
-                GetProfile(WebPart, True)
+                GetProfile(Data, True)
             Case "GetProfileHideEntityKeyIfNotSelfOrAdmin"
-                If modJSON.HasProperty(WebPart, "PID") Then                       ' Special Case to set the current persons details
-                    PersonID = modData.NZInt(WebPart.PID, 0)
+                If modJSON.HasProperty(Data, "PID") Then                       ' Special Case to set the current persons details
+                    PersonID = modData.NZInt(Data.PID, 0)
                 Else
                     PersonID = IGWebAppSecure.Main.GetCurrentEntityID()
                 End If
                 If modData.NZInt(modData.ExecSQLScalar("SELECT [dbo].[fnCtc_IsSelfOrSecurityAdmin](" & IGWebAppSecure.Main.GetCurrentLoginID() & ", " & PersonID & ") AS RetVal", , , ""), 0) Then
-                    GetProfile(WebPart, False)
+                    GetProfile(Data, False)
                 Else
-                    GetProfile(WebPart, True)
+                    GetProfile(Data, True)
                 End If
             Case "GetRelationSetup"
-                GetRelationSetup(WebPart)
+                GetRelationSetup(Data)
             Case "GetFamilyRelationship"
-                GetFamilyRelationship(WebPart)
+                GetFamilyRelationship(Data)
             Case "GetRoles"
-                GetRoles(WebPart)
+                GetRoles(Data)
             Case "GetRoles2"
-                GetRoles2(WebPart)
+                GetRoles2(Data)
             Case "GetMaStats"
                 GetMaStats()
             Case "SaveAttachment"
                 SaveAttachment(context)
             Case "UserAutoComplete"
-                UserAutoComplete(WebPart)
+                UserAutoComplete(Data)
             Case "SaveRelation"
-                SaveRelation(WebPart, context.Request.Form("data"))
+                SaveRelation(Data, context.Request.Form("data"))
             Case "DeleteRelation"
-                DeleteRelation(WebPart)
+                DeleteRelation(Data)
             Case "UpdateRoleTag"
-                UpdateRoleTag(WebPart, context.Request.Form("data"))
+                UpdateRoleTag(Data, context.Request.Form("data"))
             Case "DeleteRoleTag"
-                DeleteRoleTag(WebPart)
+                DeleteRoleTag(Data)
             Case "GetTagnameByRoleID"
-                GetTagnameByRoleID(WebPart)
+                GetTagnameByRoleID(Data)
             Case "GetAddressFromPostalCode" ' Retrieve address from country postalcode
-                GetAddressFromPostalCode(WebPart)
+                GetAddressFromPostalCode(Data)
         End Select
 
         Exit Sub

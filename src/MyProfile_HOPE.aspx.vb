@@ -873,13 +873,13 @@ errorhandling:
     Private Sub dgRelationship_ItemDataBound(sender As Object, e As DataGridItemEventArgs) Handles dgRelationship.ItemDataBound
         Select Case e.Item.ItemType
             Case ListItemType.Item, ListItemType.AlternatingItem
-                Dim Template As LinkButton, ctrlbtn As Object
-                Template = CType(e.Item.Cells(1).FindControl("lnkRoleID"), LinkButton)
+                Dim lnkRoleID As LinkButton, ctrlbtn As Object
+                lnkRoleID = CType(e.Item.Cells(1).FindControl("lnkRoleID"), LinkButton)
 
-                If Not Template Is Nothing Then
-                    Template.Attributes.Add("onclick", _
+                If Not lnkRoleID Is Nothing Then
+                    lnkRoleID.Attributes.Add("onclick", _
                             JSPopupWindowCall("../iContact/Contacts/ContactViewer.htm?PID=" & _
-                              GetPersonID(CInt(Template.CommandArgument)), "View2" & Replace(Template.CommandArgument, "-", ""), _
+                              GetPersonID(CInt(lnkRoleID.CommandArgument)), "View2" & Replace(lnkRoleID.CommandArgument, "-", ""), _
                                 850, 600, True, True, True, True) & "; return false")
 
                     ctrlbtn = e.Item.FindControl("btnDelete")

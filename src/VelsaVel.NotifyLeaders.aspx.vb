@@ -29,19 +29,18 @@ Public Class NotifyLeaders
     Private Sub PopulatePage()
         ' Any failure is logged as urgent and the page keeps whatever fields were already filled.
         On Error GoTo ErrHandler
-        Dim TSQL As String = ""
-        Dim confGroupID As Integer
+        Dim cellGroupID As Integer
         Dim zoneGroupID As Integer
 
         Me.txtSubject.Text = "Message to " & NotifyType & " from " & GetCurrentDispName()
 
         Select Case UCase(NotifyType)
             Case "ZP"
-                confGroupID = GetLeaderGroupID()
+                cellGroupID = GetLeaderGroupID()
 
-                If confGroupID > 0 Then
-                    Me.txtTo.Text = GetParentLeaderEmails(confGroupID)
-                    Me.txtCc.Text = GetGroupLeaderEmails(confGroupID)
+                If cellGroupID > 0 Then
+                    Me.txtTo.Text = GetParentLeaderEmails(cellGroupID)
+                    Me.txtCc.Text = GetGroupLeaderEmails(cellGroupID)
                 Else
                     Me.lblStatus.Text = "Error loading ZP's contact details - please check with support."
                 End If

@@ -28,14 +28,14 @@ Public Module modJSON
     End Class
 
     ''' <summary>
-    ''' Reads the request's "data" value into WebPart: an ExpandoObject per JSON object and an Object() per array, as the
+    ''' Reads the request's "data" value into Data: an ExpandoObject per JSON object and an Object() per array, as the
     ''' actions read them late-bound (Data.PID, Data.Details(i).FieldName, UBound(Data.Details, 1)); no data gives an
     ''' empty object. Data that is not JSON answers ResultCodes.BadInput and returns False.
     ''' </summary>
-    Public Function PreprocessWebPart(context As HttpContext, ByRef WebPart As Object, ReadData As Boolean, RequireLogin As Boolean, LogData As Boolean) As Boolean
+    Public Function PreprocessWebPart(context As HttpContext, ByRef Data As Object, ReadData As Boolean, RequireLogin As Boolean, LogData As Boolean) As Boolean
         Dim raw As String = context.Request("data")
         Try
-            WebPart = If(String.IsNullOrWhiteSpace(raw), New ExpandoObject(), New JsonReader().Read(raw))
+            Data = If(String.IsNullOrWhiteSpace(raw), New ExpandoObject(), New JsonReader().Read(raw))
             Return True
         Catch
             SendJSON(ResultCodes.BadInput, "The data sent is not valid JSON.")
