@@ -164,9 +164,9 @@ ProcessRequest_Error:
         Dim WithdrawalDate As String = Nothing
         Dim TransferChurch As String = Nothing
         Dim MemRemarks As String = Nothing
-        Dim GrpType As String = Nothing
-        Dim GrpType2 As String = Nothing
-        Dim GrpType4 As String = Nothing
+        Dim GroupName2 As String = Nothing
+        Dim GroupName4 As String = Nothing
+        Dim GroupType As String = Nothing
         Dim pwd As String = Nothing
         Dim Confirmpwd As String = Nothing
         Dim Congregation As String = Nothing
@@ -249,13 +249,13 @@ ProcessRequest_Error:
                 Case "WithdrawalDate" : WithdrawalDate = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "TransferChurch" : TransferChurch = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "MemRemarks" : MemRemarks = modData.NZStr(Data.Details(iCnt).FieldData, "")
-                Case "GroupName2" : GrpType = modData.NZStr(Data.Details(iCnt).FieldData, "")
-                Case "Groupname4" : GrpType2 = modData.NZStr(Data.Details(iCnt).FieldData, "")
+                Case "GroupName2" : GroupName2 = modData.NZStr(Data.Details(iCnt).FieldData, "")
+                Case "Groupname4" : GroupName4 = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "pwd" : pwd = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "Confirmpwd" : Confirmpwd = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "Congregation" : Congregation = modData.NZStr(Data.Details(iCnt).FieldData, "")
                 Case "CongregationName" : CongregationName = modData.NZStr(Data.Details(iCnt).FieldData, "")
-                Case "GroupType" : GrpType4 = modData.NZStr(Data.Details(iCnt).FieldData, "")
+                Case "GroupType" : GroupType = modData.NZStr(Data.Details(iCnt).FieldData, "")
             End Select
         Next
         Dim strRetMsg As String = ""
@@ -278,9 +278,9 @@ ProcessRequest_Error:
                     modData.ExecSQLScalar("UPDATE tblCtcPersons SET LoginID=" & iNewID & " WHERE PersonID=" & PersonID)
                     modData.ExecSQLNonQuery("INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & PersonID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & ");")
                     Dim sSQL As String = Nothing
-                    If Len(GrpType4) > 0 Then
+                    If Len(GroupType) > 0 Then
                         sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType = " & modData.SQLQuotes(modData.NZStr(GroupType, ""), modData.DBType.DBStringN) & ") " & _
                                 "AND RoleID = " & RoleID & "; " & _
                                 "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
                     Else
@@ -308,9 +308,9 @@ ProcessRequest_Error:
                                     "IF @@ROWCOUNT = 0 BEGIN INSERT INTO tblCtcMembership (PersonID, MaStat) VALUES (" & PersonID & ", " & modData.SQLQuotes(MaStat, modData.DBType.DBStringN) & "); END ")
 
             Dim sSQL As String = Nothing
-            If Len(GrpType4) > 0 Then
+            If Len(GroupType) > 0 Then
                 sSQL = "DELETE FROM tblCtcRoleTags WHERE TagName IN (SELECT GR.TagName FROM tblCtcRoleTags RT INNER JOIN tblCtcGroupRoles GR ON RT.TagName = GR.TagName " & _
-                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GrpType4, ""), modData.DBType.DBStringN) & ") " & _
+                                "INNER JOIN tblCtcGroups G ON GR.GroupID = G.GroupID WHERE RoleID = " & RoleID & " AND GroupType =" & modData.SQLQuotes(modData.NZStr(GroupType, ""), modData.DBType.DBStringN) & ") " & _
                                 "AND RoleID = " & RoleID & "; " & _
                                 "INSERT INTO tblCtcRoleTags (RoleID, TagName, CreatedBy, CreatedDate) VALUES (" & RoleID & ", " & modData.SQLQuotes(modData.NZStr(CongregationName, ""), modData.DBType.DBStringN) & ", " & IGWebAppSecure.Main.GetCurrentLoginID() & ", GETDATE());"
             Else

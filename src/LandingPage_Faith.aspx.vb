@@ -28,14 +28,14 @@ Public Class LandingPage_Faith
                   "ORDER BY DispOrder"
 
         '' Execute query
-        Dim DR As DataTable = Nothing
+        Dim DT As DataTable = Nothing
 
         '' Reset counter
         Ctr = 1
 
         ' A result above zero shows the attendance links. Otherwise the attendance and history
         ' panels stay hidden.
-        If ExecSQLDR(SQLStmt, DR, 240, False, "") > 0 Then
+        If ExecSQLDR(SQLStmt, DT, 240, False, "") > 0 Then
             '' Initialize panels
             pnlTakeAtt.Visible = True
             ' Both links start hidden, so a person with one group sees only the first link.
@@ -46,7 +46,7 @@ Public Class LandingPage_Faith
             EditHist2.Visible = False
 
             '' Process roles
-            For Each aDR As DataRow In DR.Rows
+            For Each aDR As DataRow In DT.Rows
                 ' Only the first two rows, in DispOrder, get a link. Later rows are ignored.
                 Select Case Ctr
                     Case 1
@@ -80,11 +80,11 @@ Public Class LandingPage_Faith
                   "GROUP BY GroupType"
 
         '' Execute query
-        DR = Nothing
+        DT = Nothing
 
-        If ExecSQLDR(SQLStmt, DR, 240, False, "") > 0 Then
+        If ExecSQLDR(SQLStmt, DT, 240, False, "") > 0 Then
             '' Process roles
-            For Each aDR As DataRow In DR.Rows
+            For Each aDR As DataRow In DT.Rows
                 ' Column 1 is GroupType by position, so reordering the SELECT list changes this
                 ' test.
                 If aDR(1).ToString.Equals("Cell") Then
@@ -107,20 +107,20 @@ Public Class LandingPage_Faith
                   "WHERE PersonID=" & CurrID
 
         '' Execute query
-        DR = Nothing
+        DT = Nothing
         ' Reset so the leader links fill from the first slot again.
         Ctr = 1
 
         ' As with attendance, only two leader groups get links. This query has no ORDER BY, so
         ' which two appear follows the row order returned.
-        If ExecSQLDR(SQLStmt, DR, 240, False, "") > 0 Then
+        If ExecSQLDR(SQLStmt, DT, 240, False, "") > 0 Then
             '' Initialize panels
             pnlMyCtc.Visible = True
             MyCtc1.Visible = False
             MyCtc2.Visible = False
 
             '' Process leaders
-            For Each aDR As DataRow In DR.Rows
+            For Each aDR As DataRow In DT.Rows
                 Select Case Ctr
                     Case 1
                         MyCtc1.Visible = True

@@ -23,7 +23,7 @@ Public Class LandingPage_HOPE
     ''' start state decides what stays hidden when a query finds nothing.
     ''' </summary>
     Private Sub InitLinks()
-        Dim dtTmp As DataTable, lMax As Integer
+        Dim dtTmp As DataTable, iSlot As Integer
         Dim dtTmp2 As DataTable
         Dim drTmp As DataRow, drTmp2 As DataRow, drTmp3 As DataRow
 
@@ -67,14 +67,14 @@ Public Class LandingPage_HOPE
         '01 - Controls access to Take Attendance and Edit History and also shows list of small groups leader is managing
         sSQL = "SELECT DISTINCT GroupID,GroupName,DispOrder FROM vwAttendanceTakers WHERE PersonID=" & iCurUserPID & " ORDER BY DispOrder"
         dtTmp = Nothing
-        ' lMax is the 1-based slot: the first three groups in DispOrder fill slots 1 to 3, and a
+        ' iSlot is the 1-based slot: the first three groups in DispOrder fill slots 1 to 3, and a
         ' fourth row leaves the loop.
-        lMax = 1
+        iSlot = 1
         If ExecSQLDR(sSQL, dtTmp, 240, False, "") > 0 Then
             pnlTakeAtt.Visible = True
             pnlEditHist.Visible = True
             For Each drTmp In dtTmp.Rows
-                Select Case lMax
+                Select Case iSlot
                     Case 1
                         TakeAtt1.Visible = True
                         TakeAtt1.Text = NZStr(drTmp("GroupName"), "")
@@ -104,7 +104,7 @@ Public Class LandingPage_HOPE
                     Case Else
                         Exit For
                 End Select
-                lMax += 1
+                iSlot += 1
             Next
         Else
         End If
@@ -130,16 +130,16 @@ Public Class LandingPage_HOPE
                     pnlDLCell.Visible = True
                     DLCell.NavigateUrl = "../iFM/file_manager_embed.htm?RootID=1&Path=\HOPE&BuildPath=1"
 
-                    ' Runs once for each type other than "Life Group"; lMax is reset each time, so
+                    ' Runs once for each type other than "Life Group"; iSlot is reset each time, so
                     ' repeats rewrite the same three slots.
                     sSQL = "SELECT DISTINCT GroupID,GroupName FROM vwGenesisLeaders WHERE PersonID=" & iCurUserPID
 
                     dtTmp = Nothing
-                    lMax = 1
+                    iSlot = 1
                     If ExecSQLDR(sSQL, dtTmp, 240, False, "") > 0 Then
                         pnlMyCtc.Visible = True
                         For Each drTmp3 In dtTmp.Rows
-                            Select Case lMax
+                            Select Case iSlot
                                 Case 1
                                     MyCtc1.Visible = True
                                     MyCtc1.Text = NZStr(drTmp3("GroupName"), "")
@@ -155,7 +155,7 @@ Public Class LandingPage_HOPE
                                 Case Else
                                     Exit For
                             End Select
-                            lMax += 1
+                            iSlot += 1
                         Next
                     Else
                     End If
